@@ -11,6 +11,8 @@ Partial Public Class Form1
         OpenD.Title = "指定文件类型/快速指定输入目录"
         OpenD.Filter = "媒体文件|*.mp4;*.flv;*.avi;*.wmv;*.mpg;*.mkv;*.mov;*.swf;*.rm;*.rmvb"
         OpenD.ShowDialog()
+        ' The dialogs of this platform give "/" where the code splits paths on "\".
+        OpenD.FileName = Replace(OpenD.FileName, "/", "\")
         If OpenD.FileName <> "" And Dir(OpenD.FileName) <> "" Then
             Pos = InStrRev(OpenD.FileName, ".")
             ' Example: "D:\v\a.mp4" gives the pattern "*.mp4" and the input folder "D:\v\".
@@ -56,6 +58,7 @@ Partial Public Class Form1
             MsgBox("文件搜索加载完毕！", vbInformation, "消息")
         End If
         LMax.Text = MaxPlay
+        Fi = DG.Rows.Count
         If DG.Rows.Count <> 0 And (CmbAd.Items.Count <> 0 Or CmbAdE.Items.Count <> 0) Then CmdDo.Enabled = True
         If DG.Rows.Count <> 0 Then CmdDel.Enabled = True
         Me.Text = Tag
@@ -166,8 +169,8 @@ Partial Public Class Form1
                 Pos = InStrRev(C(0), "\")
                 J = Strings.Left(C(0), Pos)
             Else
-                Pos = InStrRev(OpenD.FileNames(0), "\")
-                J = Strings.Left(OpenD.FileNames(0), Pos)
+                Pos = InStrRev(Replace(OpenD.FileNames(0), "/", "\"), "\")
+                J = Strings.Left(Replace(OpenD.FileNames(0), "/", "\"), Pos)
             End If
             RowN = DG.Rows.Count
             K = ""
@@ -180,7 +183,7 @@ Partial Public Class Form1
             End If
             For I = 0 To B
                 If Add <> 0 Then
-                    a = OpenD.FileNames(I)
+                    a = Replace(OpenD.FileNames(I), "/", "\")
                     Pos = InStrRev(a, "\")
                     U = Mid(a, Pos + 1)
                     ' Spaces are removed from ad file names by renaming the file on disk, so the
@@ -220,7 +223,7 @@ Partial Public Class Form1
                     If MyDrop = True Then
                         D = C(I)
                     Else
-                        D = OpenD.FileNames(I)
+                        D = Replace(OpenD.FileNames(I), "/", "\")
                     End If
                     If InStr(1, ExistFiles, D) = 0 Then
                         ' Example: D "D:\v\sub\a.mp4" with J "D:\v\" gives H "*.mp4" and S

@@ -154,6 +154,40 @@ Partial Public Class Form1
         InitializeComponent()
     End Sub
 
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Dim MyRet As String = ""
+        Control.CheckForIllegalCrossThreadCalls = False
+        AppPath = My.Application.Info.DirectoryPath & "\"
+        StrDir = Strings.Left(Environ("windir"), 3)
+        递归读取文件.TmpDir = StrDir & "tmp"
+        CustomStr = Environment.MachineName
+        ScrWidth = Screen.PrimaryScreen.Bounds.Width
+        ScrHeight = Screen.PrimaryScreen.Bounds.Height
+        CmbType.SelectedIndex = 0
+        CmbTypeOut.SelectedIndex = 0
+        CmbMode.SelectedIndex = 0
+        CmbSize.SelectedIndex = 0
+        CmbLogo.SelectedIndex = 0
+        CCType.SelectedIndex = 0
+        TS1.Tag = 0
+        TS2.Tag = 0
+        TMid.Tag = 0
+        LMax.Text = MaxPlay
+        ' The code FReg saved is checked again through GetMediaTime.exe, as FReg checks it.
+        If GetSetting(AppTitle, "Default", "App", "") <> "" And Dir(AppPath & "GetMediaTime.exe") <> "" Then
+            SaveSetting(AppTitle, "Default", "Reg", "V" & vbCr & GetSetting(AppTitle, "Default", "App", ""))
+            Shell(AppPath & "GetMediaTime.exe", vbHide)
+            Do
+                Application.DoEvents()
+                MyRet = GetSetting(AppTitle, "Default", "Reg")
+            Loop Until MyRet = "0" Or MyRet = "1"
+            SaveSetting(AppTitle, "Default", "Reg", "")
+        End If
+        MyCustom = (MyRet = "1")
+        CmdReg.Enabled = Not MyCustom
+        ChMulDo.Enabled = MyCustom
+    End Sub
+
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
