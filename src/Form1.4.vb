@@ -274,4 +274,137 @@ Partial Public Class Form1
     End Sub
 #End Region
 #End Region
+#Region "其它控件事件"
+    Private Sub TMid_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TMid.TextChanged
+        ' The Tag follows the text in seconds; CmdDo_Click steps the insert point from it.
+        Dim StrA() As String = Split(TMid.Text & ":", ":")
+        TMid.Tag = Val(StrA(0)) * 3600 + Val(StrA(1)) * 60 + Val(StrA(2))
+    End Sub
+
+    Private Sub CmbAd_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles CmbAd.MouseUp
+        If e.Button = MouseButtons.Right Then RemoveAd(CmbAd, ExistAd, AdInfoS, AdArr, AdBegins, CmdAdClear)
+    End Sub
+
+    Private Sub CmbAdE_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles CmbAdE.MouseUp
+        If e.Button = MouseButtons.Right Then RemoveAd(CmbAdE, ExistAdE, AdEInfoS, AdEArr, AdEnd, CmdAdClearE)
+    End Sub
+
+    ''' <summary>
+    ''' Removes the current clip of an intro or outro list, with its entry in the list of added
+    ''' paths and its line of clip info, so that the info stays lined up with the list.
+    ''' </summary>
+    Private Sub RemoveAd(ByVal Cmb As ComboBox, ByRef Exist As String, ByRef InfoS As String, ByRef Arr() As String, ByRef Listed As String, ByVal CmdClear As Button)
+        Dim I As Integer = Cmb.SelectedIndex
+        If I < 0 Or MeRun Then Beep() : Exit Sub
+        Exist = Replace(Exist, Cmb.Items(I) & vbCr, "", 1, 1)
+        Listed = Exist
+        Dim Lines As New List(Of String)(Split(InfoS, vbCrLf))
+        If I < Lines.Count Then Lines.RemoveAt(I)
+        InfoS = Join(Lines.ToArray(), vbCrLf)
+        Arr = Split(InfoS, vbCrLf)
+        Cmb.Items.RemoveAt(I)
+        If Cmb.Items.Count > 0 Then Cmb.SelectedIndex = 0 Else Cmb.Text = ""
+        CmdClear.Text = If(Cmb.Items.Count = 0, "清空", "清空 " & Cmb.Items.Count)
+        CmdClear.Enabled = Cmb.Items.Count > 0
+    End Sub
+
+    Private Sub ChSize_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ChSize.CheckedChanged
+        CmbSize.Enabled = ChSize.Checked
+    End Sub
+
+    Private Sub CmbSize_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles CmbSize.KeyPress
+        ' Only digits, one "×" ("x" and "*" stand for it) and backspace get through.
+        If e.KeyChar = "x" Or e.KeyChar = "X" Or e.KeyChar = "*" Then e.KeyChar = "×"
+        If (e.KeyChar > "9" Or e.KeyChar < "0") And (e.KeyChar <> "×") And (e.KeyChar <> vbBack) Then
+            e.Handled = True
+            Beep()
+        ElseIf InStr(CmbSize.Text, "×") <> 0 And e.KeyChar = "×" Then
+            e.Handled = True
+            Beep()
+        End If
+    End Sub
+
+    Private Sub CmbSize_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles CmbSize.Validating
+        Dim Wh() As String = Split(Trim(CmbSize.Text), "×")
+        If CmbSize.Text = "当前屏幕分辨率" Then
+            CmbSize.Text = ScrWidth & "×" & ScrHeight
+        ElseIf UBound(Wh) <> 1 OrElse Not (IsNumeric(Wh(0)) And IsNumeric(Wh(1))) Then
+            CmbSize.SelectedIndex = 0
+            Beep()
+        End If
+    End Sub
+
+    Private Sub ChMulDo_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ChMulDo.CheckedChanged, ChSubs.CheckedChanged
+        ' Multi-thread mode and subfolders are for registered users only.
+        If sender.Checked And Not MyCustom Then
+            sender.Checked = False
+            Beep()
+        End If
+    End Sub
+
+    Private Sub ChRnd_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ChRnd.CheckedChanged, ChRndE.CheckedChanged
+        ' One pick mode serves both lists: 2 random, 0 cyclic (the default).
+        CmbMode.SelectedIndex = If(sender.Checked, 2, 0)
+        ChRnd.Checked = sender.Checked
+        ChRndE.Checked = sender.Checked
+    End Sub
+
+    Private Sub CmdAbout_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdAbout.Click
+        MsgBox(Tag & vbCrLf & "批量将片头、片尾视频合并到视频的开头、末尾或指定时刻。", MsgBoxStyle.Information, "关于")
+    End Sub
+
+    Private Sub CmdStop_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdStop.Click
+        ' CmdDo_Click ends before the next file once this is disabled.
+        CmdStop.Enabled = False
+    End Sub
+
+    Private Sub CmdIn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdIn.Click
+        FoldD.SelectedPath = Strings.Left(AppPath, 3)
+        FoldD.ShowNewFolderButton = False
+        FoldD.ShowDialog()
+        LIn.Text = Replace(FoldD.SelectedPath, "/", "\") & "\"
+        CmdRead.Enabled = True
+    End Sub
+
+    Private Sub CmdReg_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdReg.Click
+        FReg.ShowDialog()
+    End Sub
+
+    Private Sub ChLogo_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ChLogo.CheckedChanged
+        LLogo.Enabled = ChLogo.Checked
+    End Sub
+
+    Private Sub LLogo_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles LLogo.DoubleClick
+        OpenD.Multiselect = False
+        OpenD.FileName = ""
+        OpenD.Title = "指定水印图片"
+        OpenD.Filter = "图片文件|*.png;*.jpg;*.bmp;*.gif"
+        If OpenD.ShowDialog() <> DialogResult.OK Then Exit Sub
+        Using Img As Image = Image.FromFile(OpenD.FileName)
+            LogoW = Img.Width
+            LogoH = Img.Height
+        End Using
+        LLogo.Text = Replace(OpenD.FileName, "/", "\")
+    End Sub
+
+    Private Sub ChConv_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ChConv.CheckedChanged
+        CCType.Enabled = ChConv.Checked
+    End Sub
+
+    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
+        LTime.Text = NumberToTime(DateDiff(DateInterval.Second, StTime, Now))
+    End Sub
+
+    Private Sub DG_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles DG.DragEnter
+        If e.Data.GetDataPresent(DataFormats.FileDrop) And Not MeRun Then e.Effect = DragDropEffects.Copy
+    End Sub
+
+    Private Sub DG_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles DG.DragDrop
+        ' CmdAdd_Click skips the element after the last vbCrLf.
+        DropFiles = Replace(Join(e.Data.GetData(DataFormats.FileDrop), vbCrLf), "/", "\") & vbCrLf
+        MyDrop = True
+        CmdAdd_Click(sender, e)
+        MyDrop = False
+    End Sub
+#End Region
 End Class
