@@ -15,11 +15,11 @@ Module 递归读取文件
         If Right(Here, 1) <> "\" Then Here = Here & "\"
         Name = Dir(Here & "*", FileAttribute.Directory)
         Do While Name <> ""
-            Ext = LCase(Mid(Name, InStrRev(Name, ".")))
+            Ext = "*." & LCase(Mid(Name, InStrRev(Name, ".") + 1))
             If IO.Directory.Exists(Replace(Here & Name, "\", IO.Path.DirectorySeparatorChar)) Then
                 If Name <> "." And Name <> ".." Then Subs.Add(Name)
             ElseIf InStrRev(Name, ".") > 0 And InStr(1, ExistFiles, Here & Name & vbCr) = 0 And
-                   (LCase(Form1.CmbType.Text) = "*" & Ext Or Form1.CmbType.Text = "常用" And InStr(";*.mp4;*.flv;*.avi;*.wmv;*.mpg;*.mkv;*.mov;*.swf;*.rm;*.rmvb;", ";*" & Ext & ";") > 0) Then
+                   (LCase(Form1.CmbType.Text) = Ext Or Form1.CmbType.Text = "常用" And InStr(";*.mp4;*.flv;*.avi;*.wmv;*.mpg;*.mkv;*.mov;*.swf;*.rm;*.rmvb;", ";" & Ext & ";") > 0) Then
                 With Form1.DG.Rows(Form1.DG.Rows.Add())
                     .Cells(0).Value = Strings.Left(Name, InStrRev(Name, ".") - 1)
                     .Cells(1).Value = "*" & Mid(Name, InStrRev(Name, "."))

@@ -16,7 +16,7 @@ Public Class StartTests
         Assert.Equal("flv", F.CCType.Text)
         Assert.EndsWith("\", AppPath)
         Assert.Equal(Strings.Left(Environ("windir"), 3) & "tmp", 递归读取文件.TmpDir)
-        Assert.Equal("00:00:00", F.LMax.Text)
+        Assert.Equal(MaxPlay, F.LMax.Text)
         Assert.False(F.ChMulDo.Enabled)
         F.Close()
     End Sub
