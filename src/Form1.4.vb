@@ -379,7 +379,8 @@ Partial Public Class Form1
         OpenD.FileName = ""
         OpenD.Title = "指定水印图片"
         OpenD.Filter = "图片文件|*.png;*.jpg;*.bmp;*.gif"
-        If OpenD.ShowDialog() <> DialogResult.OK Then Exit Sub
+        OpenD.ShowDialog()
+        If OpenD.FileName = "" Then Exit Sub
         Using Img As Image = Image.FromFile(OpenD.FileName)
             LogoW = Img.Width
             LogoH = Img.Height

@@ -8,7 +8,7 @@ Module Ui
 
     ''' <summary>
     ''' Runs Action; each dialog it opens takes the next reply: a DialogResult answers a message
-    ''' box, a path is chosen in a file dialog.
+    ''' box, a path is chosen in a file or folder dialog.
     ''' </summary>
     Public Sub Answer(ByVal Action As Action, ByVal ParamArray Replies() As Object)
         Dim Left As New Queue(Of Object)(Replies)
@@ -18,6 +18,7 @@ Module Ui
                                    If Not D.Modal Or Left.Count = 0 Then Continue For
                                    Dim R As Object = Left.Dequeue()
                                    If TypeOf R Is String Then
+                                       Form1.FoldD.SelectedPath = R
                                        Form1.OpenD.FileName = R
                                        D.DialogResult = DialogResult.OK
                                    Else
@@ -31,6 +32,11 @@ Module Ui
         T.Start()
         Action()
         T.Dispose()
+    End Sub
+
+    ''' <summary>Raises a control's event as a user's action would, e.g. Raise(C, "OnMouseUp", Args).</summary>
+    Public Sub Raise(ByVal C As Control, ByVal Name As String, ByVal Args As EventArgs)
+        GetType(Control).GetMethod(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(C, {Args})
     End Sub
 
     ''' <summary>A test clip of that length and size, with sound.</summary>
