@@ -342,8 +342,8 @@ Partial Public Class Form1
                     AdFolder = Mid(CmbAd.Text, Pos + 1)
                     Pos = InStrRev(AdFolder, ".")
                     AdFolder = Strings.Left(AdFolder, Pos - 1)
-                    If PathFileExists(String.Concat(StrDir, AdFolder)) = 0 Then
-                        MakeSureDirectoryPathExists(String.Concat(StrDir, AdFolder, "\"))
+                    If PathFileExists(String.Concat(OldOut, AdFolder)) = 0 Then
+                        MakeSureDirectoryPathExists(String.Concat(OldOut, AdFolder, "\"))
                     End If
                     LOut.Text = String.Concat(OldOut, AdFolder, "\")
                 End If

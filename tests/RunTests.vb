@@ -1,0 +1,139 @@
+Public Class RunTests
+    Private ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "mjrun" & Now.Ticks)
+
+    ''' <summary>Play time in seconds of a file, read with ffprobe.</summary>
+    Private Function Seconds(ByVal Path As String) As Double
+        Dim P As Process = Process.Start(New ProcessStartInfo("ffprobe", "-v error -show_entries format=duration -of csv=p=0 """ & Path & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Return Val(P.StandardOutput.ReadToEnd())
+    End Function
+
+    ''' <summary>Form1 with main videos and intros loaded as a user loads them, and an output folder.</summary>
+    Private Function Loaded(ByVal Mains As Integer, ByVal Intros As Integer) As Form1
+        Dim F As Form1 = Form1
+        F.Show()
+        For I = 1 To Mains
+            Answer(AddressOf F.CmdAdd.PerformClick, Clip(Dir & "/m" & I & ".mp4", 3 + I, "320x240"), DialogResult.OK)
+        Next
+        For I = 1 To Intros
+            Answer(AddressOf F.CmdAd.PerformClick, DialogResult.Yes, Clip(Dir & "/g" & I & ".mp4", I, "176x144"), DialogResult.OK)
+        Next
+        IO.Directory.CreateDirectory(Dir & "/out")
+        F.LOut.Text = Replace(Dir, "/", "\") & "\out\"
+        Return F
+    End Function
+
+    <Fact>
+    Public Sub CmdDoInsertsTheIntroAndMovesTheJoinToTheOutputFolder()
+        Dim F As Form1 = Loaded(1, 1)
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+        Assert.InRange(Seconds(Dir & "/out/m1.mp4"), 4.5, 5.5)
+        Assert.EndsWith("explorer: " & F.LOut.Text, IO.File.ReadAllLines("explorer.log").Last())
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub LayoutsPutTheIntroFirstLastOrBothEnds()
+        Dim F As Form1 = Loaded(1, 1)
+        For Each Box As CheckBox In {F.ChB, F.ChE}
+            Box.Checked = True
+            Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+            Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+            Assert.InRange(Seconds(Dir & "/out/m1.mp4"), 4.5, 5.5)
+            IO.File.Delete(Dir & "/out/m1.mp4")
+        Next
+        F.ChBE.Checked = True
+        Answer(AddressOf F.CmdAd.PerformClick, DialogResult.No, Clip(Dir & "/e1.mp4", 2, "160x120"), DialogResult.OK)
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+        Assert.InRange(Seconds(Dir & "/out/m1.mp4"), 6.5, 7.5)
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SizeAndSecondCheckShapeTheOutput()
+        Dim F As Form1 = Loaded(1, 1)
+        F.ChSize.Checked = True
+        F.CmbSize.Text = "352×288"
+        F.ChSec.Checked = True
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+        Dim P As Process = Process.Start(New ProcessStartInfo("ffprobe", "-v error -show_entries stream=codec_type,width -of csv=p=0 """ & Dir & "/out/m1.mp4""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim Streams As String = P.StandardOutput.ReadToEnd()
+        Assert.Contains("video,352", Streams)
+        Assert.Contains("audio", Streams)
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub LengthOffByTheErrorMarginFailsAndTakenNamesGetASuffix()
+        Dim F As Form1 = Loaded(1, 1)
+        IO.File.WriteAllText(Dir & "/out/m1.mp4", "")
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Single(IO.Directory.GetFiles(Dir & "/out", "m1_重名*.mp4"))
+        F.Fail.Value = 0
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Cancel)
+        Assert.Equal("校验失败，有输出，请检查", F.DG.Rows(0).Cells(4).Value)
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub UnregisteredRunsOneRowRegisteredStepsTheInsertPoint()
+        Dim F As Form1 = Loaded(3, 1)
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+        Assert.Equal("", F.DG.Rows(1).Cells(4).Value)
+        MyCustom = True
+        F.CmdReg.Enabled = False
+        F.TS1.Text = "00:00:01"
+        F.TS2.Text = "00:00:02"
+        F.SStep.Value = 1
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        MyCustom = False
+        Assert.True(IO.File.Exists(Dir & "/out/m2.mp4") And IO.File.Exists(Dir & "/out/m3.mp4"))
+        Assert.Equal("00:00:02", F.TMid.Text)
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub NoAtTheEndRunsTheFailedRowsAgainWithTheNextType()
+        Dim F As Form1 = Loaded(1, 1)
+        IO.File.Delete(Dir & "/g1.mp4")
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.No, DialogResult.Cancel)
+        Assert.Equal("主或从视频无法处理，失败，无输出", F.DG.Rows(0).Cells(4).Value)
+        Assert.Equal(2, Texts.Count)
+        Assert.Contains("共失败1个", Texts(1))
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ModeThreeJoinsEachIntroIntoItsOwnFolder()
+        Dim F As Form1 = Loaded(1, 2)
+        F.CmbMode.SelectedIndex = 3
+        MyCustom = True
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        MyCustom = False
+        Assert.InRange(Seconds(Dir & "/out/g1/m1.mp4"), 4.5, 5.5)
+        Assert.InRange(Seconds(Dir & "/out/g2/m1.mp4"), 5.5, 6.5)
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub StopEndsTheRunAfterTheCurrentFileWhileTheClockCounts()
+        Dim F As Form1 = Loaded(3, 1)
+        Dim Seen As String = ""
+        Dim T As New Timer With {.Interval = 1500}
+        AddHandler T.Tick, Sub()
+                               Seen = F.LTime.Text
+                               F.CmdStop.PerformClick()
+                               T.Stop()
+                           End Sub
+        MyCustom = True
+        T.Start()
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Cancel)
+        MyCustom = False
+        Assert.Equal("00:00:01", Seen)
+        Assert.Equal("", F.DG.Rows(2).Cells(4).Value)
+        F.Dispose()
+    End Sub
+End Class
