@@ -6,6 +6,7 @@ Public Class LoadTests
         Clip(Dir & "/a b.mp4", 2, "160x120")
         Clip(Dir & "/c.mp4", 3, "176x144")
         Clip(Dir & "/skip.mkv", 1, "160x120")
+        MaxPlay = "00:00:00"
         Dim F As Form1 = Form1
         F.Show()
         F.LIn.Text = Replace(Dir, "/", "\") & "\"
