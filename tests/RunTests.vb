@@ -7,8 +7,13 @@ Public Class RunTests
         Return Val(P.StandardOutput.ReadToEnd())
     End Function
 
-    ''' <summary>Form1 with main videos and intros loaded as a user loads them, and an output folder.</summary>
+    ''' <summary>
+    ''' Form1 with main videos and intros loaded as a user loads them after the program starts, and
+    ''' an output folder.
+    ''' </summary>
     Private Function Loaded(ByVal Mains As Integer, ByVal Intros As Integer) As Form1
+        Fi = 0
+        OmitPlay = False
         Dim F As Form1 = Form1
         F.Show()
         For I = 1 To Mains
