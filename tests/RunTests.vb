@@ -141,4 +141,24 @@ Public Class RunTests
         Assert.Equal("", F.DG.Rows(2).Cells(4).Value)
         F.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub WatermarkShowsInTheChosenCorner()
+        Dim F As Form1 = Loaded(1, 1)
+        Using Logo As New Bitmap(60, 40)
+            Graphics.FromImage(Logo).Clear(Color.Red)
+            Logo.Save(Dir & "/logo.png")
+        End Using
+        F.ChLogo.Checked = True
+        Answer(Sub() Raise(F.LLogo, "OnDoubleClick", EventArgs.Empty), Dir & "/logo.png")
+        F.CmbLogo.SelectedIndex = 2
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+        Process.Start("ffmpeg", "-v error -y -ss 3 -i """ & Dir & "/out/m1.mp4"" -frames:v 1 """ & Dir & "/frame.png""").WaitForExit()
+        Using Frame As New Bitmap(Dir & "/frame.png")
+            Assert.True(Frame.GetPixel(10, 10).R > 200 And Frame.GetPixel(10, 10).G < 60, "top left is the logo")
+            Assert.False(Frame.GetPixel(300, 220).R > 200 And Frame.GetPixel(300, 220).G < 60, "bottom right is not")
+        End Using
+        F.Dispose()
+    End Sub
 End Class
