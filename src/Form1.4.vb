@@ -277,7 +277,7 @@ Partial Public Class Form1
 #Region "其它控件事件"
     Private Sub TMid_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TMid.TextChanged
         ' The Tag follows the text in seconds; CmdDo_Click steps the insert point from it.
-        Dim StrA() As String = Split(TMid.Text & ":", ":")
+        Dim StrA() As String = Split(TMid.Text & "::", ":")
         TMid.Tag = Val(StrA(0)) * 3600 + Val(StrA(1)) * 60 + Val(StrA(2))
     End Sub
 
