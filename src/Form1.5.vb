@@ -1309,14 +1309,15 @@ L3:
         Kill("c:\M.mp3")
         On Error Resume Next
         Kill(String.Concat(FrDir, "\G.mp3"))
-        ' Undoes the space-stripping renames made before processing.
+        ' Undoes the space-stripping renames made before processing, names in the list too.
         For i = Fi - 1 To 0 Step -1
             BufOut = DG.Rows(i).Cells(5).Value
             Pos = InStrRev(BufOut, "\")
-            NewName = Mid(BufOut, Pos + 1)
+            NewName = Replace(Mid(BufOut, Pos + 1), vbCr, "")
             If NewName <> DG.Rows(i).Cells(0).Value Then
                 On Error Resume Next
-                Rename(String.Concat(ShortPath(DG.Rows(i).Cells(2).Value & "\"), NewName, Mid(DG.Rows(i).Cells(1).Value, 2)), String.Concat(ShortPath(Strings.Left(BufOut, Pos)), NewName))
+                Rename(String.Concat(ShortPath(DG.Rows(i).Cells(2).Value & "\"), DG.Rows(i).Cells(0).Value, Mid(DG.Rows(i).Cells(1).Value, 2)), String.Concat(ShortPath(Strings.Left(BufOut, Pos)), NewName))
+                DG.Rows(i).Cells(0).Value = Replace(Strings.Left(BufOut, InStrRev(BufOut, ".") - 1), DG.Rows(i).Cells(2).Value, "")
             End If
         Next
         ' Removes list<n>.txt and list2<n>.txt for every slot number.

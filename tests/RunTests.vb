@@ -8,8 +8,8 @@ Public Class RunTests
     End Function
 
     ''' <summary>
-    ''' Form1 with main videos and intros loaded as a user loads them after the program starts, and
-    ''' an output folder.
+    ''' Form1 with main videos (with a space in their names) and intros loaded as a user loads them
+    ''' after the program starts, and an output folder.
     ''' </summary>
     Private Function Loaded(ByVal Mains As Integer, ByVal Intros As Integer) As Form1
         Fi = 0
@@ -17,7 +17,7 @@ Public Class RunTests
         Dim F As Form1 = Form1
         F.Show()
         For I = 1 To Mains
-            Answer(AddressOf F.CmdAdd.PerformClick, Clip(Dir & "/m" & I & ".mp4", 3 + I, "320x240"), DialogResult.OK)
+            Answer(AddressOf F.CmdAdd.PerformClick, Clip(Dir & "/m " & I & ".mp4", 3 + I, "320x240"), DialogResult.OK)
         Next
         For I = 1 To Intros
             Answer(AddressOf F.CmdAd.PerformClick, DialogResult.Yes, Clip(Dir & "/g" & I & ".mp4", I, "176x144"), DialogResult.OK)
@@ -33,6 +33,7 @@ Public Class RunTests
         Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
         Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
         Assert.InRange(Seconds(Dir & "/out/m1.mp4"), 4.5, 5.5)
+        Assert.True(IO.File.Exists(Dir & "/m 1.mp4"), "the source has its name back")
         Assert.EndsWith("explorer: " & F.LOut.Text, IO.File.ReadAllLines("explorer.log").Last())
         F.Dispose()
     End Sub

@@ -6,18 +6,34 @@ Module GetMediaTime
         Dim v As String = GetSetting(App, Sec, "Cmd", "")
         If v = "Do" Then
             DoList()
-            SaveSetting(App, Sec, "Cmd", "Over")
+            Store("Cmd", "Over")
         End If
         For Each k In New String() {"Cmd", "Cmd0", "Cmd1", "Cmd2", "Cmd3", "Cmd4", "Cmd5", "Cmd6", "Cmd7"}
             v = GetSetting(App, Sec, k, "")
             If v.StartsWith("V") Then
                 Dim info = Probe(Mid(v, 2))
                 Dim answer As String = If(info Is Nothing, "", Hms(info(0)))
-                If GetSetting(App, Sec, k, "") = v Then SaveSetting(App, Sec, k, answer)
+                If GetSetting(App, Sec, k, "") = v Then Store(k, answer)
             End If
         Next
         ' Licence check: the stand-in always refuses.
-        If GetSetting(App, Sec, "Reg", "").StartsWith("V") Then SaveSetting(App, Sec, "Reg", "0")
+        If GetSetting(App, Sec, "Reg", "").StartsWith("V") Then Store("Reg", "0")
+    End Sub
+
+    ' Sets a value as SaveSetting does. Mono keeps the values in one file that SaveSetting rewrites in
+    ' place, and the program, polling it meanwhile, would read it empty; so the new file is written
+    ' beside it and moved over it.
+    Sub Store(name As String, value As String)
+        Dim f = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), ".mono/registry/CurrentUser/software/vb and vba program settings", App.ToLower(), Sec.ToLower(), "values.xml")
+        Dim x = Xml.Linq.XElement.Load(f)
+        Dim e = x.Elements("value").FirstOrDefault(Function(v) v.Attribute("name").Value = name)
+        If e Is Nothing Then
+            e = New Xml.Linq.XElement("value", New Xml.Linq.XAttribute("name", name), New Xml.Linq.XAttribute("type", "string"))
+            x.Add(e)
+        End If
+        e.Value = value
+        File.WriteAllText(f & ".new", x.ToString())
+        File.Replace(f & ".new", f, Nothing)
     End Sub
 
     ' Answers tmp.tmp: one "hh:mm:ss.fff|width|height|total" line per listed file.
