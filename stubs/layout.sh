@@ -9,10 +9,11 @@ mkdir -p "$root/app" "$root/Windows/System32" "$root/work/c:" "$root/tmp" "$root
 cp -r "$2"/. "$root/app/"
 cp "$(rel GetMediaTime)" "$stubs/MediaInfoT.dll" "$root/app/"
 cp "$(rel CutMedia)" "$root/Windows/System32/CutMedia.exe"
-cp "$(rel CutMedia)" "$root/lib/CutMedia"
-cp "$(rel CutMedia)" "$root/lib/CutMedia.exe"
 cp "$(rel explorer)" "$root/lib/explorer.exe"
-for n in CutMedia CutMedia.exe explorer.exe; do
-  printf '#!/bin/sh\n# Launcher: the managed program runs under its own file name so GetProcessesByName sees it.\nexec mono "%s/lib/%s" "$@"\n' "$root" "$n" > "$root/bin/$n"
-  chmod +x "$root/bin/$n"
-done
+# CutMedia is bundled with the runtime into a program of that name (CutMedia.exe links to it), so that
+# the process check sees it from its first instant; a launcher script shows as sh until mono runs.
+mkbundle --simple -o "$root/bin/CutMedia" "$(rel CutMedia)" -L /usr/lib/mono/4.5 \
+  --machine-config /etc/mono/4.5/machine.config --no-config >/dev/null
+ln -sf CutMedia "$root/bin/CutMedia.exe"
+printf '#!/bin/sh\nexec mono "%s/lib/explorer.exe" "$@"\n' "$root" > "$root/bin/explorer.exe"
+chmod +x "$root/bin/explorer.exe"

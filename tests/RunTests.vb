@@ -14,6 +14,9 @@ Public Class RunTests
     Private Function Loaded(ByVal Mains As Integer, ByVal Intros As Integer) As Form1
         Fi = 0
         OmitPlay = False
+        ExistFiles = ""
+        ExistAd = ""
+        ExistAdE = ""
         Dim F As Form1 = Form1
         F.Show()
         For I = 1 To Mains
@@ -24,6 +27,7 @@ Public Class RunTests
         Next
         IO.Directory.CreateDirectory(Dir & "/out")
         F.LOut.Text = Replace(Dir, "/", "\") & "\out\"
+        F.Fail.Value = 1
         Return F
     End Function
 
