@@ -35,13 +35,6 @@ Module CutMedia
         Return p.ExitCode
     End Function
 
-    ' Windows-like path -> absolute Unix path ("\" -> "/", relative to the current folder).
-    Function UnixPath(p As String) As String
-        p = p.Replace("\", "/")
-        If p.StartsWith("/") Then Return p
-        Return Path.GetFullPath(Path.Combine(CurDir(), p))
-    End Function
-
     Function ConvertList(listFile As String) As String
         Dim sb As New Text.StringBuilder
         For Each line In File.ReadAllText(listFile, Text.Encoding.GetEncoding("GB2312")).Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)

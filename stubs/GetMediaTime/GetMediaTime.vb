@@ -58,13 +58,6 @@ Module GetMediaTime
         File.WriteAllText(f, sb.ToString(), gb)
     End Sub
 
-    ' Windows-like path -> absolute Unix path ("\" -> "/", relative to the current folder).
-    Function UnixPath(p As String) As String
-        p = p.Replace("\", "/")
-        If p.StartsWith("/") Then Return p
-        Return Path.GetFullPath(Path.Combine(CurDir(), p))
-    End Function
-
     ' {seconds, width, height} of a media file via ffprobe, or Nothing when unreadable.
     Function Probe(p As String) As Object()
         Try
