@@ -1,10 +1,15 @@
 Public Class RunTests
     Private ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "mjrun" & Now.Ticks)
 
-    ''' <summary>Play time in seconds of a file, read with ffprobe.</summary>
+    ''' <summary>What ffprobe reads of a file's Entries, e.g. "format=duration".</summary>
+    Private Function Probe(ByVal Entries As String, ByVal Path As String) As String
+        Dim P As Process = Process.Start(New ProcessStartInfo("ffprobe", "-v error -show_entries " & Entries & " -of csv=p=0 """ & Path & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Return P.StandardOutput.ReadToEnd()
+    End Function
+
+    ''' <summary>Play time in seconds of a file.</summary>
     Private Function Seconds(ByVal Path As String) As Double
-        Dim P As Process = Process.Start(New ProcessStartInfo("ffprobe", "-v error -show_entries format=duration -of csv=p=0 """ & Path & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Return Val(P.StandardOutput.ReadToEnd())
+        Return Val(Probe("format=duration", Path))
     End Function
 
     ''' <summary>
@@ -68,8 +73,7 @@ Public Class RunTests
         F.ChSec.Checked = True
         Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
         Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
-        Dim P As Process = Process.Start(New ProcessStartInfo("ffprobe", "-v error -show_entries stream=codec_type,width -of csv=p=0 """ & Dir & "/out/m1.mp4""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim Streams As String = P.StandardOutput.ReadToEnd()
+        Dim Streams As String = Probe("stream=codec_type,width", Dir & "/out/m1.mp4")
         Assert.Contains("video,352", Streams)
         Assert.Contains("audio", Streams)
         F.Dispose()
