@@ -26,7 +26,7 @@ Partial Public Class Form1
         Dim logoArg As String
         Dim tempName As Object
         Dim logoFile As String = ""
-        Dim needReencode As Boolean
+        Dim needReencode, needEndReencode As Boolean
         Dim newHeight As String
         Dim logoTempFile As String = ""
         Dim baseName As Object
@@ -150,13 +150,13 @@ Partial Public Class Form1
         workDir = VB.Left(StrDir, 3) & "Thrs\" & rowIndex & "\"
         qualityArg = " -q:v " & TQ.Value & " "
         If ChSize.Checked Then
-            cmdPart1 = "CutMedia -ss 00:00:00.000 -t " & cutTime & " -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "1." & ext
+            cmdPart1 = "CutMedia -ss 00:00:00.000 -t " & cutTime & " -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "1." & ext
 
-            cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "2." & ext
+            cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "2." & ext
         Else
-            cmdPart1 = "CutMedia -ss 00:00:00.000 -t " & cutTime & " -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "1." & ext
+            cmdPart1 = "CutMedia -ss 00:00:00.000 -t " & cutTime & " -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "1." & ext
 
-            cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "2." & ext
+            cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "2." & ext
         End If
         ' With ChBE only the part after the cut is kept, as 1, and the end clip becomes 2. ChE
         ' keeps only the part after the cut, as 1, and ChB keeps only 2. Otherwise TMid.Tag 0
@@ -165,15 +165,15 @@ Partial Public Class Form1
         If ChBE.Checked Then
             cmdPart1 = ""
             If ChSize.Checked Then
-                cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "1." & ext
+                cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "1." & ext
 
             Else
-                cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "1." & ext
+                cmdPart2 = "CutMedia -ss " & cutTime & ".000 -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "1." & ext
 
             End If
         Else
             If ChE.Checked Then
-                cmdPart1 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " " & ShortPath(workDir) & "1." & ext
+                cmdPart1 = "CutMedia -ss " & cutTime & ".000 -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & IIf(ChSize.Checked, " -s " & newWidth & ":" & newHeight, "") & " " & ShortPath(workDir) & "1." & ext
 
                 cmdPart2 = ""
             Else
@@ -220,9 +220,9 @@ Partial Public Class Form1
         If cellW <> tmpVal(1) Or cellH <> tmpVal(2) Or adExt <> ext.ToLower() Then needReencode = True Else needReencode = False
 
         If ChSize.Checked Then
-            cmdTmp = "CutMedia -ss 00:00:00.000 -i " & ShortPath(mainDir) & mainName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "tmp." & ext
+            cmdTmp = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "tmp." & ext
         Else
-            cmdTmp = "CutMedia -ss 00:00:00.000 -i " & ShortPath(mainDir) & mainName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & cellW & ":" & cellH & " " & ShortPath(workDir) & "tmp." & ext
+            cmdTmp = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & cellW & ":" & cellH & " " & ShortPath(workDir) & "tmp." & ext
         End If
 
         If ChBE.Checked Then
@@ -240,24 +240,23 @@ Partial Public Class Form1
             If cellW <> lastWidth Or cellH <> lastHeight Then
                 lastWidth = CStr(cellW)
                 lastHeight = CStr(cellH)
-                needReencode = True
+                needEndReencode = True
             Else
-                needReencode = False
+                needEndReencode = False
             End If
 
-            ' This test uses the end clip's size and extension and replaces the promo's result.
-            ' When both clips are used, the tmp re-encode further down follows the end clip's
-            ' decision.
+            ' This test uses the end clip's size and extension and keeps its result apart, so the
+            ' promo's tmp re-encode further down still follows the promo's own decision.
             If cellW <> tmpVal(1) Or cellH <> tmpVal(2) Or (ChBE.Checked And endAdExt <> ext.ToLower() And endAdExt <> "") Then
-                needReencode = True
+                needEndReencode = True
             Else
-                needReencode = False
+                needEndReencode = False
             End If
 
             If ChSize.Checked Then
-                cmdEnd = "CutMedia -ss 00:00:00.000 -i " & ShortPath(mainDir) & mainName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "2." & ext
+                cmdEnd = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "2." & ext
             Else
-                cmdEnd = "CutMedia -ss 00:00:00.000 -i " & ShortPath(mainDir) & mainName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & cellW & ":" & cellH & " " & ShortPath(workDir) & "2." & ext
+                cmdEnd = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & cellW & ":" & cellH & " " & ShortPath(workDir) & "2." & ext
             End If
         End If
         part1File = workDir & "1." & ext
@@ -271,12 +270,12 @@ Partial Public Class Form1
         cmdLine = Replace(cmdLine, "  ", " ")
         cmdLine = Replace(cmdLine, " -f mpg ", " -f mpeg ")
         If cmdLine <> "" Then Shell(cmdLine, vbHide)
-        cmdAudio = "CutMedia -i " & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(workDir) & "tmp.mp3"
+        cmdAudio = "CutMedia -i """ & ShortPath(CStr(DG.Rows(rowIndex).Cells(2).Value)) & baseName & fileExt & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(workDir) & "tmp.mp3"
         Shell(cmdAudio, vbHide)
-        cmdAudio = "CutMedia -i " & ShortPath(adDir) & adName & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(workDir) & "tmp1.mp3"
+        cmdAudio = "CutMedia -i """ & ShortPath(adDir) & adName & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(workDir) & "tmp1.mp3"
         Shell(cmdAudio, vbHide)
         If ChBE.Checked Then
-            cmdAudio = "CutMedia -i " & ShortPath(endAdDir) & endAdName & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(workDir) & "tmp2.mp3"
+            cmdAudio = "CutMedia -i """ & ShortPath(endAdDir) & endAdName & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(workDir) & "tmp2.mp3"
             Shell(cmdAudio, vbHide)
             cmdLine = cmdEnd
             cmdLine = Replace(cmdLine, "  ", " ")
@@ -291,6 +290,8 @@ Partial Public Class Form1
             cmdLine = Replace(cmdLine, " -f mpg ", " -f mpeg ")
 
             Shell(cmdLine, vbHide)
+        Else
+            FileCopy(adPath, tmpFile)
         End If
 
         ' Shell returns at once, so this loop is the only wait. It polls by process name, so any
@@ -430,8 +431,8 @@ Partial Public Class Form1
         cmdLine = Replace(cmdLine, " -f mpg ", " -f mpeg ")
         Shell(cmdLine, vbHide)
         ' Without ChBE the main audio is re-cut at the same point as the video: tmp.mp3 becomes
-        ' the head and tmp2.mp3 the tail. With ChB or ChE, tmp.mp3 becomes the part after the cut
-        ' instead. These run alongside the video join started above.
+        ' the head and tmp2.mp3 the tail. With ChE the part after the cut becomes tmp.mp3, with ChB
+        ' tmp2.mp3. These run alongside the video join started above.
         If ChBE.Checked = False Then
             On Error Resume Next
             FileCopy(workDir & "\tmp.mp3", workDir & "\M.mp3")
@@ -441,7 +442,7 @@ Partial Public Class Form1
 
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
 
-                audioCmd1 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(workDir) & "\M.mp3 -y " & ShortPath(workDir) & "tmp.mp3"
+                audioCmd1 = "CutMedia -ss " & cutTime & ".000 -i " & ShortPath(workDir) & "\M.mp3 -y " & ShortPath(workDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(audioCmd1, vbHide)
             Else
 
@@ -506,7 +507,7 @@ Partial Public Class Form1
         Else
             ' ChSec rebuilds the sound. The audio pieces are joined in the same order as the video
             ' into m.mp3. That is muxed with the joined video into a "T"-prefixed file beside it,
-            ' which then replaces the joined file.
+            ' which then replaces the joined file if it was made.
             If ChSec.Checked Then
                 listText = "#" & "以下为待合并的音频列表" & Chr(13) & Chr(10)
                 If ChBE.Checked Then
@@ -532,11 +533,11 @@ Partial Public Class Form1
                         End If
                     End If
                 End If
-                WriteToFile("c:\list2" & rowIndex & ".txt", listText, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & rowIndex & ".txt", listText, "GB2312")
                 savedOutFile = outFile
                 ' Windows file names ignore case, so this m.mp3 output replaces the M.mp3 copy
                 ' made from tmp.mp3 earlier.
-                cmdAudio = "CutMedia -f concat -i c:\list2" & rowIndex & ".txt -y -q:a 0 " & ShortPath(workDir) & "m.mp3"
+                cmdAudio = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & rowIndex & ".txt -y -q:a 0 " & ShortPath(workDir) & "m.mp3"
                 Shell(cmdAudio, vbHide)
                 lastSize = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -582,7 +583,7 @@ Partial Public Class Form1
                 Loop
 
                 On Error Resume Next
-                Kill(mergedFile)
+                If Dir(VB.Left(mergedFile, Pos) & tempName) <> "" Then Kill(mergedFile)
                 On Error Resume Next
                 FileCopy(VB.Left(mergedFile, Pos) & tempName, outFile)
                 On Error Resume Next
@@ -594,7 +595,7 @@ Partial Public Class Form1
             SaveSetting(AppTitle, "Default", "Cmd6", "V" & outFile)
 
             Pos = InStrRev(outFile, "\")
-            backupPath = VB.Left(outFile, Pos) & baseName & fileExt
+            backupPath = PubOut & subDir & baseName & fileExt
             Shell(AppPath & "GetMediaTime.exe", vbHide)
             Do
                 System.Windows.Forms.Application.DoEvents()

@@ -29,7 +29,7 @@ Partial Public Class Form1
         Dim LogoFile As String = ""
         Dim ExtNd As String = ""
         Dim ExtNEI As String = ""
-        Dim SizeIt As Boolean
+        Dim SizeIt, SizeItE As Boolean
         Dim HH As String
         Dim LogoTmp As String = ""
         Extk = ""
@@ -157,11 +157,11 @@ Partial Public Class Form1
         If ChSize.Checked Then
             ' Part 1 is the video before CutT and part 2 the video from CutT to the end. CutT
             ' must be "hh:mm:ss" with no fraction, because ".000" is appended to it.
-            CmdT1 = "CutMedia -ss 00:00:00.000 -t " & CutT & " -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
-            CmdT2 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
+            CmdT1 = "CutMedia -ss 00:00:00.000 -t " & CutT & " -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
+            CmdT2 = "CutMedia -ss " & CutT & ".000 -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
         Else
-            CmdT1 = "CutMedia -ss 00:00:00.000 -t " & CutT & " -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
-            CmdT2 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
+            CmdT1 = "CutMedia -ss 00:00:00.000 -t " & CutT & " -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
+            CmdT2 = "CutMedia -ss " & CutT & ".000 -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
         End If
         ' Mode switch. Both ends: no head part, and the video from CutT onward goes to 1. End
         ' only: the video from CutT goes to 1 and there is no tail. Start only: the head is
@@ -171,12 +171,12 @@ Partial Public Class Form1
         If ChBE.Checked Then
             CmdT1 = ""
             If ChSize.Checked Then
-                CmdT2 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
+                CmdT2 = "CutMedia -ss " & CutT & ".000 -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
             Else
-                CmdT2 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
+                CmdT2 = "CutMedia -ss " & CutT & ".000 -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
             End If
         ElseIf ChE.Checked Then
-            CmdT1 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
+            CmdT1 = "CutMedia -ss " & CutT & ".000 -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & IIf(ChSize.Checked, " -s " & WW & ":" & HH, "") & " " & 通用.ShortPath(TmpDir7) & "1." & ExtOut
             CmdT2 = ""
         ElseIf ChB.Checked Then
             CmdT1 = ""
@@ -220,9 +220,9 @@ Partial Public Class Form1
             SizeIt = False
         End If
         If ChSize.Checked Then
-            CmdTmp = "CutMedia -ss 00:00:00.000 -i " & 通用.ShortPath(AdDir) & AdName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "tmp." & ExtOut
+            CmdTmp = "CutMedia -ss 00:00:00.000 -i """ & 通用.ShortPath(AdDir) & AdName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "tmp." & ExtOut
         Else
-            CmdTmp = "CutMedia -ss 00:00:00.000 -i " & 通用.ShortPath(AdDir) & AdName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & RRWW & ":" & RRHH & " " & 通用.ShortPath(TmpDir7) & "tmp." & ExtOut
+            CmdTmp = "CutMedia -ss 00:00:00.000 -i """ & 通用.ShortPath(AdDir) & AdName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & RRWW & ":" & RRHH & " " & 通用.ShortPath(TmpDir7) & "tmp." & ExtOut
         End If
         If ChBE.Checked Then
             通用.Pos = InStrRev(VidPath2, "\")
@@ -239,19 +239,19 @@ Partial Public Class Form1
             If RRWW <> WWW Or RRHH <> THHH Then
                 WWW = RRWW
                 THHH = RRHH
-                SizeIt = True
+                SizeItE = True
             Else
-                SizeIt = False
+                SizeItE = False
             End If
             If RRWW <> M(1) Or RRHH <> M(2) Or (ChBE.Checked And Not (Ext2 = ExtOut.ToLower()) And Not (Ext2 = "")) Then
-                SizeIt = True
+                SizeItE = True
             Else
-                SizeIt = False
+                SizeItE = False
             End If
             If ChSize.Checked Then
-                CmdE = "CutMedia -ss 00:00:00.000 -i " & 通用.ShortPath(AdDir) & AdName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
+                CmdE = "CutMedia -ss 00:00:00.000 -i """ & 通用.ShortPath(AdDir) & AdName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & WW & ":" & HH & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
             Else
-                CmdE = "CutMedia -ss 00:00:00.000 -i " & 通用.ShortPath(AdDir) & AdName & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & RRWW & ":" & RRHH & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
+                CmdE = "CutMedia -ss 00:00:00.000 -i """ & 通用.ShortPath(AdDir) & AdName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & VBit & " -s " & RRWW & ":" & RRHH & " " & 通用.ShortPath(TmpDir7) & "2." & ExtOut
             End If
         End If
         Pt1 = TmpDir7 & "1." & ExtOut
@@ -276,12 +276,12 @@ Partial Public Class Form1
         End If
         ' Audio from the main video, the start clip and, in both-ends mode only, the end clip
         ' goes to tmp.mp3, tmp1.mp3 and tmp2.mp3.
-        Cmd1 = "CutMedia -i " & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & 通用.ShortPath(TmpDir7) & "tmp.mp3"
+        Cmd1 = "CutMedia -i """ & 通用.ShortPath(DG.Rows(Idx).Cells(2).Value) & FName & ExtN & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & 通用.ShortPath(TmpDir7) & "tmp.mp3"
         Shell(Cmd1, AppWinStyle.Hide)
-        Cmd1 = "CutMedia -i " & 通用.ShortPath(FDir1) & FName1 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & 通用.ShortPath(TmpDir7) & "tmp1.mp3"
+        Cmd1 = "CutMedia -i """ & 通用.ShortPath(FDir1) & FName1 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & 通用.ShortPath(TmpDir7) & "tmp1.mp3"
         Shell(Cmd1, AppWinStyle.Hide)
         If ChBE.Checked Then
-            Cmd1 = "CutMedia -i " & 通用.ShortPath(FDir2) & FName2 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & 通用.ShortPath(TmpDir7) & "tmp2.mp3"
+            Cmd1 = "CutMedia -i """ & 通用.ShortPath(FDir2) & FName2 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & 通用.ShortPath(TmpDir7) & "tmp2.mp3"
             Shell(Cmd1, AppWinStyle.Hide)
             Cmd = CmdE
             Cmd = Replace(Cmd, "  ", " ")
@@ -296,6 +296,8 @@ Partial Public Class Form1
             Cmd = Replace(Cmd, "  ", " ")
             Cmd = Replace(Cmd, " -f mpg ", " -f mpeg ")
             Shell(Cmd, AppWinStyle.Hide)
+        Else
+            FileCopy(VidPath1, PtTmp)
         End If
         ' Waits until no CutMedia.exe is reported running, or until the size text has stayed
         ' the same for over 30 seconds. Sizes are rounded to 0.01 MB (about 10,486 bytes), so
@@ -439,10 +441,11 @@ Partial Public Class Form1
             CmdAu2 = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
                 ' These trims run alongside the join started above, and the next wait loop
-                ' covers both. Start or end mode keeps the audio from CutT on. Middle mode
+                ' covers both. Start or end mode keeps the audio from CutT on, as tmp2.mp3 or
+                ' tmp.mp3, the names the audio list takes for that mode. Middle mode
                 ' cuts it into a head (tmp.mp3) and a tail (tmp2.mp3) that match the video
                 ' parts.
-                CmdAu1 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(TmpDir7) & "\M.mp3 -y " & 通用.ShortPath(TmpDir7) & "tmp.mp3"
+                CmdAu1 = "CutMedia -ss " & CutT & ".000 -i " & 通用.ShortPath(TmpDir7) & "\M.mp3 -y " & 通用.ShortPath(TmpDir7) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(CmdAu1, AppWinStyle.Hide)
             Else
                 If CmdT1 <> "" Then
@@ -523,11 +526,11 @@ Partial Public Class Form1
                         End If
                     End If
                 End If
-                通用.WriteToFile("c:\list2" & Idx & ".txt", FileString, "GB2312")
+                通用.WriteToFile(递归读取文件.TmpDir & "\list2" & Idx & ".txt", FileString, "GB2312")
                 KeepOut = OutPt
                 ' Windows file names are case-insensitive, so m.mp3 here is the same file as
                 ' the M.mp3 copy made before the audio trims, and that copy is replaced.
-                Cmd1 = "CutMedia -f concat -i c:\list2" & Idx & ".txt -y -q:a 0 " & 通用.ShortPath(TmpDir7) & "m.mp3"
+                Cmd1 = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & Idx & ".txt -y -q:a 0 " & 通用.ShortPath(TmpDir7) & "m.mp3"
                 Shell(Cmd1, AppWinStyle.Hide)
                 LastSize = ""
                 Do Until Not 通用.CheckApplicationIsRunMe("CutMedia.exe")
@@ -550,7 +553,7 @@ Partial Public Class Form1
                 OutPt0 = OutPt
                 通用.Pos = InStrRev(OutPt0, "\")
                 ' Audio and video are remuxed into a "T"-prefixed copy beside the output, e.g.
-                ' "clip.mp4" becomes "Tclip.mp4", which then replaces the output.
+                ' "clip.mp4" becomes "Tclip.mp4", which then replaces the output if it was made.
                 TName = "T" & Mid(OutPt0, 通用.Pos + 1)
                 Cmd1 = "CutMedia.exe -i " & 通用.ShortPath(TmpDir7) & "m.mp3 -i " & 通用.ShortPath(Strings.Left(OutPt0, 通用.Pos)) & Mid(OutPt0, 通用.Pos + 1) & " " & MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25 -q:v 0 " & 通用.ShortPath(Strings.Left(OutPt0, 通用.Pos)) & TName
                 Shell(Cmd1, AppWinStyle.Hide)
@@ -573,7 +576,7 @@ Partial Public Class Form1
                     End If
                 Loop
                 On Error Resume Next
-                Kill(OutPt0)
+                If Dir(Strings.Left(OutPt0, 通用.Pos) & TName) <> "" Then Kill(OutPt0)
                 On Error Resume Next
                 FileCopy(Strings.Left(OutPt0, 通用.Pos) & TName, OutPt)
                 On Error Resume Next
@@ -586,9 +589,9 @@ Partial Public Class Form1
 66:
             SaveSetting(通用.AppTitle, "Default", "Cmd7", "V" & OutPt)
             通用.Pos = InStrRev(OutPt, "\")
-            ' On failure the source file is copied here, beside the output, under its own
+            ' On failure the source file is copied into the output folder, under its own
             ' extension.
-            BackFile = Strings.Left(OutPt, 通用.Pos) & FName & ExtN
+            BackFile = PubOut & NowDir & FName & ExtN
             Shell(通用.AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()

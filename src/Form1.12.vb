@@ -32,6 +32,7 @@ Partial Public Class Form1
         Dim AdEMid As String = ""
         Dim AdMMid As String = ""
         Dim RunLeft As Boolean
+        Dim RunEnd As Boolean
         Dim StrW, StrH As String
         Dim sStr As String = ""
         Dim CLN As String = ""
@@ -192,7 +193,7 @@ Partial Public Class Form1
             End If
         Else
             If ChE.Checked Then
-                CmdMid = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "1." & Conv$
+                CmdMid = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & IIf(ChSize.Checked, " -s " & StrW & ":" & StrH, "") & " " & ShortPath(WorkDir) & "1." & Conv$
                 CmdCut = ""
             Else
                 If ChB.Checked Then
@@ -279,15 +280,15 @@ Partial Public Class Form1
             If (LastStartT <> LastStTT) Or (LastStart <> LastSt) Then
                 LastStTT = LastStartT
                 LastSt = LastStart
-                RunLeft = True
+                RunEnd = True
             Else
-                RunLeft = False
+                RunEnd = False
             End If
 
             If (LastStartT <> TmpStr(1)) Or (LastStart <> TmpStr(2)) Or (ChBE.Checked And ((StrSizes <> Conv$.ToLower()) And (StrSizes <> ""))) Then
-                RunLeft = True
+                RunEnd = True
             Else
-                RunLeft = False
+                RunEnd = False
             End If
 
             If ChSize.Checked Then
@@ -316,14 +317,14 @@ Partial Public Class Form1
             Shell(PF3, AppWinStyle.Hide)
         End If
 
-        TmpS = "CutMedia -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(WorkDir) & "tmp.mp3"
+        TmpS = "CutMedia -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp.mp3"
         Shell(TmpS, AppWinStyle.Hide)
 
-        TmpS = "CutMedia -i " & Chr(34) & ShortPath(HeadInfo) & StrSHead & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(WorkDir) & "tmp1.mp3"
+        TmpS = "CutMedia -i " & Chr(34) & ShortPath(HeadInfo) & StrSHead & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp1.mp3"
         Shell(TmpS, AppWinStyle.Hide)
 
         If ChBE.Checked Then
-            TmpS = "CutMedia -i " & Chr(34) & ShortPath(EBase) & StrSEnd & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(WorkDir) & "tmp2.mp3"
+            TmpS = "CutMedia -i " & Chr(34) & ShortPath(EBase) & StrSEnd & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp2.mp3"
             Shell(TmpS, AppWinStyle.Hide)
             PF3 = CmdEnd
             PF3 = Replace(PF3, "  ", " ")
@@ -337,6 +338,8 @@ Partial Public Class Form1
             PF3 = Replace(PF3, "  ", " ")
             PF3 = Replace(PF3, " -f mpg ", " -f mpeg ")
             Shell(PF3, AppWinStyle.Hide)
+        Else
+            FileCopy(TmpStrS, WorkDir & "tmp." & Conv$)
         End If
 
         ' Shell returns at once, so the encodes above run side by side. This loop waits while
@@ -488,7 +491,7 @@ Partial Public Class Form1
             Pa = ""
             NowA = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                Pa = "CutMedia -ss " & TmpStrM & ".000 -i " & ShortPath(WorkDir) & "\M.mp3 -y " & ShortPath(WorkDir) & "tmp.mp3"
+                Pa = "CutMedia -ss " & TmpStrM & ".000 -i " & ShortPath(WorkDir) & "\M.mp3 -y " & ShortPath(WorkDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(Pa, AppWinStyle.Hide)
             Else
                 If CmdMid <> "" Then Pa = "CutMedia " & StrMod & " -i " & ShortPath(WorkDir) & "\M.mp3 -y " & ShortPath(WorkDir) & "tmp.mp3"
@@ -561,11 +564,11 @@ Partial Public Class Form1
                     If FileLen(WorkDir & "\tmp2.mp3") > 5 Then TmpL = TmpL & "file '" & ShortPath(WorkDir) & "tmp2.mp3'" & vbNewLine
                 End If
             End If
-            ' The list goes to the root of C: and is named by row, so row 3 writes
-            ' "c:\list23.txt".
-            WriteToFile("c:\list2" & i & ".txt", TmpL, "GB2312")
+            ' The list goes to the list folder TmpDir and is named by row, so row 3 writes
+            ' "list23.txt".
+            WriteToFile(递归读取文件.TmpDir & "\list2" & i & ".txt", TmpL, "GB2312")
             TmpStr = Pfa
-            TmpS = "CutMedia -f concat -i c:\list2" & i & ".txt -y -q:a 0 " & ShortPath(WorkDir) & "m.mp3"
+            TmpS = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & i & ".txt -y -q:a 0 " & ShortPath(WorkDir) & "m.mp3"
             Shell(TmpS, AppWinStyle.Hide)
             LastVStr = ""
             Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -593,7 +596,7 @@ Partial Public Class Form1
             LastVStr = ""
             Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                 Application.DoEvents()
-                TmpStr = PubOut & TmpName
+                TmpStr = Strings.Left(TmpTmp, Pos) & TmpName
                 TmpLen = 0
                 On Error Resume Next
                 TmpLen = TmpLen + FileLen(TmpStr)
@@ -609,7 +612,7 @@ Partial Public Class Form1
                 End If
             Loop
             On Error Resume Next
-            Kill(TmpTmp)
+            If Dir(Strings.Left(TmpTmp, Pos) & TmpName) <> "" Then Kill(TmpTmp)
             On Error Resume Next
             FileCopy(Strings.Left(TmpTmp, Pos) & TmpName, Pfa)
             On Error Resume Next
@@ -622,7 +625,7 @@ Partial Public Class Form1
         ' Same registry handshake as above, this time to read the length of the joined output.
         SaveSetting(AppTitle, "Default", "Cmd0", "V" & Pfa)
         Pos = InStrRev(Pfa, "\")
-        ForcePath = Strings.Left(Pfa, Pos) & InFiles & maxLen
+        ForcePath = PubOut & TmpBak & InFiles & maxLen
 
         Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
         Do

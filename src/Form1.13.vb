@@ -44,6 +44,7 @@ Partial Public Class Form1
         Dim TName As Object
         Dim SavePath As String
         Dim IsRepeat As Boolean
+        Dim IsRepeatEnd As Boolean
         Dim IpHeight As String
         Dim LStr As Object
         Dim IpInsert As String
@@ -217,7 +218,7 @@ Partial Public Class Form1
                 mStr2 = "CutMedia -ss " & StrLen & ".000 -i " & QuoteArg(ShortPath(DG.Rows(PosS).Cells(2).Value) & LStr & CurOrder) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & ImageRatio & " " & QuoteArg(ShortPath(WDM) & "1." & RStr)
             End If
         ElseIf ChE.Checked Then
-            mStr1 = "CutMedia -ss " & StrLen & ".000 -i " & QuoteArg(ShortPath(DG.Rows(PosS).Cells(2).Value) & LStr & CurOrder) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & ImageRatio & " " & QuoteArg(ShortPath(WDM) & "1." & RStr)
+            mStr1 = "CutMedia -ss " & StrLen & ".000 -i " & QuoteArg(ShortPath(DG.Rows(PosS).Cells(2).Value) & LStr & CurOrder) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & ImageRatio & IIf(ChSize.Checked, " -s " & IpInsert & ":" & IpHeight, "") & " " & QuoteArg(ShortPath(WDM) & "1." & RStr)
             mStr2 = ""
         Else
             If ChB.Checked = True Then
@@ -277,16 +278,16 @@ Partial Public Class Form1
             If VidW <> s1tr Or VidH <> s2tr Then
                 s1tr = VidW
                 s2tr = VidH
-                IsRepeat = True
+                IsRepeatEnd = True
             Else
-                IsRepeat = False
+                IsRepeatEnd = False
             End If
             ' And binds tighter than Or, so the extension test applies only when ChBE is set and
             ' the outro has an extension.
             If VidW <> tStr1(1) Or VidH <> tStr1(2) Or ChBE.Checked And StrExtE <> RStr.ToLower And StrExtE <> "" Then
-                IsRepeat = True
+                IsRepeatEnd = True
             Else
-                IsRepeat = False
+                IsRepeatEnd = False
             End If
             If ChSize.Checked Then
                 mStr4 = "CutMedia -ss 00:00:00.000 -i " & QuoteArg(ShortPath(IStr) & FStr) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & ImageRatio & " -s " & IpInsert & ":" & IpHeight & " " & QuoteArg(ShortPath(WDM) & "2." & RStr)
@@ -313,12 +314,12 @@ Partial Public Class Form1
         End If
         ' The source, intro and outro audio are extracted to tmp.mp3, tmp1.mp3 and tmp2.mp3 for
         ' the audio rebuild.
-        StrMMg = "CutMedia -i " & QuoteArg(ShortPath(DG.Rows(PosS).Cells(2).Value) & LStr & CurOrder) & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & QuoteArg(ShortPath(WDM) & "tmp.mp3")
+        StrMMg = "CutMedia -i " & QuoteArg(ShortPath(DG.Rows(PosS).Cells(2).Value) & LStr & CurOrder) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & QuoteArg(ShortPath(WDM) & "tmp.mp3")
         Shell(StrMMg, AppWinStyle.Hide)
-        StrMMg = "CutMedia -i " & QuoteArg(ShortPath(WTmp) & OName) & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & QuoteArg(ShortPath(WDM) & "tmp1.mp3")
+        StrMMg = "CutMedia -i " & QuoteArg(ShortPath(WTmp) & OName) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & QuoteArg(ShortPath(WDM) & "tmp1.mp3")
         Shell(StrMMg, AppWinStyle.Hide)
         If ChBE.Checked Then
-            StrMMg = "CutMedia -i " & QuoteArg(ShortPath(WDT) & EName) & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & QuoteArg(ShortPath(WDM) & "tmp2.mp3")
+            StrMMg = "CutMedia -i " & QuoteArg(ShortPath(WDT) & EName) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & QuoteArg(ShortPath(WDM) & "tmp2.mp3")
             Shell(StrMMg, AppWinStyle.Hide)
             CmdStr = mStr4
             CmdStr = Replace(CmdStr, "  ", " ")
@@ -331,6 +332,8 @@ Partial Public Class Form1
             CmdStr = Replace(CmdStr, "  ", " ")
             CmdStr = Replace(CmdStr, " -f mpg ", " -f mpeg ")
             Shell(CmdStr, AppWinStyle.Hide)
+        Else
+            FileCopy(CopyTo, StrMMg3)
         End If
         ' This waits while CutMedia.exe is running and shows the combined size of the part files.
         ' For example, 3,145,728 bytes shows as "3Mb". If that text stays unchanged for more than
@@ -460,7 +463,7 @@ Partial Public Class Form1
         Shell(CmdStr, AppWinStyle.Hide)
         ' The source audio is cut at the same point as the video. The head overwrites tmp.mp3 and
         ' the tail goes to tmp2.mp3. In the B/E modes only the part after StrLen is kept, in
-        ' tmp.mp3.
+        ' tmp2.mp3 for ChB and tmp.mp3 for ChE.
         If ChBE.Checked = False Then
             On Error Resume Next
             FileCopy(WDM & "\tmp.mp3", WDM & "\M.mp3")
@@ -468,7 +471,7 @@ Partial Public Class Form1
             StrNewM1 = ""
             StrNewM2 = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                StrNewM1 = "CutMedia -ss " & StrLen & ".000 -i " & ShortPath(WDM) & "\M.mp3 -y " & ShortPath(WDM) & "tmp.mp3"
+                StrNewM1 = "CutMedia -ss " & StrLen & ".000 -i " & ShortPath(WDM) & "\M.mp3 -y " & ShortPath(WDM) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(StrNewM1, AppWinStyle.Hide)
             Else
                 If mStr1 <> "" Then
@@ -546,9 +549,9 @@ Partial Public Class Form1
                         End If
                     End If
                 End If
-                WriteToFile("c:\list2" & CStr(PosS) & ".txt", UStr, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & CStr(PosS) & ".txt", UStr, "GB2312")
                 StrKeep = StrNew
-                StrMMg = "CutMedia -f concat -i c:\list2" & CStr(PosS) & ".txt -y -q:a 0 " & ShortPath(WDM) & "m.mp3"
+                StrMMg = "CutMedia -f concat -i " & QuoteArg(递归读取文件.TmpDir & "\list2" & CStr(PosS) & ".txt") & " -y -q:a 0 " & ShortPath(WDM) & "m.mp3"
                 Shell(StrMMg, AppWinStyle.Hide)
                 TypeMp3 = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -598,7 +601,7 @@ Partial Public Class Form1
                     End If
                 Loop
                 On Error Resume Next
-                Kill(TStr)
+                If Dir(Strings.Left(TStr, Pos) & TName) <> "" Then Kill(TStr)
                 On Error Resume Next
                 FileCopy(Strings.Left(TStr, Pos) & TName, StrNew)
                 On Error Resume Next
@@ -609,7 +612,7 @@ Partial Public Class Form1
 66:
             SaveSetting(AppTitle, "Default", "Cmd1", "V" & StrNew)
             Pos = InStrRev(StrNew, "\")
-            StrBack = Strings.Left(StrNew, Pos) & LStr & CurOrder
+            StrBack = PubOut & StrAllOutDir & LStr & CurOrder
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()

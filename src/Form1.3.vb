@@ -203,9 +203,9 @@ Partial Public Class Form1
                         If Err.Number <> 0 Then Continue For
                         a = T & S
                     End If
-                    ' A path counts as already present when it appears anywhere inside ExistAd or
-                    ' ExistAdE. Those strings hold each added path followed by vbCr.
-                    If (InStr(1, ExistAd, a) = 0 And Add = 1) Or (InStr(1, ExistAdE, a) = 0 And Add = 2) Then
+                    ' A path counts as already present when it appears, with its closing vbCr,
+                    ' inside ExistAd or ExistAdE. Those strings hold each added path followed by vbCr.
+                    If (InStr(1, ExistAd, a & vbCr) = 0 And Add = 1) Or (InStr(1, ExistAdE, a & vbCr) = 0 And Add = 2) Then
                         Me.Text = Me.Tag & "  正在添加文件..." & I + 1 & "/" & OpenD.FileNames.Count
                         If Add = 1 Then
                             CmbAd.Items.Add(a)
@@ -225,7 +225,7 @@ Partial Public Class Form1
                     Else
                         D = Replace(OpenD.FileNames(I), "/", "\")
                     End If
-                    If InStr(1, ExistFiles, D) = 0 Then
+                    If InStr(1, ExistFiles, D & vbCr) = 0 Then
                         ' Example: D "D:\v\sub\a.mp4" with J "D:\v\" gives H "*.mp4" and S
                         ' "sub\a".
                         Pos = InStrRev(D, ".")
@@ -351,7 +351,7 @@ Partial Public Class Form1
         ' Starts browsing at the drive root of the program folder, for example "C:\".
         FoldD.SelectedPath = Strings.Left(AppPath, 3)
         FoldD.ShowNewFolderButton = True
-        FoldD.ShowDialog()
+        If FoldD.ShowDialog() = DialogResult.Cancel Then Exit Sub
         Files = FoldD.SelectedPath
         LOut.Text = Files & "\"
     End Sub

@@ -41,7 +41,7 @@ Partial Public Class Form1
         Next
         If DG.Rows.Count = 0 Then
             CmdDel.Enabled = False
-            CmdDel.Enabled = False
+            LN.Text = "文件数：" & DG.Rows.Count
             CmdDo.Enabled = False
             ExistFiles = ""
             MaxPlay = "00:00:00"
@@ -146,9 +146,9 @@ Partial Public Class Form1
             CmbAdE.Enabled = False
             SStep.Enabled = True
         End If
-        ' This decides the final state of CmdDo: it is enabled only when both-ends mode is off and
-        ' the end-clip list is not empty.
-        If ChBE.Checked = False And CmbAd.Items.Count Then
+        ' This decides the final state of CmdDo: it is enabled when the intro list is not empty and,
+        ' in both-ends mode, the outro list is not empty either.
+        If CmbAd.Items.Count <> 0 And (ChBE.Checked = False Or CmbAdE.Items.Count <> 0) Then
             CmdDo.Enabled = True
         Else
             CmdDo.Enabled = False
@@ -229,6 +229,7 @@ Partial Public Class Form1
         ' "01:02:03" gives 3723 seconds, and "05:30" is read as hours and minutes, giving 19800.
         StrA = Split(TS1.Text & ":", ":")
         TS1.Tag = Val(StrA(0)) * 3600 + Val(StrA(1)) * 60 + Val(StrA(2))
+        TS1.Text = NumberToTime(TS1.Tag)
         StrA = Split(TS2.Text & ":", ":")
         TS2.Tag = Val(StrA(0)) * 3600 + Val(StrA(1)) * 60 + Val(StrA(2))
         ' When the start equals the end there is no range to step through, so the step is set to 0
@@ -240,8 +241,8 @@ Partial Public Class Form1
             SStep.Value = 3
             SStep.Enabled = True
         End If
-        ' This compares text, not times, so the order is right only when both values use two-digit
-        ' fields such as "hh:mm:ss". Setting OmitPlay skips the limit.
+        ' This compares text, not times, so the start was written back above with two-digit fields
+        ' ("1:00:00" becomes "01:00:00"). Setting OmitPlay skips the limit.
         If TS1.Text > MaxPlay And OmitPlay = False Then TS1.Text = MaxPlay
     End Sub
 
@@ -264,8 +265,10 @@ Partial Public Class Form1
         Dim StrA() As String
         StrA = Split(TS1.Text & ":", ":")
         TS1.Tag = Val(StrA(0)) * 3600 + Val(StrA(1)) * 60 + Val(StrA(2))
+        TS1.Text = NumberToTime(TS1.Tag)
         StrA = Split(TS2.Text & ":", ":")
         TS2.Tag = Val(StrA(0)) * 3600 + Val(StrA(1)) * 60 + Val(StrA(2))
+        TS2.Text = NumberToTime(TS2.Tag)
         If TS2.Text > MaxPlay And OmitPlay = False Then TS2.Text = MaxPlay
     End Sub
 

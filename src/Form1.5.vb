@@ -64,6 +64,7 @@ Partial Public Class Form1
         Dim V1s As String
         Dim V2s As String
         Dim VCh As Boolean
+        Dim VChE As Boolean
         Dim Bh As String
         Dim Fnn As String
         Dim NewName As String
@@ -590,7 +591,7 @@ Partial Public Class Form1
                             End If
                         Else
                             If ChE.Checked Then
-                                L3 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
+                                L3 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & IIf(ChSize.Checked, " -s " & Bl & ":" & Bh, "") & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
                                 L4 = ""
                             Else
                                 If ChB.Checked Then
@@ -626,8 +627,8 @@ Partial Public Class Form1
                             VCh = False                '如果下一个还是原来的内容，则不检测
                         End If
                         ' Only this second test decides VCh: the intro is re-encoded when its
-                        ' stored width, height or extension differs from the target. The
-                        ' earlier test still updates LastW and LastH.
+                        ' stored width, height or extension differs from the target, else copied
+                        ' as it is. The earlier test still updates LastW and LastH.
                         If DTStartI <> BufOut(1) Or DTSize <> BufOut(2) Or VSadExt <> CmbOutConvTypeText.ToLower() Then
                             VCh = True
                         Else
@@ -659,19 +660,19 @@ Partial Public Class Form1
                             If DTStartI <> LastW Or DTSize <> LastH Then
                                 LastW = DTStartI
                                 LastH = DTSize
-                                VCh = True
+                                VChE = True
                             Else
-                                VCh = False                '如果下一个还是原来的内容，则不检测
+                                VChE = False                '如果下一个还是原来的内容，则不检测
                             End If
                             If DTStartI <> BufOut(1) Or DTSize <> BufOut(2) Or (ChBE.Checked And ESadExt <> CmbOutConvTypeText.ToLower() And ESadExt <> "") Then
-                                VCh = True
+                                VChE = True
                             Else
-                                VCh = False
+                                VChE = False
                             End If
                             If ChSize.Checked Then
-                                LTail = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(Bsaf), Bsa, V2s, "  -y -b 1530k -ab 192k -ar 44100 -r 25  ", APC, " -s ", Bl, ":", Bh, " """, ShortPath(FrDir), "2.", CmbOutConvTypeText, """")
+                                LTail = String.Concat("CutMedia -ss 00:00:00.000 -i """, ShortPath(Bsaf), Bsa, """ ", V2s, "  -y -b 1530k -ab 192k -ar 44100 -r 25  ", APC, " -s ", Bl, ":", Bh, " """, ShortPath(FrDir), "2.", CmbOutConvTypeText, """")
                             Else
-                                LTail = "CutMedia -ss 00:00:00.000 -i " & ShortPath(Bsaf) & Bsa & V2s & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " -s " & DTStartI & ":" & DTSize & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
+                                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(Bsaf) & Bsa & """ " & V2s & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " -s " & DTStartI & ":" & DTSize & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
                             End If
                             Application.DoEvents()
                         End If
@@ -713,12 +714,12 @@ Partial Public Class Form1
                                     Shell(CmdLine, AppWinStyle.Hide)
                                 End If
                             End If
-                            RunCut = "CutMedia -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(FrDir) & "tmp.mp3"
+                            RunCut = "CutMedia -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(FrDir) & "tmp.mp3"
                             If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
-                            RunCut = String.Concat("CutMedia -i """, ShortPath(AdPath), AdFile, """ -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 ", ShortPath(FrDir), "tmp1.mp3")         '把片头音频转为mp3
+                            RunCut = String.Concat("CutMedia -i """, ShortPath(AdPath), AdFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp1.mp3")         '把片头音频转为mp3
                             If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
                             If ChBE.Checked Then
-                                RunCut = String.Concat("CutMedia -i """, ShortPath(AdEPath), AdEFile, """ -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 ", ShortPath(FrDir), "tmp2.mp3")      '把片尾音频转为mp3
+                                RunCut = String.Concat("CutMedia -i """, ShortPath(AdEPath), AdEFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp2.mp3")      '把片尾音频转为mp3
                                 If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
                                 CmdLine = LTail
                                 CmdLine = Replace(CmdLine, "  ", " ")
@@ -735,13 +736,15 @@ Partial Public Class Form1
                                 If Not Retry Or Retry And DT3 = 0 Then
                                     Shell(CmdLine, AppWinStyle.Hide)
                                 End If
+                            Else
+                                FileCopy(CmbAd.Text, OldList)
                             End If
                             ' Size estimate in MB: a cubic in log10 of the pixel count, scaled
                             ' by the expected length in 63-second units. Example: 640×360 =
                             ' 230400 px, log10 ≈ 5.36, the polynomial gives ≈ 21.3 MB, so a
                             ' 126 s output is expected near 42.7 MB. Progress is the current
                             ' size against this figure, capped at 100%.
-                            SizeM = Math.Log10(SizeM)
+                            If Not Retry Then SizeM = Math.Log10(SizeM)
                             SizeP = -0.032 * SizeM ^ 3 + 0.6598 * SizeM ^ 2 + 1.5525 * SizeM - 1.0263
                             SizeP = SizeP * AllTime / 63
                             endm = 0
@@ -885,7 +888,8 @@ Partial Public Class Form1
                             ExtAdd1 = ""
                             ExtAdd2 = ""
                             If ChB.Checked Or ChE.Checked Then
-                                ExtAdd1 = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp.mp3")
+                                ExtAdd1 = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3"))
+                                Shell(ExtAdd1, AppWinStyle.Hide)
                             Else
                                 If L3 <> "" Then
                                     ExtAdd1 = String.Concat("CutMedia ", CutMstr1, " -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp.mp3")
@@ -983,7 +987,7 @@ Partial Public Class Form1
                                 Shell(RunCut, AppWinStyle.Hide)
                                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                                     Application.DoEvents()
-                                    ChkFile = LOut.Text & NMed
+                                    ChkFile = Strings.Left(MedFile, Pos) & NMed
                                     BufOut = 0
                                     On Error Resume Next
                                     BufOut += FileLen(ChkFile)
@@ -993,7 +997,7 @@ Partial Public Class Form1
                                     DG.Rows(i).Cells(4).Value = "视频校验中" & BufOut
                                 Loop
                                 On Error Resume Next
-                                Kill(MedFile)
+                                If Dir(Strings.Left(MedFile, Pos) & NMed) <> "" Then Kill(MedFile)
                                 On Error Resume Next
                                 FileCopy(Strings.Left(MedFile, Pos) & NMed, PreM)
                                 On Error Resume Next
@@ -1011,7 +1015,7 @@ Partial Public Class Form1
                         Pos = InStrRev(PreM, "\")
                         Sss = Strings.Left(PreM, Pos) & CutMdirT & CutMstrT
                         Pos = InStrRev(PreM, "\")
-                        Sss = Strings.Left(PreM, Pos) & CutMdirT & CutMstrT
+                        Sss = LOut.Text & PX & CutMdirT & CutMstrT
                         Shell(String.Concat(AppPath, "GetMediaTime.exe"), AppWinStyle.Hide)
                         Do
                             Application.DoEvents()
@@ -1042,8 +1046,8 @@ Partial Public Class Form1
                         End If
                         ' The status keeps "有输出", so the reprocessing step at the end drops
                         ' this row instead of running it again. The joined file is deleted,
-                        ' and the source is copied under its original name into the folder
-                        ' where the output was.
+                        ' and the source is copied under its original name into the output
+                        ' folder.
                         If SkipM Then
                             endo = endo + 1
                             DG.Rows(i).Cells(4).Value = "校验失败，有输出，请检查"
@@ -1095,6 +1099,13 @@ L1:
                                     MoveFile(PreM, String.Concat(LOut.Text, PX, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(NMed, 2)))
                                 End If
                             End If
+                        End If
+                        ' Neither the rename nor the move took the result out of FrDir, which is
+                        ' emptied below: the row has no output.
+                        If Dir(PreM) <> "" Then
+                            endo = endo + 1
+                            DG.Rows(i).Cells(4).Value = "移动失败，无输出"
+                            NoOut = True
                         End If
                     End If
 L2:
@@ -1244,7 +1255,7 @@ L3:
                 ' OkCancel Or AbortRetryIgnore is 1 Or 2, which equals the YesNoCancel style,
                 ' so the box shows Yes, No and Cancel. The text maps Yes to opening the output
                 ' folder and No to reprocessing the failed rows.
-                Rc = MsgBox(String.Concat("处理完毕！共失败", endo, "个，成功", DG.Rows.Count, "个。" & vbNewLine & "是——打开输出目录" & vbNewLine & "否——重新处理失败的"), MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Information, "消息")
+                Rc = MsgBox(String.Concat("处理完毕！共失败", endo, "个，成功", DG.Rows.Count - endo, "个。" & vbNewLine & "是——打开输出目录" & vbNewLine & "否——重新处理失败的"), MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Information, "消息")
                 If Rc = MsgBoxResult.No Then
                     endo = 0
                     NoOut = False

@@ -23,6 +23,7 @@ Partial Public Class Form1
         Dim OutDir As String
         Dim NoTimeLogo As String = ""
         Dim NeedSing As Boolean = False
+        Dim NeedSing2 As Boolean = False
         Dim WW, HH As String
         Dim FImage As String = ""
         Dim BaseName As Object
@@ -151,11 +152,11 @@ Partial Public Class Form1
             ' Part 1 is 0 to WEx and part 2 is WEx to the end, written as 1.ext and 2.ext. The ad
             ' goes to tmp.ext, so these three names must stay in step with the concat lists and
             ' the size checks.
-            TransStr1 = "CutMedia -ss 00:00:00.000" & " -t " & WEx & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "1." & Ex2
-            TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "2." & Ex2
+            TransStr1 = "CutMedia -ss 00:00:00.000" & " -t " & WEx & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "1." & Ex2
+            TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "2." & Ex2
         Else
-            TransStr1 = "CutMedia -ss 00:00:00.000" & " -t " & WEx & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "1." & Ex2
-            TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "2." & Ex2
+            TransStr1 = "CutMedia -ss 00:00:00.000" & " -t " & WEx & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "1." & Ex2
+            TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "2." & Ex2
         End If
         ' ChBE: the main video from WEx becomes 1.ext and the closing ad becomes 2.ext. ChE keeps
         ' only the part after WEx as 1.ext. ChB drops part 1. Otherwise, part 1 is dropped when
@@ -163,12 +164,12 @@ Partial Public Class Form1
         If ChBE.Checked Then
             TransStr1 = ""
             If ChSize.Checked Then
-                TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "1." & Ex2
+                TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "1." & Ex2
             Else
-                TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "1." & Ex2
+                TransStr2 = "CutMedia -ss " & WEx & ".000" & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "1." & Ex2
             End If
         ElseIf ChE.Checked Then
-            TransStr1 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " " & ShortPath(TmpDir) & "1." & Ex2
+            TransStr1 = "CutMedia -ss " & WEx & ".000" & " -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & IIf(ChSize.Checked, " -s " & WW & ":" & HH, "") & " " & ShortPath(TmpDir) & "1." & Ex2
             TransStr2 = ""
         ElseIf ChB.Checked Then
             TransStr1 = ""
@@ -211,9 +212,9 @@ Partial Public Class Form1
         End If
 
         If ChSize.Checked Then
-            TransStrAd = "CutMedia -ss 00:00:00.000" & " -i " & ShortPath(f7) & f8 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "tmp." & Ex2
+            TransStrAd = "CutMedia -ss 00:00:00.000" & " -i """ & ShortPath(f7) & f8 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "tmp." & Ex2
         Else
-            TransStrAd = "CutMedia -ss 00:00:00.000" & " -i " & ShortPath(f7) & f8 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & W1 & ":" & H1 & " " & ShortPath(TmpDir) & "tmp." & Ex2
+            TransStrAd = "CutMedia -ss 00:00:00.000" & " -i """ & ShortPath(f7) & f8 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & W1 & ":" & H1 & " " & ShortPath(TmpDir) & "tmp." & Ex2
         End If
         If ChBE.Checked Then
             Pos = InStrRev(BeginEndFile2, "\")
@@ -231,19 +232,19 @@ Partial Public Class Form1
             If W1 <> WEx1 Or H1 <> HEx1 Then
                 WEx1 = CStr(W1)
                 HEx1 = CStr(H1)
-                NeedSing = True '要加重后数据,否则可能未过标起点就加重
+                NeedSing2 = True '要加重后数据,否则可能未过标起点就加重
             Else
-                NeedSing = False
+                NeedSing2 = False
             End If
             If W1 <> a(1) Or H1 <> a(2) Or (ChBE.Checked And BFExtName2 <> Ex2.ToLower() And BFExtName2 <> "") Then
-                NeedSing = True
+                NeedSing2 = True
             Else
-                NeedSing = False
+                NeedSing2 = False
             End If
             If ChSize.Checked Then
-                TransStr3 = "CutMedia -ss 00:00:00.000" & " -i " & ShortPath(f7) & f8 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "2." & Ex2
+                TransStr3 = "CutMedia -ss 00:00:00.000" & " -i """ & ShortPath(f7) & f8 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & WW & ":" & HH & " " & ShortPath(TmpDir) & "2." & Ex2
             Else
-                TransStr3 = "CutMedia -ss 00:00:00.000" & " -i " & ShortPath(f7) & f8 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & W1 & ":" & H1 & " " & ShortPath(TmpDir) & "2." & Ex2
+                TransStr3 = "CutMedia -ss 00:00:00.000" & " -i """ & ShortPath(f7) & f8 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & PerV & " -s " & W1 & ":" & H1 & " " & ShortPath(TmpDir) & "2." & Ex2
             End If
         End If
 
@@ -266,13 +267,13 @@ Partial Public Class Form1
         If ST2 <> "" Then
             Shell(ST2, AppWinStyle.Hide)
         End If
-        TF2 = "CutMedia -i " & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(TmpDir) & "tmp.mp3"
+        TF2 = "CutMedia -i """ & ShortPath(DG.Rows(CInt(id)).Cells(2).Value) & BaseName & Ss & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(TmpDir) & "tmp.mp3"
         Shell(TF2, AppWinStyle.Hide)
-        TF2 = "CutMedia -i " & ShortPath(BE1) & BE2 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(TmpDir) & "tmp1.mp3"
+        TF2 = "CutMedia -i """ & ShortPath(BE1) & BE2 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(TmpDir) & "tmp1.mp3"
         Shell(TF2, AppWinStyle.Hide)
 
         If ChBE.Checked Then
-            TF2 = "CutMedia -i " & ShortPath(BE4) & BE3 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(TmpDir) & "tmp2.mp3"
+            TF2 = "CutMedia -i """ & ShortPath(BE4) & BE3 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(TmpDir) & "tmp2.mp3"
             Shell(TF2, AppWinStyle.Hide)
             ST2 = TransStr3
             ST2 = Replace(ST2, "  ", " ")
@@ -286,6 +287,8 @@ Partial Public Class Form1
             ST2 = Replace(ST2, "  ", " ")
             ST2 = Replace(ST2, " -f mpg ", " -f mpeg ")
             Shell(ST2, AppWinStyle.Hide)
+        Else
+            FileCopy(BeginEndFile, F4)
         End If
 
         ' Waits until CheckApplicationIsRunMe no longer reports CutMedia.exe, or until the summed
@@ -428,7 +431,7 @@ Partial Public Class Form1
             TF2 = ""
             TF3 = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                TF2 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(TmpDir) & "\M.mp3 -y " & ShortPath(TmpDir) & "tmp.mp3"
+                TF2 = "CutMedia -ss " & WEx & ".000" & " -i " & ShortPath(TmpDir) & "\M.mp3 -y " & ShortPath(TmpDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(TF2, AppWinStyle.Hide)
             Else
                 If TransStr1 <> "" Then TF2 = "CutMedia " & PerV & " -i " & ShortPath(TmpDir) & "\M.mp3 -y " & ShortPath(TmpDir) & "tmp.mp3"
@@ -502,10 +505,10 @@ Partial Public Class Form1
                         End If
                     End If
                 End If
-                WriteToFile("c:\list2" & CStr(id) & ".txt", TF2, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & CStr(id) & ".txt", TF2, "GB2312")
 
                 ST = SRF
-                TF2 = "CutMedia -f concat -i c:\list2" & CStr(id) & ".txt -y -q:a 0 " & ShortPath(TmpDir) & "m.mp3"
+                TF2 = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & CStr(id) & ".txt -y -q:a 0 " & ShortPath(TmpDir) & "m.mp3"
                 Shell(TF2, AppWinStyle.Hide)
                 PerV1 = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -530,13 +533,13 @@ Partial Public Class Form1
                 Pos = InStrRev(TsA, "\")
                 TempName = "T" & Mid(TsA, Pos + 1)
                 ' The rebuilt soundtrack is muxed with the joined video into a "T"-prefixed file.
-                ' The joined file is then deleted and the new file renamed onto its name.
+                ' When it exists, the joined file is deleted and the new file renamed onto its name.
                 TF2 = "CutMedia.exe -i " & ShortPath(TmpDir) & "m.mp3 -i " & ShortPath(Strings.Left(TsA, Pos)) & Mid(TsA, Pos + 1) & " " & MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(Strings.Left(TsA, Pos)) & TempName
                 Shell(TF2, AppWinStyle.Hide)
                 PerV1 = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                     Application.DoEvents()
-                    Ar1 = PubOut & TempName
+                    Ar1 = Strings.Left(TsA, Pos) & TempName
                     a = 0
                     On Error Resume Next
                     a = a + FileLen(CStr(Ar1))
@@ -552,7 +555,7 @@ Partial Public Class Form1
                     End If
                 Loop
                 On Error Resume Next
-                Kill(TsA)
+                If Dir(Strings.Left(TsA, Pos) & TempName) <> "" Then Kill(TsA)
                 On Error Resume Next
                 Rename(ShortPath(Strings.Left(TsA, Pos)) & TempName, SRF)
             End If
@@ -567,7 +570,7 @@ Partial Public Class Form1
             Pos = InStrRev(SRF, "\")
             s3 = Strings.Left(SRF, Pos) & BaseName & Ss
             Pos = InStrRev(SRF, "\")
-            s3 = Strings.Left(SRF, Pos) & BaseName & Ss
+            s3 = PubOut & PubDir & BaseName & Ss
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()

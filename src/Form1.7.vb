@@ -62,7 +62,7 @@ Partial Public Class Form1
         Dim StrJoin As String
         Dim fC As Object, mF As Object
         Dim StrF As Object
-        Dim B1 As String, B2 As String, BContinue As Boolean
+        Dim B1 As String, B2 As String, BContinue As Boolean, BContinue2 As Boolean
         Dim tmp1 As Object
         Dim StrOut1, StrOut2 As String
         Dim StrLogoShort As String = ""
@@ -192,11 +192,11 @@ Partial Public Class Form1
         If ChSize.Checked = True Then
             ' Every piece gets the same bitrate, 44100 Hz audio and 25 fps so the concat step can
             ' join them. 1 is the part before the cut and 2 the part after it.
-            Cmd0 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "1." & StrT
-            Cmd20 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "2." & StrT
+            Cmd0 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "1." & StrT
+            Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "2." & StrT
         Else
-            Cmd0 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
-            Cmd20 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "2." & StrT
+            Cmd0 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
+            Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "2." & StrT
         End If
         ' With intro and outro, 1 is the clip after the cut and 2 is the outro. With ChE, 1 is the
         ' clip after the cut and the inserted clip follows it. With ChB, only 2 is made and the
@@ -205,12 +205,12 @@ Partial Public Class Form1
         If ChBE.Checked = True Then
             Cmd0 = ""
             If ChSize.Checked = True Then
-                Cmd20 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "1." & StrT
+                Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "1." & StrT
             Else
-                Cmd20 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
+                Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
             End If
         ElseIf ChE.Checked = True Then
-            Cmd0 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
+            Cmd0 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & IIf(ChSize.Checked, " -s " & NewW & ":" & NewH, "") & " " & ShortPath(DirPath1) & "1." & StrT
             Cmd20 = ""
         ElseIf ChB.Checked = True Then
             Cmd0 = ""
@@ -259,9 +259,9 @@ Partial Public Class Form1
 
         Dim StrJ As String
         If ChSize.Checked = True Then
-            StrJ = "CutMedia -ss 00:00:00.000 -i " & ShortPath(JoinDir) & JoinFile & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "tmp." & StrT
+            StrJ = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "tmp." & StrT
         Else
-            StrJ = "CutMedia -ss 00:00:00.000 -i " & ShortPath(JoinDir) & JoinFile & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & B4 & ":" & B5 & " " & ShortPath(DirPath1) & "tmp." & StrT
+            StrJ = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & B4 & ":" & B5 & " " & ShortPath(DirPath1) & "tmp." & StrT
         End If
 
 
@@ -285,20 +285,20 @@ Partial Public Class Form1
             If B4 <> B1 Or B5 <> B2 Then
                 B1 = B4
                 B2 = B5
-                BContinue = True
+                BContinue2 = True
             Else
-                BContinue = False
+                BContinue2 = False
             End If
             If B4 <> a(1) Or B5 <> a(2) Or (ChBE.Checked And StrDotExt2 <> StrT.ToLower() And StrDotExt2 <> "") Then
-                BContinue = True
+                BContinue2 = True
             Else
-                BContinue = False
+                BContinue2 = False
             End If
 
             If ChSize.Checked = True Then
-                StrJoin = "CutMedia -ss 00:00:00.000 -i " & ShortPath(JoinDir) & JoinFile & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "2." & StrT
+                StrJoin = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "2." & StrT
             Else
-                StrJoin = "CutMedia -ss 00:00:00.000 -i " & ShortPath(JoinDir) & JoinFile & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & B4 & ":" & B5 & " " & ShortPath(DirPath1) & "2." & StrT
+                StrJoin = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & B4 & ":" & B5 & " " & ShortPath(DirPath1) & "2." & StrT
             End If
 
         End If
@@ -323,14 +323,14 @@ Partial Public Class Form1
 
         ' Audio is extracted beside the video pieces: tmp.mp3 from the main clip, tmp1.mp3 from
         ' the intro and, with an outro, tmp2.mp3.
-        CmdPre1 = "CutMedia -i " & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(DirPath1) & "tmp.mp3"
+        CmdPre1 = "CutMedia -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirPath1) & "tmp.mp3"
         Shell(CmdPre1, AppWinStyle.Hide)
 
-        CmdPre1 = "CutMedia -i " & ShortPath(InPath3) & InPath2 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(DirPath1) & "tmp1.mp3"
+        CmdPre1 = "CutMedia -i """ & ShortPath(InPath3) & InPath2 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirPath1) & "tmp1.mp3"
         Shell(CmdPre1, AppWinStyle.Hide)
 
         If ChBE.Checked = True Then
-            CmdPre1 = "CutMedia -i " & ShortPath(InPath11) & InPath12 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(DirPath1) & "tmp2.mp3"
+            CmdPre1 = "CutMedia -i """ & ShortPath(InPath11) & InPath12 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirPath1) & "tmp2.mp3"
             Shell(CmdPre1, AppWinStyle.Hide)
 
             Cmd2 = StrJoin
@@ -346,6 +346,8 @@ Partial Public Class Form1
             Cmd2 = Replace(Cmd2, "  ", " ")
             Cmd2 = Replace(Cmd2, " -f mpg ", " -f mpeg ")
             Shell(Cmd2, AppWinStyle.Hide)
+        Else
+            FileCopy(InPath1, StrTmp9)
         End If
         ' Shell returns at once, so the commands above run side by side. This loop waits until
         ' CheckApplicationIsRunMe no longer reports CutMedia.exe, or until the summed size,
@@ -506,8 +508,8 @@ Partial Public Class Form1
         Shell(Cmd2, AppWinStyle.Hide)
 
         ' Without an outro, the main audio is copied to M.mp3 and cut at the same point as the
-        ' video. tmp.mp3 is overwritten with the head, or with the part after the cut for ChB and
-        ' ChE, and the tail goes to tmp2.mp3.
+        ' video. tmp.mp3 is overwritten with the head, or with the part after the cut for ChE
+        ' (tmp2.mp3 for ChB), and the tail goes to tmp2.mp3.
         If ChBE.Checked = False Then
             On Error Resume Next
             FileCopy(DirPath1 & "\tmp.mp3", DirPath1 & "\M.mp3")
@@ -515,7 +517,7 @@ Partial Public Class Form1
             StrOut1 = ""
             StrOut2 = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                StrOut1 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DirPath1) & "\M.mp3 -y " & ShortPath(DirPath1) & "tmp.mp3"
+                StrOut1 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DirPath1) & "\M.mp3 -y " & ShortPath(DirPath1) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(StrOut1, AppWinStyle.Hide)
             Else
                 If Cmd0 <> "" Then
@@ -603,10 +605,10 @@ Partial Public Class Form1
                     End If
                 End If
 
-                WriteToFile("c:\list2" & MyInex & ".txt", StrList, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & MyInex & ".txt", StrList, "GB2312")
                 Dim OutFile1C As String
                 OutFile1C = OutName
-                CmdPre1 = "CutMedia -f concat -i c:\list2" & MyInex & ".txt -y -q:a 0 " & ShortPath(DirPath1) & "m.mp3"
+                CmdPre1 = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & MyInex & ".txt -y -q:a 0 " & ShortPath(DirPath1) & "m.mp3"
 
                 Shell(CmdPre1, AppWinStyle.Hide)
                 FileTime = ""
@@ -649,7 +651,7 @@ Partial Public Class Form1
 
                     Application.DoEvents()
 
-                    tmp1 = PubOut & OutFile9
+                    tmp1 = Strings.Left(StrC2, Pos) & OutFile9
 
                     a = 0
                     On Error Resume Next
@@ -670,7 +672,7 @@ Partial Public Class Form1
                     End If
                 Loop
                 On Error Resume Next
-                Kill(StrC2)
+                If Dir(Strings.Left(StrC2, Pos) & OutFile9) <> "" Then Kill(StrC2)
                 On Error Resume Next
 
                 FileCopy(Strings.Left(StrC2, Pos) & OutFile9, OutName)
@@ -688,7 +690,7 @@ Partial Public Class Form1
             SaveSetting(AppTitle, "Default", "Cmd4", "V" & OutName)
 
             Pos = InStrRev(OutName, "\")
-            OutFYJ = Strings.Left(OutName, Pos) & MM & an1
+            OutFYJ = PubOut & RightName & MM & an1
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
 
             Do
@@ -732,7 +734,7 @@ Partial Public Class Form1
 
                 DG.Rows(MyInex).Cells(4).Value = "失败，有输出，请人工校验"
                 ' On failure the output is deleted, and the source file is copied into the
-                ' output's folder under MM plus the source extension.
+                ' output folder under MM plus the source extension.
                 If PathFileExists(PubOut & "失败集") = 0 Then
                     MakeSureDirectoryPathExists(PubOut & "失败集" & "\")
                 End If

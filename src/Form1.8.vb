@@ -32,6 +32,7 @@ Partial Public Class Form1
         Dim OutDir As String
         Dim TmpCmpJpg, LogoPos1, Inf As String
         Dim NeedRun As Boolean
+        Dim NeedRunE As Boolean
         Dim DstH As String
         Dim LogoFile As String
         Dim S1 As Object
@@ -163,25 +164,25 @@ Partial Public Class Form1
             ' Me0 must be plain hh:mm:ss, because ".000" is appended to it. "00:01:30" becomes
             ' "-ss 00:01:30.000". RetMp4 writes the part before the cut to 1.fmt, and RetMp42
             ' writes the part after it to 2.fmt.
-            RetMp4 = "CutMedia -ss 00:00:00.000 -t " & Me0 & " -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "1." & Fmt
-            RetMp42 = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "2." & Fmt
+            RetMp4 = "CutMedia -ss 00:00:00.000 -t " & Me0 & " -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "1." & Fmt
+            RetMp42 = "CutMedia -ss " & Me0 & ".000 -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "2." & Fmt
         Else
-            RetMp4 = "CutMedia -ss 00:00:00.000 -t " & Me0 & " -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "1." & Fmt
-            RetMp42 = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "2." & Fmt
+            RetMp4 = "CutMedia -ss 00:00:00.000 -t " & Me0 & " -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "1." & Fmt
+            RetMp42 = "CutMedia -ss " & Me0 & ".000 -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "2." & Fmt
         End If
         ' With ChBE, 2.fmt is reserved for the ending piece. The after-cut part is therefore
         ' written as 1.fmt, and the before-cut part is dropped.
         If ChBE.Checked Then
             RetMp4 = ""
             If (ChSize.Checked) Then
-                RetMp42 = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "1." & Fmt
+                RetMp42 = "CutMedia -ss " & Me0 & ".000 -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "1." & Fmt
             Else
-                RetMp42 = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "1." & Fmt
+                RetMp42 = "CutMedia -ss " & Me0 & ".000 -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "1." & Fmt
             End If
         ElseIf ChE.Checked Then
-            ' ChE keeps only the after-cut part, as 1.fmt. This command has no -s option even when
-            ' ChSize is checked.
-            RetMp4 = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " " & ShortPath(DirD) & "1." & Fmt
+            ' ChE keeps only the after-cut part, as 1.fmt, scaled like the intro when ChSize is
+            ' checked.
+            RetMp4 = "CutMedia -ss " & Me0 & ".000 -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & IIf(ChSize.Checked, " -s " & DstW & ":" & DstH, "") & " " & ShortPath(DirD) & "1." & Fmt
             RetMp42 = ""
         ElseIf ChB.Checked Then
             RetMp4 = ""
@@ -220,9 +221,9 @@ Partial Public Class Form1
             NeedRun = False
         End If
         If ChSize.Checked Then
-            MidMp4 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(y) & zlw & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "tmp." & Fmt
+            MidMp4 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(y) & zlw & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "tmp." & Fmt
         Else
-            MidMp4 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(y) & zlw & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & OutH & ":" & OutW & " " & ShortPath(DirD) & "tmp." & Fmt
+            MidMp4 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(y) & zlw & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & OutH & ":" & OutW & " " & ShortPath(DirD) & "tmp." & Fmt
         End If
         If ChBE.Checked Then
             Pos = InStrRev(Zh1, "\")
@@ -239,21 +240,21 @@ Partial Public Class Form1
             If (OutH <> Tag2) Or (OutW <> Tag) Then
                 Tag2 = OutH
                 Tag = OutW
-                NeedRun = True
+                NeedRunE = True
             Else
-                NeedRun = False
+                NeedRunE = False
             End If
-            ' When ChBE is checked, this overwrites the intro's NeedRun, so the later MidMp4 run
-            ' follows the ending's test. An ending without an extension does not force a run.
+            ' The ending's test goes to its own NeedRunE, so the intro's NeedRun is kept. An
+            ' ending without an extension does not force a run.
             If (OutH <> Tmp(1)) Or (OutW <> Tmp(2)) Or (ChBE.Checked And m <> Fmt.ToLower() And m <> "") Then
-                NeedRun = True
+                NeedRunE = True
             Else
-                NeedRun = False
+                NeedRunE = False
             End If
             If ChSize.Checked Then
-                EndMp4 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(y) & zlw & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "2." & Fmt
+                EndMp4 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(y) & zlw & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & DstW & ":" & DstH & " " & ShortPath(DirD) & "2." & Fmt
             Else
-                EndMp4 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(y) & zlw & "  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & OutH & ":" & OutW & " " & ShortPath(DirD) & "2." & Fmt
+                EndMp4 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(y) & zlw & """  -y " & "-b 1530k -ab 192k -ar 44100 -r 25  " & F4 & " -s " & OutH & ":" & OutW & " " & ShortPath(DirD) & "2." & Fmt
             End If
         End If
         Logo1 = DirD & "1." & Fmt
@@ -277,12 +278,12 @@ Partial Public Class Form1
             Shell(AdImg1, AppWinStyle.Hide)
         End If
 
-        SMP4 = "CutMedia -i " & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(DirD) & "tmp.mp3"
+        SMP4 = "CutMedia -i """ & ShortPath(DG.Rows(ii).Cells(2).Value) & S1 & S & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirD) & "tmp.mp3"
         Shell(SMP4, AppWinStyle.Hide)
-        SMP4 = "CutMedia -i " & ShortPath(F2) & F & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(DirD) & "tmp1.mp3"
+        SMP4 = "CutMedia -i """ & ShortPath(F2) & F & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirD) & "tmp1.mp3"
         Shell(SMP4, AppWinStyle.Hide)
         If ChBE.Checked Then
-            SMP4 = "CutMedia -i " & ShortPath(CmpJpg) & TmpMovies & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(DirD) & "tmp2.mp3"
+            SMP4 = "CutMedia -i """ & ShortPath(CmpJpg) & TmpMovies & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirD) & "tmp2.mp3"
             Shell(SMP4, AppWinStyle.Hide)
             AdImg1 = EndMp4
             AdImg1 = Replace(AdImg1, "  ", " ")
@@ -295,6 +296,8 @@ Partial Public Class Form1
             AdImg1 = Replace(AdImg1, "  ", " ")
             AdImg1 = Replace(AdImg1, " -f mpg ", " -f mpeg ")
             Shell(AdImg1, AppWinStyle.Hide)
+        Else
+            FileCopy(Zh, LogoPos3)
         End If
         ' The wait ends when CheckApplicationIsRunMe no longer reports CutMedia.exe. It also ends
         ' when the displayed size has not changed for more than 30 seconds, even if a job is still
@@ -425,7 +428,7 @@ Partial Public Class Form1
             YE = ""
             ADE = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                YE = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DirD) & "\M.mp3 -y " & ShortPath(DirD) & "tmp.mp3"
+                YE = "CutMedia -ss " & Me0 & ".000 -i " & ShortPath(DirD) & "\M.mp3 -y " & ShortPath(DirD) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(YE, AppWinStyle.Hide)
             Else
                 If (RetMp4 <> "") Then
@@ -493,9 +496,9 @@ Partial Public Class Form1
                         If FileLen(DirD & "\tmp2.mp3") > 5 Then AlreadyW = AlreadyW & "file '" & ShortPath(DirD) & "tmp2.mp3" & "'" & vbNewLine
                     End If
                 End If
-                WriteToFile("c:\list2" & ii & ".txt", AlreadyW, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & ii & ".txt", AlreadyW, "GB2312")
                 SS = OutMp4
-                SMP4 = "CutMedia -f concat -i c:\list2" & ii & ".txt -y -q:a 0 " & ShortPath(DirD) & "m.mp3"
+                SMP4 = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & ii & ".txt -y -q:a 0 " & ShortPath(DirD) & "m.mp3"
                 Shell(SMP4, AppWinStyle.Hide)
                 LastDisp = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -541,7 +544,7 @@ Partial Public Class Form1
                     End If
                 Loop
                 On Error Resume Next
-                Kill(OutFile)
+                If Dir(Strings.Left(OutFile, Pos) & TOut) <> "" Then Kill(OutFile)
                 On Error Resume Next
                 FileCopy(Strings.Left(OutFile, Pos) & TOut, OutMp4)
                 On Error Resume Next
@@ -552,7 +555,7 @@ Partial Public Class Form1
 66:
             SaveSetting(AppTitle, "Default", "Cmd2", "V" & OutMp4)
             Pos = InStrRev(OutMp4, "\")
-            RunCut = Strings.Left(OutMp4, Pos) & S1 & S
+            RunCut = PubOut & LnkT3 & S1 & S
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do While True
                 Application.DoEvents()

@@ -36,6 +36,7 @@ Partial Public Class Form1
         Dim WW As String
         Dim HH As String
         Dim IsLogoRestart As Boolean
+        Dim IsEndRestart As Boolean
         Dim IsSec As Boolean
         Dim TestExt As String
         Dim InputExt As String
@@ -183,11 +184,11 @@ Partial Public Class Form1
         ' Without ChBE or ChE, 1 holds the main clip from 0 to FileTemp3 and 2 holds the rest from
         ' FileTemp3 on. The blocks below may clear either command.
         If ChSize.Checked = True Then
-            CmdText = "CutMedia -ss 00:00:00.000 -t " & FileTemp3 & " -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "1." & ExtName
-            CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "2." & ExtName
+            CmdText = "CutMedia -ss 00:00:00.000 -t " & FileTemp3 & " -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "1." & ExtName
+            CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "2." & ExtName
         Else
-            CmdText = "CutMedia -ss 00:00:00.000 -t " & FileTemp3 & " -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
-            CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "2." & ExtName
+            CmdText = "CutMedia -ss 00:00:00.000 -t " & FileTemp3 & " -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
+            CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "2." & ExtName
         End If
         ' ChBE cuts only the tail into 1, leaving 2 for the FileTemp2 clip. ChE cuts only the tail
         ' into 1. ChB keeps only the tail in 2. Otherwise TMid.Tag 0 drops the head, and a cut
@@ -195,13 +196,13 @@ Partial Public Class Form1
         If ChBE.Checked Then
             CmdText = ""
             If ChSize.Checked Then
-                CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "1." & ExtName
+                CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "1." & ExtName
             Else
-                CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
+                CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
             End If
         Else
             If ChE.Checked Then
-                CmdText = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
+                CmdText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & IIf(ChSize.Checked, " -s " & WW & ":" & HH, "") & " " & ShortPath(OutNewDir) & "1." & ExtName
                 CmdTestText = ""
             Else
                 If ChB.Checked Then
@@ -240,11 +241,11 @@ Partial Public Class Form1
             IsLogoRestart = False
         End If
         If ChSize.Checked = True Then
-            CmdInput1 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(CmpTmpDir) & CmdArr & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "tmp." & ExtName
+            CmdInput1 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "tmp." & ExtName
         Else
             ' Without ChSize, the clip is scaled to the main video's size from Cells(6) and
             ' Cells(7) so that concat gets matching frames.
-            CmdInput1 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(CmpTmpDir) & CmdArr & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & VideoW & ":" & VideoH & " " & ShortPath(OutNewDir) & "tmp." & ExtName
+            CmdInput1 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & VideoW & ":" & VideoH & " " & ShortPath(OutNewDir) & "tmp." & ExtName
         End If
         If ChBE.Checked Then
             Pos = InStrRev(FileTemp2, "\")
@@ -261,19 +262,19 @@ Partial Public Class Form1
             If VideoW <> BHalfE Or VideoH <> HBB Then
                 BHalfE = VideoW
                 HBB = VideoH
-                IsLogoRestart = True
+                IsEndRestart = True
             Else
-                IsLogoRestart = False
+                IsEndRestart = False
             End If
             If VideoW <> A(1) Or VideoH <> A(2) Or (ChBE.Checked And InputExt2 <> ExtName.ToLower And Not InputExt2 = "") Then
-                IsLogoRestart = True
+                IsEndRestart = True
             Else
-                IsLogoRestart = False
+                IsEndRestart = False
             End If
             If ChSize.Checked = True Then
-                CmdInput2 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(CmpTmpDir) & CmdArr & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "2." & ExtName
+                CmdInput2 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "2." & ExtName
             Else
-                CmdInput2 = "CutMedia -ss 00:00:00.000 -i " & ShortPath(CmpTmpDir) & CmdArr & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & VideoW & ":" & VideoH & " " & ShortPath(OutNewDir) & "2." & ExtName
+                CmdInput2 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & VideoW & ":" & VideoH & " " & ShortPath(OutNewDir) & "2." & ExtName
             End If
         End If
 
@@ -293,12 +294,12 @@ Partial Public Class Form1
         If TmpFile <> "" Then
             Shell(TmpFile, AppWinStyle.Hide)
         End If
-        TimeApp = "CutMedia -i " & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(OutNewDir) & "tmp.mp3"
+        TimeApp = "CutMedia -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(OutNewDir) & "tmp.mp3"
         Shell(TimeApp, AppWinStyle.Hide)
-        TimeApp = "CutMedia -i " & ShortPath(FileBefore) & FileAfter & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(OutNewDir) & "tmp1.mp3"
+        TimeApp = "CutMedia -i """ & ShortPath(FileBefore) & FileAfter & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(OutNewDir) & "tmp1.mp3"
         Shell(TimeApp, AppWinStyle.Hide)
         If ChBE.Checked Then
-            TimeApp = "CutMedia -i " & ShortPath(FileBefore2) & FileAfter2 & " -y -vn -ar 44100 -ac 2 -ab 192 -f mp3 " & ShortPath(OutNewDir) & "tmp2.mp3"
+            TimeApp = "CutMedia -i """ & ShortPath(FileBefore2) & FileAfter2 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(OutNewDir) & "tmp2.mp3"
             Shell(TimeApp, AppWinStyle.Hide)
             TmpFile = CmdInput2
             TmpFile = Replace(TmpFile, "  ", " ")
@@ -311,6 +312,8 @@ Partial Public Class Form1
             TmpFile = Replace(TmpFile, "  ", " ")
             TmpFile = Replace(TmpFile, " -f mpg ", " -f mpeg ")
             Shell(TmpFile, AppWinStyle.Hide)
+        Else
+            FileCopy(InTestFile, M1TmpFile)
         End If
         ' Waits while CheckApplicationIsRunMe reports CutMedia.exe, adding up the sizes of the
         ' files written so far. A file that is missing throws on FileLen and adds nothing. If the
@@ -440,13 +443,13 @@ Partial Public Class Form1
         If Not ChBE.Checked Then
             On Error Resume Next
             ' M.mp3 keeps the main clip's full audio, so head and tail can be cut from it to match
-            ' 1 and 2. Under ChB or ChE the tail goes to tmp.mp3.
+            ' 1 and 2. Under ChE the tail goes to tmp.mp3, under ChB to tmp2.mp3.
             FileCopy(OutNewDir & "\tmp.mp3", OutNewDir & "\M.mp3")
             strSize = " -ss 00:00:00 -t " & FileTemp3 & " "
             CmdA1 = ""
             CTest = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                CmdA1 = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(OutNewDir) & "\M.mp3 -y " & ShortPath(OutNewDir) & "tmp.mp3"
+                CmdA1 = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(OutNewDir) & "\M.mp3 -y " & ShortPath(OutNewDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
                 Shell(CmdA1, AppWinStyle.Hide)
             Else
                 If CmdText <> "" Then
@@ -517,9 +520,9 @@ Partial Public Class Form1
                         End If
                     End If
                 End If
-                WriteToFile("c:\list2" & HandleOneCount & ".txt", LastMP3Str, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & HandleOneCount & ".txt", LastMP3Str, "GB2312")
                 StrTest = CmpTmpFile
-                TimeApp = "CutMedia -f concat -i c:\list2" & HandleOneCount & ".txt -y -q:a 0 " & ShortPath(OutNewDir) & "m.mp3"
+                TimeApp = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & HandleOneCount & ".txt -y -q:a 0 " & ShortPath(OutNewDir) & "m.mp3"
                 Shell(TimeApp, AppWinStyle.Hide)
                 TimePicture = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -569,7 +572,7 @@ Partial Public Class Form1
                     End If
                 Loop
                 On Error Resume Next
-                Kill(CmdByArr)
+                If Dir(VB.Left(CmdByArr, Pos) & OutFileT) <> "" Then Kill(CmdByArr)
                 On Error Resume Next
                 Rename(ShortPath(VB.Left(CmdByArr, Pos)) & OutFileT, CmpTmpFile)
             End If
@@ -580,7 +583,7 @@ Partial Public Class Form1
             ' Same handshake as above, this time measuring the merged output.
             SaveSetting(AppTitle, "Default", "Cmd3", "V" & CmpTmpFile)
             Pos = InStrRev(CmpTmpFile, "\")
-            TimeEnd = VB.Left(CmpTmpFile, Pos) & BD & WESize
+            TimeEnd = PubOut & OutStr & BD & WESize
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()

@@ -10,6 +10,20 @@ Public Class HandlerTests
     End Sub
 
     <Fact>
+    Public Sub StartTimeGetsTwoDigitFieldsAndStaysWithinTheLongestFile()
+        Dim F As Form1 = Form1
+        MaxPlay = "01:30:00.000"
+        F.TS1.Text = "1:00:00"
+        Raise(F.TS1, "OnValidating", New ComponentModel.CancelEventArgs())
+        Assert.Equal("01:00:00", F.TS1.Text)
+        F.TS1.Text = "2:00:00"
+        Raise(F.TS1, "OnValidating", New ComponentModel.CancelEventArgs())
+        Assert.Equal(MaxPlay, F.TS1.Text)
+        MaxPlay = "00:00:00"
+        F.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub RightClickRemovesTheCurrentIntroAndItsInfo()
         Dim F As Form1 = Form1
         F.Show()
@@ -85,13 +99,17 @@ Public Class HandlerTests
     End Sub
 
     <Fact>
-    Public Sub CmdInSetsTheInputFolder()
+    Public Sub CmdInAndCmdOutSetTheInputAndOutputFolders()
         Dim F As Form1 = Form1
         F.Show()
         IO.Directory.CreateDirectory(Dir)
         Answer(AddressOf F.CmdIn.PerformClick, Dir)
         Assert.Equal(Replace(Dir, "/", "\") & "\", F.LIn.Text)
         Assert.True(F.CmdRead.Enabled)
+        Answer(AddressOf F.CmdOut.PerformClick, Dir)
+        Assert.Equal(Replace(Dir, "/", "\") & "\", Replace(F.LOut.Text, "/", "\"))
+        Answer(AddressOf F.CmdOut.PerformClick, DialogResult.Cancel)
+        Assert.Equal(Replace(Dir, "/", "\") & "\", Replace(F.LOut.Text, "/", "\"))
         F.Dispose()
     End Sub
 

@@ -59,6 +59,9 @@ Public Class RunTests
         Next
         F.ChBE.Checked = True
         Answer(AddressOf F.CmdAd.PerformClick, DialogResult.No, Clip(Dir & "/e1.mp4", 2, "160x120"), DialogResult.OK)
+        ' Both ends checked again with all lists filled lets the run start.
+        F.ChBE.Checked = False
+        F.ChBE.Checked = True
         Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
         Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
         Assert.InRange(Seconds(Dir & "/out/m1.mp4"), 6.5, 7.5)
@@ -76,6 +79,24 @@ Public Class RunTests
         Dim Streams As String = Probe("stream=codec_type,width", Dir & "/out/m1.mp4")
         Assert.Contains("video,352", Streams)
         Assert.Contains("audio", Streams)
+        ' With the intro first or last the main part keeps its sound and takes the chosen size too.
+        For Each Box As CheckBox In {F.ChB, F.ChE}
+            IO.File.Delete(Dir & "/out/m1.mp4")
+            Box.Checked = True
+            Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+            Assert.Contains("video,352", Probe("stream=codec_type,width", Dir & "/out/m1.mp4"))
+            Assert.InRange(Val(Probe("stream=duration -select_streams a", Dir & "/out/m1.mp4")), 4.5, 5.5)
+        Next
+        F.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub AnIntroOfTheOutputSizeIsJoinedAsItIs()
+        Dim F As Form1 = Loaded(1, 0)
+        Answer(AddressOf F.CmdAd.PerformClick, DialogResult.Yes, Clip(Dir & "/s1.mp4", 2, "320x240"), DialogResult.OK)
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Yes)
+        Assert.Equal("Ok", F.DG.Rows(0).Cells(4).Value)
+        Assert.InRange(Seconds(Dir & "/out/m1.mp4"), 5.5, 6.5)
         F.Dispose()
     End Sub
 
@@ -88,6 +109,10 @@ Public Class RunTests
         F.Fail.Value = 0
         Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Cancel)
         Assert.Equal("校验失败，有输出，请检查", F.DG.Rows(0).Cells(4).Value)
+        F.Fail.Value = 1
+        F.LOut.Text = Replace(Dir, "/", "\") & "\gone\"
+        Answer(AddressOf F.CmdDo.PerformClick, DialogResult.Cancel)
+        Assert.Equal("移动失败，无输出", F.DG.Rows(0).Cells(4).Value)
         F.Dispose()
     End Sub
 
