@@ -12,6 +12,7 @@ Public Class HandlerTests
     <Fact>
     Public Sub StartTimeGetsTwoDigitFieldsAndStaysWithinTheLongestFile()
         Dim F As Form1 = Form1
+        OmitPlay = False
         MaxPlay = "01:30:00.000"
         F.TS1.Text = "1:00:00"
         Raise(F.TS1, "OnValidating", New ComponentModel.CancelEventArgs())
