@@ -1,6 +1,8 @@
 Partial Class Form1
     Inherits System.Windows.Forms.Form
 
+#Region " Windows Form Designer generated code "
+
     '注意: 以下过程为 Windows 窗体设计器所必需的
     '可以使用 Windows 窗体设计器修改它。  
     '不要使用代码编辑器修改它。
@@ -974,5 +976,7 @@ Partial Class Form1
         Me.PerformLayout()
 
     End Sub
+
+#End Region
 
 End Class
