@@ -144,7 +144,7 @@ Partial Public Class Form1
         Dim ChMm As Boolean
         Dim CountRun As Integer
         Dim mcount As Boolean
-        Dim i33, j33, jz33, j23, j32, j31, j13, j14 As Thread
+        Dim Thread0, Thread1, Thread2, Thread3, Thread4, Thread5, Thread6, Thread7 As Thread
         Dim j As Integer
         Dim k As Integer
         Dim LenFile As String
@@ -413,29 +413,29 @@ Partial Public Class Form1
                         PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs\", i10), Nothing, 3)
                         Select Case i Mod ThN.Value
                             Case 0
-                                i33 = New Thread(AddressOf RunTask24) '建立线程对象并指定其任务。
-                                i33.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread0 = New Thread(AddressOf MulDoTask0) '建立线程对象并指定其任务。
+                                Thread0.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 1
-                                j33 = New Thread(AddressOf RunTask240) '建立线程对象并指定其任务。
-                                j33.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread1 = New Thread(AddressOf MulDoTask1) '建立线程对象并指定其任务。
+                                Thread1.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 2
-                                jz33 = New Thread(AddressOf RunTask241) '建立线程对象并指定其任务。
-                                jz33.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread2 = New Thread(AddressOf MulDoTask2) '建立线程对象并指定其任务。
+                                Thread2.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 3
-                                j23 = New Thread(AddressOf RunTask242) '建立线程对象并指定其任务。
-                                j23.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread3 = New Thread(AddressOf MulDoTask3) '建立线程对象并指定其任务。
+                                Thread3.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 4
-                                j32 = New Thread(AddressOf RunTask243) '建立线程对象并指定其任务。
-                                j32.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread4 = New Thread(AddressOf MulDoTask4) '建立线程对象并指定其任务。
+                                Thread4.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 5
-                                j31 = New Thread(AddressOf RunTask244) '建立线程对象并指定其任务。
-                                j31.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread5 = New Thread(AddressOf MulDoTask5) '建立线程对象并指定其任务。
+                                Thread5.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 6
-                                j13 = New Thread(AddressOf RunTask245) '建立线程对象并指定其任务。
-                                j13.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread6 = New Thread(AddressOf MulDoTask6) '建立线程对象并指定其任务。
+                                Thread6.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                             Case 7
-                                j14 = New Thread(AddressOf RunTask246) '建立线程对象并指定其任务。
-                                j14.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
+                                Thread7 = New Thread(AddressOf MulDoTask7) '建立线程对象并指定其任务。
+                                Thread7.Start(String.Concat(i, "*", AdI, "*", AdText, "*", AdEI, "*", AdEText, "*", TPosStart))
                         End Select
                         mcount = True
                         mcount = True

@@ -8,7 +8,7 @@ Partial Public Class Form1
     ''' end clips to match, and joins everything with CutMedia. It can also overlay a logo and
     ''' rebuild the audio, then checks the output duration and writes the result to cell 4.
     ''' </summary>
-    Private Sub RunTask24(ByVal Info As Object)
+    Private Sub MulDoTask0(ByVal Info As Object)
         Dim CmdEnd As String
         Dim NewLogoH, NewLogoW, TmpAll As Long
         Dim LastSt, LastStTT As String

@@ -8,7 +8,7 @@ Partial Public Class Form1
     ''' audio, then checks the output duration. The UI stays responsive only through the DoEvents
     ''' calls in each wait loop.
     ''' </summary>
-    Private Sub RunTask240(ByVal Info As Object)
+    Private Sub MulDoTask1(ByVal Info As Object)
         Dim tStr1 As Object
         Dim StrLt As String
         Dim RStr As String

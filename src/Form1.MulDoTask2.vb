@@ -4,7 +4,7 @@ Imports MediaJoin.递归读取文件
 Partial Public Class Form1
     Inherits Form
 
-    Private Sub RunTask241(ByVal Info As Object)
+    Private Sub MulDoTask2(ByVal Info As Object)
         Dim Tmp As Object
         Dim EndFile As String
         Dim TE, TM As Long

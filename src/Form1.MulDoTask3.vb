@@ -6,7 +6,7 @@ Imports VB = Microsoft.VisualBasic
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub RunTask242(ByVal Info As Object)
+    Private Sub MulDoTask3(ByVal Info As Object)
         Dim MediaOnly = False
         Dim i As Long
         Dim RowIndex As Long

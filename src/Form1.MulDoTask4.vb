@@ -11,7 +11,7 @@ Partial Public Class Form1
     ''' Handles one grid row. It cuts the clip, renders the intro and outro pieces, joins them, can
     ''' add a logo and rebuild the audio, then checks the length and writes the status to cell 4.
     ''' </summary>
-    Private Sub RunTask243(ByVal Info As Object)
+    Private Sub MulDoTask4(ByVal Info As Object)
         Dim StartVal As Object
         Dim a As Object, b As String
         Dim i, j, TmpI As Long

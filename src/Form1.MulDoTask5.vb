@@ -1,7 +1,7 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub RunTask244(ByVal Info As Object)
+    Private Sub MulDoTask5(ByVal Info As Object)
         Dim i As Long
         Dim a As Object
         Dim Ex2 As String

@@ -8,7 +8,7 @@ Partial Public Class Form1
 	''' pieces, optionally rebuilds the sound, checks the length and cleans up. RunCutOver(6) stays
 	''' False while it runs.
 	''' </summary>
-	Private Sub RunTask245(ByVal Info As Object)
+	Private Sub MulDoTask6(ByVal Info As Object)
         Dim tmpVal As Object
         Dim endAdIndex, adIndex As Long
         Dim ext, cmdLine, cmdPart1, cmdPart2, cmdTmp, cmdEnd, cmdAudio, listText As String

@@ -1,7 +1,7 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Sub RunTask246(ByVal Info As Object)
+    Private Sub MulDoTask7(ByVal Info As Object)
         Dim M As Object
         Dim EndPath As String
         Dim AdEIdx, AdIdx As Long
