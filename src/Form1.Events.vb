@@ -10,10 +10,9 @@ Partial Public Class Form1
         Else
             ' A nonzero row count counts as True here, so an empty grid never asks to be cleared.
             If e.Button = MouseButtons.Right And DG.Rows.Count And MeRun = False Then
-                ' Critical (16) plus Question (32) add up to 48, the exclamation icon value;
                 ' DefaultButton2 makes Cancel the default, so pressing Enter does not clear the
                 ' list.
-                Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, "消息")
+                Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation + MsgBoxStyle.DefaultButton2, "消息")
                 If Rc = MsgBoxResult.Ok Then
                     DG.Rows.Clear()
                     LN.Text = "文件数：" & DG.Rows.Count
@@ -61,9 +60,7 @@ Partial Public Class Form1
             CmdRead.Enabled = False
             Exit Sub
         End If
-        ' OkCancel (1) plus AbortRetryIgnore (2) add up to 3, which shows Yes, No and Cancel
-        ' buttons; that is why the result is tested for Yes and No.
-        Rc = MsgBox("是——添加待合并的嵌入视频列表" & vbCrLf & "否——添加片尾视频列表(须先启用合并在两端选项)" & vbCrLf & "注意：所有的文件名不能含空格，请手动删除空格更名后再加载！", MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.Information, "消息")
+        Rc = MsgBox("是——添加待合并的嵌入视频列表" & vbCrLf & "否——添加片尾视频列表(须先启用合并在两端选项)" & vbCrLf & "注意：所有的文件名不能含空格，请手动删除空格更名后再加载！", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Information, "消息")
         If Rc = MsgBoxResult.Yes Then
             Add = 1
         ElseIf Rc = MsgBoxResult.No And ChBE.Checked Then
@@ -82,7 +79,7 @@ Partial Public Class Form1
 #End Region
 #Region "清空片尾文件列表"
     Private Sub CmdAdClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdAdClear.Click
-        Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, "消息")
+        Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation + MsgBoxStyle.DefaultButton2, "消息")
         If Rc = MsgBoxResult.Ok Then
             ChBE.Checked = False
             ChB.Checked = False
@@ -99,7 +96,7 @@ Partial Public Class Form1
 #End Region
 #Region "清空嵌入视频文件列表"
     Private Sub CmdAdClearE_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdAdClearE.Click
-        Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, "消息")
+        Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation + MsgBoxStyle.DefaultButton2, "消息")
         If Rc = MsgBoxResult.Ok Then
             ChBE.Checked = False
             CmbAdE.Items.Clear()

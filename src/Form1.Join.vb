@@ -236,7 +236,7 @@ Partial Public Class Form1
         On Error Resume Next
         Kill(String.Concat(StrDir, "\tmp2.", CmbOutConvTypeText))
         On Error Resume Next
-        PathOperate(String.Concat(StrDir, "\tmp"), Nothing, 3)
+        PathOperate(String.Concat(StrDir, "\tmp"), Nothing, FO_DELETE)
         On Error Resume Next
         Kill(String.Concat(StrDir, "\tmp1.mp3"))
         On Error Resume Next
@@ -410,7 +410,7 @@ Partial Public Class Form1
                         On Error Resume Next
                         ' Each slot works in its own folder Thrs\<slot> under the drive root,
                         ' which is cleared before the slot is reused.
-                        PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs\", i10), Nothing, 3)
+                        PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs\", i10), Nothing, FO_DELETE)
                         Select Case i Mod ThN.Value
                             Case 0
                                 Thread0 = New Thread(AddressOf MulDoTask0) '建立线程对象并指定其任务。
@@ -1252,10 +1252,9 @@ L3:
             If endo And Not NoOut Then
                 Rc = MsgBox("处理完毕！ 要打开输出目录吗？", MsgBoxStyle.YesNo Or MsgBoxStyle.Information, "消息")
             Else
-                ' OkCancel Or AbortRetryIgnore is 1 Or 2, which equals the YesNoCancel style,
-                ' so the box shows Yes, No and Cancel. The text maps Yes to opening the output
-                ' folder and No to reprocessing the failed rows.
-                Rc = MsgBox(String.Concat("处理完毕！共失败", endo, "个，成功", DG.Rows.Count - endo, "个。" & vbNewLine & "是——打开输出目录" & vbNewLine & "否——重新处理失败的"), MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Information, "消息")
+                ' The text maps Yes to opening the output folder and No to reprocessing the
+                ' failed rows.
+                Rc = MsgBox(String.Concat("处理完毕！共失败", endo, "个，成功", DG.Rows.Count - endo, "个。" & vbNewLine & "是——打开输出目录" & vbNewLine & "否——重新处理失败的"), MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "消息")
                 If Rc = MsgBoxResult.No Then
                     endo = 0
                     NoOut = False
@@ -1307,7 +1306,7 @@ L3:
         On Error Resume Next
         Kill(String.Concat(FrDir, "\tmp2.", CmbOutConvTypeText))
         On Error Resume Next
-        PathOperate(String.Concat(FrDir, "\tmp"), Nothing, 3)
+        PathOperate(String.Concat(FrDir, "\tmp"), Nothing, FO_DELETE)
         On Error Resume Next
         Kill(String.Concat(FrDir, "\tmp1.mp3"))
         On Error Resume Next
@@ -1339,7 +1338,7 @@ L3:
             Kill(String.Concat(递归读取文件.TmpDir, "\list2", li, ".txt"))
         Next
         On Error Resume Next
-        PathOperate(递归读取文件.TmpDir, Nothing, 3)
+        PathOperate(递归读取文件.TmpDir, Nothing, FO_DELETE)
         LOut.Text = OldOut
         If Rc = MsgBoxResult.Yes Then Shell(String.Concat("explorer.exe ", LOut.Text), AppWinStyle.NormalFocus)
         CmdRead.Enabled = True
@@ -1366,7 +1365,7 @@ L3:
         CmdAdClear.Enabled = True
         ChRnd.Enabled = True
         On Error Resume Next
-        PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs"), Nothing, 3)
+        PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs"), Nothing, FO_DELETE)
         If CmdUpdate.Text = "无更新" Then
             CmdUpdate.Enabled = False
         Else

@@ -172,11 +172,11 @@ Partial Public Class Form1
         If ChSize.Checked Then
             ' The cut point gets ".000" appended, so TmpStrM must be whole seconds in
             ' hh:mm:ss.
-            CmdMid = "CutMedia -ss 00:00:00.000 -t " & TmpStrM & " -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "1." & Conv$
-            CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "2." & Conv$
+            CmdMid = "CutMedia -ss 00:00:00.000 -t " & TmpStrM & " -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "1." & Conv$
+            CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "2." & Conv$
         Else
-            CmdMid = "CutMedia -ss 00:00:00.000 -t " & TmpStrM & " -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "1." & Conv$
-            CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "2." & Conv$
+            CmdMid = "CutMedia -ss 00:00:00.000 -t " & TmpStrM & " -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "1." & Conv$
+            CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "2." & Conv$
         End If
 
         ' Which parts exist depends on the options. ChBE puts the source from the cut point in
@@ -187,13 +187,13 @@ Partial Public Class Form1
         If ChBE.Checked Then
             CmdMid = ""
             If ChSize.Checked Then
-                CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "1." & Conv$
+                CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "1." & Conv$
             Else
-                CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "1." & Conv$
+                CmdCut = "CutMedia -ss " & TmpStrM & ".000 -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " " & ShortPath(WorkDir) & "1." & Conv$
             End If
         Else
             If ChE.Checked Then
-                CmdMid = "CutMedia -ss " & TmpStrM & ".000 -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & IIf(ChSize.Checked, " -s " & StrW & ":" & StrH, "") & " " & ShortPath(WorkDir) & "1." & Conv$
+                CmdMid = "CutMedia -ss " & TmpStrM & ".000 -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & IIf(ChSize.Checked, " -s " & StrW & ":" & StrH, "") & " " & ShortPath(WorkDir) & "1." & Conv$
                 CmdCut = ""
             Else
                 If ChB.Checked Then
@@ -249,11 +249,11 @@ Partial Public Class Form1
         End If
 
         If ChSize.Checked Then
-            CmdTmp = "CutMedia -ss 00:00:00.000 -i " & Chr(34) & ShortPath(TmpVS) & TmpVE & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "tmp." & Conv$
+            CmdTmp = "CutMedia -ss 00:00:00.000 -i " & ControlChars.Quote & ShortPath(TmpVS) & TmpVE & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "tmp." & Conv$
         Else
             ' Without resizing, the inserted clip is scaled to the main video's own width and
             ' height from cells 6 and 7, so the joined parts share one frame size.
-            CmdTmp = "CutMedia -ss 00:00:00.000 -i " & Chr(34) & ShortPath(TmpVS) & TmpVE & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & LastStartT & ":" & LastStart & " " & ShortPath(WorkDir) & "tmp." & Conv$
+            CmdTmp = "CutMedia -ss 00:00:00.000 -i " & ControlChars.Quote & ShortPath(TmpVS) & TmpVE & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & LastStartT & ":" & LastStart & " " & ShortPath(WorkDir) & "tmp." & Conv$
         End If
 
         If ChBE.Checked Then
@@ -292,9 +292,9 @@ Partial Public Class Form1
             End If
 
             If ChSize.Checked Then
-                CmdEnd = "CutMedia -ss 00:00:00.000 -i " & Chr(34) & ShortPath(TmpVS) & TmpVE & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "2." & Conv$
+                CmdEnd = "CutMedia -ss 00:00:00.000 -i " & ControlChars.Quote & ShortPath(TmpVS) & TmpVE & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & StrW & ":" & StrH & " " & ShortPath(WorkDir) & "2." & Conv$
             Else
-                CmdEnd = "CutMedia -ss 00:00:00.000 -i " & Chr(34) & ShortPath(TmpVS) & TmpVE & Chr(34) & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & LastStartT & ":" & LastStart & " " & ShortPath(WorkDir) & "2." & Conv$
+                CmdEnd = "CutMedia -ss 00:00:00.000 -i " & ControlChars.Quote & ShortPath(TmpVS) & TmpVE & ControlChars.Quote & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & StrQ & " -s " & LastStartT & ":" & LastStart & " " & ShortPath(WorkDir) & "2." & Conv$
             End If
         End If
 
@@ -317,14 +317,14 @@ Partial Public Class Form1
             Shell(PF3, AppWinStyle.Hide)
         End If
 
-        TmpS = "CutMedia -i " & Chr(34) & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp.mp3"
+        TmpS = "CutMedia -i " & ControlChars.Quote & ShortPath(DG.Rows.Item(i).Cells(2).Value) & InFiles & maxLen & ControlChars.Quote & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp.mp3"
         Shell(TmpS, AppWinStyle.Hide)
 
-        TmpS = "CutMedia -i " & Chr(34) & ShortPath(HeadInfo) & StrSHead & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp1.mp3"
+        TmpS = "CutMedia -i " & ControlChars.Quote & ShortPath(HeadInfo) & StrSHead & ControlChars.Quote & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp1.mp3"
         Shell(TmpS, AppWinStyle.Hide)
 
         If ChBE.Checked Then
-            TmpS = "CutMedia -i " & Chr(34) & ShortPath(EBase) & StrSEnd & Chr(34) & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp2.mp3"
+            TmpS = "CutMedia -i " & ControlChars.Quote & ShortPath(EBase) & StrSEnd & ControlChars.Quote & " -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(WorkDir) & "tmp2.mp3"
             Shell(TmpS, AppWinStyle.Hide)
             PF3 = CmdEnd
             PF3 = Replace(PF3, "  ", " ")
@@ -465,16 +465,16 @@ Partial Public Class Form1
                     LogoY = LastEnd - NewLogoH
             End Select
 
-            TmpStr2 = " -i " & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & i & "\") & TmpTmp1 & " -filter_complex " & Chr(34) & "overlay=" & LogoX & ":" & LogoY & ":1" & Chr(34) & " -b 350K"
+            TmpStr2 = " -i " & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & i & "\") & TmpTmp1 & " -filter_complex " & ControlChars.Quote & "overlay=" & LogoX & ":" & LogoY & ":1" & ControlChars.Quote & " -b 350K"
             If TmpTmp1 = "" Then TmpStr2 = ""
         End If
 
         If ChLogo.Checked Then
-            TmpS = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list" & i & ".txt " & TmpStr2 & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & Chr(34) & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & i & "\") & InFiles & "." & ConvStr & Chr(34)
+            TmpS = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list" & i & ".txt " & TmpStr2 & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ControlChars.Quote & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & i & "\") & InFiles & "." & ConvStr & ControlChars.Quote
             Pfa = Strings.Left(StrDir, 3) & "Thrs\" & i & "\" & InFiles & "." & ConvStr
             AutoDir = Strings.Left(StrDir, 3) & "Thrs\" & i & "\"
         Else
-            TmpS = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list" & i & ".txt " & TmpStr2 & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & Chr(34) & ShortPath(PubOut & TmpBak) & InFiles & "." & ConvStr & Chr(34)
+            TmpS = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list" & i & ".txt " & TmpStr2 & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ControlChars.Quote & ShortPath(PubOut & TmpBak) & InFiles & "." & ConvStr & ControlChars.Quote
             Pfa = PubOut & TmpBak & InFiles & "." & ConvStr
             AutoDir = PubOut & TmpBak
         End If
@@ -591,7 +591,7 @@ Partial Public Class Form1
             TmpTmp = Pfa
             Pos = InStrRev(TmpTmp, "\")
             TmpName = "T" & Mid$(TmpTmp, Pos + 1)
-            TmpS = "CutMedia.exe -i " & ShortPath(WorkDir) & "m.mp3 -i " & Chr(34) & ShortPath(Strings.Left(TmpTmp, Pos)) & Mid$(TmpTmp, Pos + 1) & Chr(34) & " " & MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25 -q:v 0 " & Chr(34) & ShortPath(Strings.Left(TmpTmp, Pos)) & TmpName & Chr(34)
+            TmpS = "CutMedia.exe -i " & ShortPath(WorkDir) & "m.mp3 -i " & ControlChars.Quote & ShortPath(Strings.Left(TmpTmp, Pos)) & Mid$(TmpTmp, Pos + 1) & ControlChars.Quote & " " & MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25 -q:v 0 " & ControlChars.Quote & ShortPath(Strings.Left(TmpTmp, Pos)) & TmpName & ControlChars.Quote
             Shell(TmpS, AppWinStyle.Hide)
             LastVStr = ""
             Do Until Not CheckApplicationIsRunMe("CutMedia.exe")

@@ -329,7 +329,7 @@ Partial Public Class Form1
         System.Windows.Forms.Application.DoEvents()
         ' Join order for the encoder's concat list: with ChBE it is promo, tail, end clip.
         ' Otherwise it is head, promo, tail, each only if its command was built.
-        listText = "#" & "这是待合并的媒体文件列表" & Chr(13) & Chr(10)
+        listText = "#" & "这是待合并的媒体文件列表" & vbCrLf
         If ChBE.Checked Then
             listText = listText & "file '" & ShortPath(workDir) & "tmp." & ext & "'" & vbCrLf
             listText = listText & "file '" & ShortPath(workDir) & "1." & ext & "'" & vbCrLf
@@ -407,7 +407,7 @@ Partial Public Class Form1
                     overlayY = videoH - logoScaledH
             End Select
 
-            logoArg = " -i " & ShortPath(VB.Left(StrDir, 3) & "Thrs\" & rowIndex & "\") & logoFile & " -filter_complex " & Chr(34) & "overlay=" & overlayX & ":" & overlayY & ":" & "1" & Chr(34) & " -b 350K"
+            logoArg = " -i " & ShortPath(VB.Left(StrDir, 3) & "Thrs\" & rowIndex & "\") & logoFile & " -filter_complex " & ControlChars.Quote & "overlay=" & overlayX & ":" & overlayY & ":" & "1" & ControlChars.Quote & " -b 350K"
 
             ' No scaled logo file means no overlay at all.
             If logoFile = "" Then logoArg = ""
@@ -509,7 +509,7 @@ Partial Public Class Form1
             ' into m.mp3. That is muxed with the joined video into a "T"-prefixed file beside it,
             ' which then replaces the joined file if it was made.
             If ChSec.Checked Then
-                listText = "#" & "以下为待合并的音频列表" & Chr(13) & Chr(10)
+                listText = "#" & "以下为待合并的音频列表" & vbCrLf
                 If ChBE.Checked Then
                     listText = listText & "file '" & ShortPath(workDir) & "tmp1.mp3" & "'" & vbCrLf
                     listText = listText & "file '" & ShortPath(workDir) & "tmp.mp3" & "'" & vbCrLf
