@@ -62,22 +62,22 @@ Partial Public Class Form1
         End If
         Rc = MsgBox("是——添加待合并的嵌入视频列表" & vbCrLf & "否——添加片尾视频列表(须先启用合并在两端选项)" & vbCrLf & "注意：所有的文件名不能含空格，请手动删除空格更名后再加载！", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Information, "消息")
         If Rc = MsgBoxResult.Yes Then
-            Add = 1
+            AddTo = 1
         ElseIf Rc = MsgBoxResult.No And ChBE.Checked Then
-            Add = 2
+            AddTo = 2
         ElseIf Rc = MsgBoxResult.No And ChBE.Checked = False Then
             Beep()
             Exit Sub
         Else
             Exit Sub
         End If
-        ' Add has to be set before the shared add routine runs and set back to 0 afterwards.
+        ' AddTo has to be set before the shared add routine runs and set back to 0 afterwards.
         CmdAdd_Click(sender, e)
-        Add = 0
+        AddTo = 0
         Text = Me.Tag
     End Sub
 #End Region
-#Region "清空片尾文件列表"
+#Region "清空嵌入视频文件列表"
     Private Sub CmdAdClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdAdClear.Click
         Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation + MsgBoxStyle.DefaultButton2, "消息")
         If Rc = MsgBoxResult.Ok Then
@@ -94,7 +94,7 @@ Partial Public Class Form1
         End If
     End Sub
 #End Region
-#Region "清空嵌入视频文件列表"
+#Region "清空片尾文件列表"
     Private Sub CmdAdClearE_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdAdClearE.Click
         Rc = MsgBox("要清空列表吗？", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation + MsgBoxStyle.DefaultButton2, "消息")
         If Rc = MsgBoxResult.Ok Then
@@ -110,7 +110,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub CmdAdClearE_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdAdClearE.TextChanged
-        ' The button caption "清空" marks an empty embedded list, so random order is turned off.
+        ' The button caption "清空" marks an empty end list, so random order is turned off.
         If CmdAdClearE.Text = "清空" Then
             ChRndE.Enabled = False
             ChRnd.Checked = False

@@ -75,9 +75,8 @@ Partial Public Class Form1
     End Sub
 
     Private Sub GetMediaInfos()
-        Dim I As Long, S As String, J As String, E As Date
+        Dim I As Long, S As String, E As Date
         S = ""
-        J = ""
         E = Now()
         For I = 0 To CmbAd.Items.Count - 1
             S = S & CmbAd.Items(I) & vbCrLf
@@ -99,8 +98,7 @@ Partial Public Class Form1
             E = Now()
             Do
                 Application.DoEvents()
-                J = GetSetting(AppTitle, "Default", "Cmd", "")
-            Loop While DateDiff(DateInterval.Second, E, Now()) <= 1800 And J <> "Over"
+            Loop While DateDiff(DateInterval.Second, E, Now()) <= 1800 And GetSetting(AppTitle, "Default", "Cmd", "") <> "Over"
             ' Clears the flag so the next run does not see a stale "Over" and stop waiting at
             ' once.
             SaveSetting(AppTitle, "Default", "Cmd", "")
@@ -121,8 +119,7 @@ Partial Public Class Form1
             E = Now()
             Do
                 Application.DoEvents()
-                J = GetSetting(AppTitle, "Default", "Cmd", "")
-            Loop While DateDiff(DateInterval.Second, E, Now()) <= 1800 And J <> "Over"
+            Loop While DateDiff(DateInterval.Second, E, Now()) <= 1800 And GetSetting(AppTitle, "Default", "Cmd", "") <> "Over"
             SaveSetting(AppTitle, "Default", "Cmd", "")
             AdEnd = S
             ExistAdE = S
@@ -138,10 +135,10 @@ Partial Public Class Form1
             Exit Sub
         End If
         Dim I As Long, S, T, U, J, K As String, H As String, RowN As Long, B As Long
-        Dim Ss As String, C As Object, D As String, Npath As Long, Tm As Object, Ps() As String
+        Dim C As Object, D As String, CountBefore As Long, Tm As Object, Ps() As String
         OpenD.FileName = ""
         OpenD.Multiselect = True
-        If Add = 0 Then
+        If AddTo = 0 Then
             OpenD.Title = "添加文件（自动过滤重复的文件）"
         Else
             OpenD.Title = "添加广告视频（自动过滤重复的文件）"
@@ -159,9 +156,9 @@ Partial Public Class Form1
         CmdAd.Enabled = False
         CmdDo.Enabled = False
         CmdRead.Enabled = False
-        Npath = DG.Rows.Count
-        If Add = 1 Then Npath = CmbAd.Items.Count
-        If Add = 2 Then Npath = CmbAdE.Items.Count
+        CountBefore = DG.Rows.Count
+        If AddTo = 1 Then CountBefore = CmbAd.Items.Count
+        If AddTo = 2 Then CountBefore = CmbAdE.Items.Count
         CmdAdd.Enabled = False
         If OpenD.FileName <> "" Or MyDrop Then
             If MyDrop = True Then
@@ -182,7 +179,7 @@ Partial Public Class Form1
                 B = OpenD.FileNames.Count - 1
             End If
             For I = 0 To B
-                If Add <> 0 Then
+                If AddTo <> 0 Then
                     a = Replace(OpenD.FileNames(I), "/", "\")
                     Pos = InStrRev(a, "\")
                     U = Mid(a, Pos + 1)
@@ -205,9 +202,9 @@ Partial Public Class Form1
                     End If
                     ' A path counts as already present when it appears, with its closing vbCr,
                     ' inside ExistAd or ExistAdE. Those strings hold each added path followed by vbCr.
-                    If (InStr(1, ExistAd, a & vbCr) = 0 And Add = 1) Or (InStr(1, ExistAdE, a & vbCr) = 0 And Add = 2) Then
+                    If (InStr(1, ExistAd, a & vbCr) = 0 And AddTo = 1) Or (InStr(1, ExistAdE, a & vbCr) = 0 And AddTo = 2) Then
                         Me.Text = Me.Tag & "  正在添加文件..." & I + 1 & "/" & OpenD.FileNames.Count
-                        If Add = 1 Then
+                        If AddTo = 1 Then
                             CmbAd.Items.Add(a)
                             ExistAd = ExistAd & a & vbCr
                             AdBegins = ExistAd
@@ -262,25 +259,23 @@ Partial Public Class Form1
             Do
                 Me.Text = Me.Tag & "  正在读取媒体播放时长，请稍候..."
                 Application.DoEvents()
-                Ss = GetSetting(AppTitle, "Default", "Cmd", "")
-            Loop While DateDiff(DateInterval.Second, Tm, Now()) <= 1800 And Ss <> "Over"
+            Loop While DateDiff(DateInterval.Second, Tm, Now()) <= 1800 And GetSetting(AppTitle, "Default", "Cmd", "") <> "Over"
             SaveSetting(AppTitle, "Default", "Cmd", "")
-            If Add = 0 Then
-                a = ReadFile(TmpDir & "\tmp.tmp", "GB2312")
-                a = Split(a, vbCrLf)
+            If AddTo = 0 Then
+                a = Split(ReadFile(TmpDir & "\tmp.tmp", "GB2312"), vbCrLf)
                 ' Result line Rc is matched to row RowN + Rc. This only holds while the helper
                 ' writes its lines in the same order as the paths in K.
                 Rc = 0
-            ElseIf Add = 1 Then
+            ElseIf AddTo = 1 Then
                 AdInfoS = AdInfoS & ReadFile(TmpDir & "\tmp.tmp", "GB2312")
                 AdArr = Split(AdInfoS, vbCrLf)
-            ElseIf Add = 2 Then
+            ElseIf AddTo = 2 Then
                 AdEInfoS = AdEInfoS & ReadFile(TmpDir & "\tmp.tmp", "GB2312")
                 AdEArr = Split(AdEInfoS, vbCrLf)
             End If
             On Error Resume Next
             Kill(AppPath & "\tmp.tmp")
-            If Add = 0 Then
+            If AddTo = 0 Then
                 For I = RowN To DG.Rows.Count - 1
                     Me.Text = Me.Tag & "  载入媒体播放时长中，请稍候..." & Rc + 1 & "/" & DG.Rows.Count - RowN
                     ' Each result line is split on "|". The first field is the play time for
@@ -307,28 +302,28 @@ Partial Public Class Form1
                 End If
                 LMax.Text = MaxPlay
             End If
-            If DG.Rows.Count <> 0 Then CmdDel.Enabled = 1
+            If DG.Rows.Count <> 0 Then CmdDel.Enabled = True
         Else
             Beep()
         End If
         ' An unchanged clip count means every chosen file was skipped as a duplicate or a failed
         ' rename.
-        If (Add = 1 And Npath = CmbAd.Items.Count) Or (Add = 2 And Npath = CmbAdE.Items.Count) Then
+        If (AddTo = 1 And CountBefore = CmbAd.Items.Count) Or (AddTo = 2 And CountBefore = CmbAdE.Items.Count) Then
             Beep()
         Else
-            If Add = 1 Then
+            If AddTo = 1 Then
                 CmbAd.SelectedIndex = 0
                 CmdAdClear.Enabled = True
-            ElseIf Add = 2 Then
+            ElseIf AddTo = 2 Then
                 CmbAdE.SelectedIndex = 0
                 CmdAdClearE.Enabled = True
             Else
-                If DG.Rows.Count = Npath Then Beep()
+                If DG.Rows.Count = CountBefore Then Beep()
             End If
         End If
-        If Add = 1 Then
+        If AddTo = 1 Then
             CmdAdClear.Text = "清空 " & CmbAd.Items.Count
-        ElseIf Add = 2 Then
+        ElseIf AddTo = 2 Then
             CmdAdClearE.Text = "清空 " & CmbAdE.Items.Count
         End If
         If (DG.Rows.Count <> 0 And CmbAd.Items.Count <> 0 And ChBE.Checked = False) Or (DG.Rows.Count <> 0 And CmbAdE.Items.Count <> 0 And ChBE.Checked = True) Then
@@ -347,13 +342,11 @@ Partial Public Class Form1
     End Sub
 
     Private Sub CmdOut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdOut.Click
-        Dim Files As String
         ' Starts browsing at the drive root of the program folder, for example "C:\".
         FoldD.SelectedPath = Strings.Left(AppPath, 3)
         FoldD.ShowNewFolderButton = True
         If FoldD.ShowDialog() = DialogResult.Cancel Then Exit Sub
-        Files = FoldD.SelectedPath
-        LOut.Text = Files & "\"
+        LOut.Text = FoldD.SelectedPath & "\"
     End Sub
 
     Private Sub DG_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DG.DoubleClick

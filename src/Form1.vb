@@ -96,7 +96,7 @@ Partial Public Class Form1
     Friend WithEvents ChSameBit As System.Windows.Forms.CheckBox
     Friend WithEvents VBit As System.Windows.Forms.NumericUpDown
 
-    Dim Add As Integer
+    Dim AddTo As Integer
     Dim MeRun As Boolean
     Dim AdInfoS As String
     Dim AdEInfoS As String

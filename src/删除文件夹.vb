@@ -22,13 +22,13 @@ Module 删除文件夹
     ''' sOrder should hold one of the FO_ values; it is converted to a number when assigned to
     ''' wFunc.
     ''' </summary>
-    Public Function PathOperate(ByVal FormPath As String, ByVal ToPath As String, ByVal sOrder As String) As Boolean
+    Public Function PathOperate(ByVal FromPath As String, ByVal ToPath As String, ByVal sOrder As String) As Boolean
         Dim ReturnValue
         Dim MySHFile As SHFILEOPSTRUCT
         On Error Resume Next
         With MySHFile
             .wFunc = sOrder
-            .pFrom = FormPath '原文件
+            .pFrom = FromPath '原文件
             .pTo = ToPath '新文件路径
             '是和不删除或覆盖文件时给出的提示，发生错误不显示出来，操作目录时产生的提示
             .fFlags = FOF_NOCONFIRMATION Or FOF_SILENT Or FOF_NOERRORUI
