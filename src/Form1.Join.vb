@@ -13,24 +13,24 @@ Partial Public Class Form1
     Private Sub CmdDo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CmdDo.Click
         '交替添加片头片尾至待合并视频，并顺序合成一个文件
         Dim LTail As String
-        Dim SkipM As Boolean
+        Dim LenFail As Boolean
         Dim KeepDir As Boolean
-        Dim PX10 As Long
-        Dim PY10 As Long
-        Dim CutMstrT As Object
-        Dim NMed As Object
+        Dim ScaledW As Long
+        Dim ScaledH As Long
+        Dim SrcExt As Object
+        Dim FinalName As Object
         Dim JLEX As Boolean
-        Dim X20 As Long
-        Dim X21 As Long
+        Dim LogoLeft As Long
+        Dim LogoTop As Long
         Dim BufOut As Object
-        Dim StrAppPath0 As String
+        Dim WowCutMedia As String
         Dim mn As Long
         Dim CmdLine As String
-        Dim L3 As String
-        Dim L4 As String
-        Dim LMain As String
+        Dim LPart1 As String
+        Dim LPart2 As String
+        Dim LIntro As String
         Dim RunCut As String
-        Dim PreE As String
+        Dim ListBody As String
         Dim AdFile As String
         Dim AdEFile As String
         Dim AdPath As String
@@ -47,49 +47,49 @@ Partial Public Class Form1
         Dim First As Boolean
         Dim i As Long
         Dim Mci As Double
-        Dim APC As String
-        Dim CutMstr1 As String
+        Dim QualArg As String
+        Dim Part1Span As String
         Dim Mc As Double
         Dim LastI As Integer
         Dim L3s As String
         Dim L4s As String
         Dim Rep As Boolean = True
-        Dim endo As Long
+        Dim FailTotal As Long
         Dim InWork As Boolean
-        Dim ExtAdd1 As String
-        Dim ExtAdd2 As String
-        Dim ChM As Boolean
+        Dim Mp3Cmd1 As String
+        Dim Mp3Cmd2 As String
+        Dim MulDo As Boolean
         Dim LogoArg As String = ""
-        Dim Syim As String
+        Dim ScaledName As String
         Dim V1s As String
         Dim V2s As String
-        Dim VCh As Boolean
-        Dim VChE As Boolean
-        Dim Bh As String
-        Dim Fnn As String
+        Dim ReEncode As Boolean
+        Dim ReEncodeE As Boolean
+        Dim SizeH As String
+        Dim ScaledFile As String
         Dim NewName As String
-        Dim CutMdirT As Object
-        Dim Bl As String
+        Dim SrcName As Object
+        Dim SizeW As String
         Dim MNum As Long
         Dim OldOut As String
         Dim LastH As String
-        Dim Cmd6p As String = "mp4"
+        Dim JoinExt As String = "mp4"
         Dim LastW As String
-        Dim PX As String = ""
-        Dim PreM As String
+        Dim MirrorDir As String = ""
+        Dim JoinedFile As String
         Dim OldTo As String
         Dim OldFrom As String
-        Dim OldList As String
+        Dim IntroPart As String
         Dim Pbar As Double
-        Dim SizeM2 As Long
-        Dim DTSize As Object
-        Dim DTStartI As Object
-        Dim SizeM1 As Long
-        Dim Ns As Boolean
-        Dim W87 As Boolean
+        Dim FrameH As Long
+        Dim TargetH As Object
+        Dim TargetW As Object
+        Dim FrameW As Long
+        Dim ExtraWait As Boolean
+        Dim IsRm As Boolean
         Dim endt As Boolean
-        Dim v10 As Double
-        Dim CutMstr As Object
+        Dim LogoZoom As Double
+        Dim SrcFull As Object
         Dim StrFile As String
         Dim T1 As Object
         Dim T1S As Object
@@ -97,24 +97,24 @@ Partial Public Class Form1
         If ChKeep.Checked Then
             KeepDir = True
         End If
-        Syim = ""
+        ScaledName = ""
         V1s = ""
         V2s = ""
-        Fnn = ""
+        ScaledFile = ""
         L3s = ""
         L4s = ""
-        Dim Bsaf As String
-        Dim Bsa As String
+        Dim ClipDir As String
+        Dim ClipName As String
         Dim AllTime As Long
         ' Tab-terminated list of conversion types already tried, starting with the current
         ' one. The reprocessing step reads and extends it.
-        Dim CvType As String = CStr(CCType.SelectedIndex) & vbTab
+        Dim CvType As String = CCType.SelectedIndex & vbTab
         NoOut = False
         DoMeAg = False
         递归读取文件.TmpDir = String.Concat(Strings.Left(Environ("windir"), 3), "tmp")
         Dim SizeM As Double
         Dim SizeP As Double
-        Dim StrSMIdo As String
+        Dim OrigName As String
         Dim OldDir As String
         Dim NewDir As String
         Dim ExtName As String
@@ -125,7 +125,7 @@ Partial Public Class Form1
         Dim mStartTime As Date
         Dim RndA As Long
         Dim RndE As Long
-        Dim Sss As String
+        Dim CopyDest As String
         Dim Retry As Boolean
         Dim DT1 As Long
         Dim DT2 As Long
@@ -133,30 +133,29 @@ Partial Public Class Form1
         Dim x1 As Double
         Dim x2 As Double
         Dim x3 As Double
-        Dim OKT31 As Double
-        Dim B1Top As Double
-        Dim B2Top As Double
-        Dim B3Top As Double
+        Dim OutSecs As Double
+        Dim MainSecs As Double
+        Dim AdSecs As Double
+        Dim AdESecs As Double
         Dim endm As Long
         Dim AdText As String
         Dim AdEText As String
-        Dim i10 As Integer
-        Dim ChMm As Boolean
+        Dim SlotNo As Integer
+        Dim CutStarted As Boolean
         Dim CountRun As Integer
         Dim mcount As Boolean
         Dim Thread0, Thread1, Thread2, Thread3, Thread4, Thread5, Thread6, Thread7 As Thread
         Dim j As Integer
         Dim k As Integer
         Dim LenFile As String
-        Dim BufEm As String
         Dim MedFile As String
         Dim SaveM As String
         Dim ChkFile As Object
         Dim DelFile As String
         Dim RunMe As Boolean
         Dim jj As Integer
-        Dim Md As String
-        Dim BufCm As Boolean
+        Dim RowFile As String
+        Dim TypeFound As Boolean
         Dim Fic As Integer
         Dim Ftcc As Integer
         Dim oc As Integer
@@ -187,16 +186,16 @@ Partial Public Class Form1
             LLogo.Select()
             Exit Sub
         End If
-        ChM = ChMulDo.Checked
-        endo = 0
+        MulDo = ChMulDo.Checked
+        FailTotal = 0
         BufOut = String.Concat(Environ("windir"), "\System32\CutMedia.exe")
-        StrAppPath0 = String.Concat(Environ("windir"), "\syswow64\CutMedia.exe")
+        WowCutMedia = String.Concat(Environ("windir"), "\syswow64\CutMedia.exe")
         ' The command lines call CutMedia by its bare name, so it must be found on the process
         ' search path. Only a copy in System32 is accepted; when the file sits elsewhere, the
         ' user is shown where to copy it from.
-        If Dir(BufOut) = "" And Dir(StrAppPath0) <> "" Then
-            MsgBox(String.Concat("资源文件缺失，请将", StrAppPath0, "复制到system32下后重试。"), MsgBoxStyle.Critical, "消息")
-            Shell(String.Concat("explorer.exe /select, ", StrAppPath0), AppWinStyle.NormalFocus)
+        If Dir(BufOut) = "" And Dir(WowCutMedia) <> "" Then
+            MsgBox(String.Concat("资源文件缺失，请将", WowCutMedia, "复制到system32下后重试。"), MsgBoxStyle.Critical, "消息")
+            Shell(String.Concat("explorer.exe /select, ", WowCutMedia), AppWinStyle.NormalFocus)
             Exit Sub
         End If
         If Dir(BufOut) = "" And Dir(String.Concat(AppPath, "CutMedia.exe")) <> "" Then
@@ -217,10 +216,10 @@ Partial Public Class Form1
         BufOut = Split(CmbSize.Text & "×", "×")
         If Val(BufOut(0)) < 114 Then BufOut(0) = 114
         If Val(BufOut(1)) < 112 Then BufOut(1) = 112    '最小分辨率为114*112
-        Bl = BufOut(0)
-        Bh = BufOut(1)
-        NewWW = Bl
-        NewHH = Bh
+        SizeW = BufOut(0)
+        SizeH = BufOut(1)
+        NewWW = SizeW
+        NewHH = SizeH
         ' Once executed, On Error Resume Next stays in force for the rest of this procedure,
         ' so runtime errors anywhere below are skipped silently. Each repeat of the statement
         ' also clears Err, so an Err.Number check only reflects the statements after the
@@ -266,7 +265,7 @@ Partial Public Class Form1
         CmdAdClearE.Enabled = False
         CmdUpdate.Enabled = False
         F1.Enabled = False
-        VCh = True
+        ReEncode = True
         TMid.Text = TS1.Text
         Application.DoEvents()    '放弃控制权，使VB处理完拖放队列中的所有事件。
         GetMediaInfos()
@@ -276,7 +275,7 @@ Partial Public Class Form1
         For i = Fi - 1 To 0 Step -1
             BufOut = DG.Rows(i).Cells(5).Value
             Pos = InStrRev(BufOut, "\")
-            StrSMIdo = Mid(BufOut, Pos + 1)      '备份原始文件名
+            OrigName = Mid(BufOut, Pos + 1)      '备份原始文件名
             NewName = Mid(BufOut, Pos + 1)
             DG.Rows(i).Cells(4).Value = ""
             NewName = Replace(DG.Rows(i).Cells(0).Value, " ", "")
@@ -285,14 +284,14 @@ Partial Public Class Form1
                 NewDir = ShortPath(DG.Rows(i).Cells(2).Value)
                 ExtName = Mid(DG.Rows(i).Cells(1).Value, 2)
                 On Error Resume Next
-                Rename(String.Concat(OldDir, StrSMIdo), String.Concat(NewDir, NewName, ExtName))
+                Rename(String.Concat(OldDir, OrigName), String.Concat(NewDir, NewName, ExtName))
                 If Err.Number <> 0 Then
                     ' The second attempt drops the last character of the stored original name.
                     ' If that also fails, the row is removed and the file count label is
                     ' updated.
-                    StrSMIdo = Strings.Left(StrSMIdo, Len(StrSMIdo) - 1)
+                    OrigName = Strings.Left(OrigName, Len(OrigName) - 1)
                     On Error Resume Next
-                    Rename(String.Concat(OldDir, StrSMIdo), String.Concat(NewDir, NewName, ExtName))
+                    Rename(String.Concat(OldDir, OrigName), String.Concat(NewDir, NewName, ExtName))
                 End If
                 If Err.Number = 0 Then
                     DG.Rows(i).Cells(0).Value = NewName
@@ -311,11 +310,11 @@ Partial Public Class Form1
         Mc = 0
         Mci = Fi - 1
         mn = Mc
-        APC = String.Concat(" -q:v ", TQ.Text, " ")
+        QualArg = String.Concat(" -q:v ", TQ.Text, " ")
         Rnd1 = 1
         ' Repeats only when the user chooses to reprocess failures with another output type.
         Do
-            endo = 0
+            FailTotal = 0
             OldOut = LOut.Text
             mn = 0
             MNum = 0
@@ -399,18 +398,18 @@ Partial Public Class Form1
                     ' Multi-task mode: row i goes to slot i Mod ThN, and only slots 0 to 7
                     ' have a thread routine. The arguments are joined with "*", which cannot
                     ' appear in a Windows file name, so the worker can split them apart again.
-                    If ChM Then
+                    If MulDo Then
                         AdI = CmbAd.SelectedIndex
                         AdEI = CmbAdE.SelectedIndex
                         AdText = CmbAd.Text
                         AdEText = CmbAdE.Text
                         TPosStart = TMid.Text
                         DG.Rows(i).Cells(4).Value = ""
-                        i10 = i Mod ThN.Value
+                        SlotNo = i Mod ThN.Value
                         On Error Resume Next
                         ' Each slot works in its own folder Thrs\<slot> under the drive root,
                         ' which is cleared before the slot is reused.
-                        PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs\", i10), Nothing, FO_DELETE)
+                        PathOperate(String.Concat(Strings.Left(StrDir, 3), "Thrs\", SlotNo), Nothing, FO_DELETE)
                         Select Case i Mod ThN.Value
                             Case 0
                                 Thread0 = New Thread(AddressOf MulDoTask0) '建立线程对象并指定其任务。
@@ -446,9 +445,9 @@ Partial Public Class Form1
                         If (i + 1) Mod Val(ThN.Value) = 0 Then
                             If First Then
                                 Do
-                                    ChMm = CheckApplicationIsRunMe("CutMedia.exe")
+                                    CutStarted = CheckApplicationIsRunMe("CutMedia.exe")
                                     Application.DoEvents()
-                                Loop Until ChMm
+                                Loop Until CutStarted
                                 First = False
                             End If
                             MyNext = False
@@ -487,26 +486,26 @@ Partial Public Class Form1
                         ' character, 2 folder, 3 duration, 4 status, 5 original full path, 6
                         ' width, 7 height. Mid(…, 2) removes the extra character; removing one
                         ' more character gives the bare extension.
-                        CutMstrT = Mid(DG.Rows(i).Cells(1).Value, 2)
-                        CutMdirT = DG.Rows(i).Cells(0).Value
-                        CutMstr = DG.Rows(i).Cells(2).Value & CutMdirT & CutMstrT
+                        SrcExt = Mid(DG.Rows(i).Cells(1).Value, 2)
+                        SrcName = DG.Rows(i).Cells(0).Value
+                        SrcFull = DG.Rows(i).Cells(2).Value & SrcName & SrcExt
                         If ChConv.Checked Then
                             CmbOutConvTypeText = CCType.Text
                         Else
-                            CmbOutConvTypeText = LCase(Mid(CutMstrT, 2))
+                            CmbOutConvTypeText = LCase(Mid(SrcExt, 2))
                         End If
                         If KeepDir Then
                             ' KeepDir mirrors the source folder under the output folder.
                             ' Mid(…, 3) drops the drive letter and colon, e.g. "D:\Video\A\"
                             ' gives "\Video\A\".
-                            PX = Mid(DG.Rows(i).Cells(2).Value, 3)
-                            If PathFileExists(String.Concat(LOut.Text, PX)) = 0 Then
-                                MakeSureDirectoryPathExists(String.Concat(LOut.Text, PX, "\"))
+                            MirrorDir = Mid(DG.Rows(i).Cells(2).Value, 3)
+                            If PathFileExists(String.Concat(LOut.Text, MirrorDir)) = 0 Then
+                                MakeSureDirectoryPathExists(String.Concat(LOut.Text, MirrorDir, "\"))
                             End If
                         End If
-                        StrFile = CutMstr
-                        W87 = False
-                        If InStr(".rmvb .rm", LCase(CutMstrT)) <> 0 Then W87 = True
+                        StrFile = SrcFull
+                        IsRm = False
+                        If InStr(".rmvb .rm", LCase(SrcExt)) <> 0 Then IsRm = True
                         Pos = InStrRev(DG.Rows(i).Cells(3).Value, ".")
                         ' The duration cell carries a fractional part, so it is cut at the
                         ' last "." before CDate. ToTal becomes the seconds from the split
@@ -526,7 +525,7 @@ Partial Public Class Form1
                         ' The poll has no time limit, so the helper has to overwrite the value
                         ' every time.
                         If OmitPlay Then
-                            SaveSetting(AppTitle, "Default", "Cmd", "V" & CutMstr)
+                            SaveSetting(AppTitle, "Default", "Cmd", "V" & SrcFull)
                             Shell(String.Concat(AppPath, "GetMediaTime.exe"), AppWinStyle.Hide)
                             Do
                                 Application.DoEvents()    '放弃控制权，使VB处理完拖放队列中的所有事件。
@@ -535,7 +534,7 @@ Partial Public Class Form1
                             SaveSetting(AppTitle, "Default", "Cmd", "")
                             DG.Rows(i).Cells(3).Value = Pos            '获取完毕，回写时间
                         End If
-                        CutMstr1 = " -ss " & T1S & " -t " & TMid.Text & " "
+                        Part1Span = " -ss " & T1S & " -t " & TMid.Text & " "
                         Pos = InStrRev(CmbAd.Text, "\")
                         ' AdFile keeps its leading "\" and AdPath has none, so
                         ' ShortPath(AdPath) & AdFile joins them back together.
@@ -549,8 +548,8 @@ Partial Public Class Form1
                         ' SadExt first holds the position of the last "." and the next line
                         ' turns it into the lower-case extension. VSadExt and ESadExt work the
                         ' same way.
-                        SadExt = InStrRev(CutMstr, ".")
-                        SadExt = LCase(Mid(CutMstr, SadExt + 1))
+                        SadExt = InStrRev(SrcFull, ".")
+                        SadExt = LCase(Mid(SrcFull, SadExt + 1))
                         VSadExt = InStrRev(CmbAd.Text, ".")
                         VSadExt = LCase(Mid(CmbAd.Text, VSadExt + 1))
                         ESadExt = InStrRev(CmbAdE.Text, ".")
@@ -564,16 +563,16 @@ Partial Public Class Form1
                         LogoArg = ""
                         V1s = ""
                         V2s = ""
-                        SrcFile = DG.Rows(i).Cells(2).Value & CutMdirT & CutMstrT
+                        SrcFile = DG.Rows(i).Cells(2).Value & SrcName & SrcExt
                         ' Every piece gets the same bitrate, audio rate, 25 fps and quality,
                         ' and with ChSize the same frame size, so the join receives matching
                         ' streams.
                         If ChSize.Checked Then
-                            L3 = "CutMedia -ss 00:00:00.000 -t " & TMid.Text & " -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & " -y -b 1530k -ab 192k -ar 44100 -r 25 " & APC & " -s " & Bl & ":" & Bh & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
-                            L4 = "CutMedia -ss " & TMid.Text & ".000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " -s " & Bl & ":" & Bh & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
+                            LPart1 = "CutMedia -ss 00:00:00.000 -t " & TMid.Text & " -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & " -y -b 1530k -ab 192k -ar 44100 -r 25 " & QualArg & " -s " & SizeW & ":" & SizeH & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
+                            LPart2 = "CutMedia -ss " & TMid.Text & ".000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & SizeW & ":" & SizeH & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
                         Else
-                            L3 = "CutMedia -ss 00:00:00.000 -t " & TMid.Text & " -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
-                            L4 = "CutMedia -ss " & TMid.Text & ".000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
+                            LPart1 = "CutMedia -ss 00:00:00.000 -t " & TMid.Text & " -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
+                            LPart2 = "CutMedia -ss " & TMid.Text & ".000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
                         End If
                         ' Layout for each mode, matching the join list written further down.
                         ' ChBE: the whole main video becomes 1, placed between the intro (tmp)
@@ -583,96 +582,96 @@ Partial Public Class Form1
                         ' dropped when the split sits at the start (Tag 0), and part 2 when
                         ' the split is at or past the end.
                         If ChBE.Checked Then
-                            L3 = ""
+                            LPart1 = ""
                             If ChSize.Checked Then
-                                L4 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " -s " & Bl & ":" & Bh & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
+                                LPart2 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & SizeW & ":" & SizeH & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
                             Else
-                                L4 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
+                                LPart2 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
                             End If
                         Else
                             If ChE.Checked Then
-                                L3 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & IIf(ChSize.Checked, " -s " & Bl & ":" & Bh, "") & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
-                                L4 = ""
+                                LPart1 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ " & LogoArg & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & IIf(ChSize.Checked, " -s " & SizeW & ":" & SizeH, "") & " """ & ShortPath(FrDir) & "1." & CmbOutConvTypeText & """"
+                                LPart2 = ""
                             Else
                                 If ChB.Checked Then
-                                    L3 = ""
+                                    LPart1 = ""
                                 Else
-                                    If TMid.Tag = 0 Then L3 = ""
+                                    If TMid.Tag = 0 Then LPart1 = ""
                                     BufOut = DG.Rows(i).Cells(3).Value
                                     ' Comparing times as strings only orders them correctly
                                     ' when both use the same zero-padded hh:mm:ss layout. The
                                     ' start check and the split-point wrap below rely on the
                                     ' same rule.
-                                    If TMid.Text >= BufOut Then L4 = ""
+                                    If TMid.Text >= BufOut Then LPart2 = ""
                                 End If
                             End If
                         End If
                         Pos = InStrRev(CmbAd.Text, "\")
-                        Bsaf = Strings.Left(CmbAd.Text, Pos)
-                        Bsa = Mid(CmbAd.Text, Pos + 1)
-                        DTStartI = DG.Rows(i).Cells(6).Value
-                        DTSize = DG.Rows(i).Cells(7).Value
+                        ClipDir = Strings.Left(CmbAd.Text, Pos)
+                        ClipName = Mid(CmbAd.Text, Pos + 1)
+                        TargetW = DG.Rows(i).Cells(6).Value
+                        TargetH = DG.Rows(i).Cells(7).Value
                         BufOut = AdArr(CmbAd.SelectedIndex)
                         If BufOut = "" Then GoTo L2
                         BufOut = Split(BufOut, "|")
                         If ChSize.Checked Then
-                            DTStartI = Bl
-                            DTSize = Bh
+                            TargetW = SizeW
+                            TargetH = SizeH
                         End If
-                        If DTStartI <> LastW Or DTSize <> LastH Then
-                            LastW = DTStartI
-                            LastH = DTSize
-                            VCh = True
+                        If TargetW <> LastW Or TargetH <> LastH Then
+                            LastW = TargetW
+                            LastH = TargetH
+                            ReEncode = True
                         Else
-                            VCh = False                '如果下一个还是原来的内容，则不检测
+                            ReEncode = False                '如果下一个还是原来的内容，则不检测
                         End If
-                        ' Only this second test decides VCh: the intro is re-encoded when its
+                        ' Only this second test decides ReEncode: the intro is re-encoded when its
                         ' stored width, height or extension differs from the target, else copied
                         ' as it is. The earlier test still updates LastW and LastH.
-                        If DTStartI <> BufOut(1) Or DTSize <> BufOut(2) Or VSadExt <> CmbOutConvTypeText.ToLower() Then
-                            VCh = True
+                        If TargetW <> BufOut(1) Or TargetH <> BufOut(2) Or VSadExt <> CmbOutConvTypeText.ToLower() Then
+                            ReEncode = True
                         Else
-                            VCh = False
+                            ReEncode = False
                         End If
                         If ChSize.Checked Then
                             ' The intro is scaled to the main video's frame size, or to the
                             ' chosen size, so it matches the parts it is joined with. SizeM is
                             ' the pixel count used for the size estimate.
-                            LMain = String.Concat("CutMedia -ss 00:00:00.000 -i """, ShortPath(Bsaf), Bsa, """ ", V1s, "  -y -b 1530k -ab 192k -ar 44100 -r 25  ", APC, " -s ", Bl, ":", Bh, " """, ShortPath(FrDir), "tmp.", CmbOutConvTypeText, """")
-                            SizeM = Bl * Bh
+                            LIntro = String.Concat("CutMedia -ss 00:00:00.000 -i """, ShortPath(ClipDir), ClipName, """ ", V1s, "  -y -b 1530k -ab 192k -ar 44100 -r 25  ", QualArg, " -s ", SizeW, ":", SizeH, " """, ShortPath(FrDir), "tmp.", CmbOutConvTypeText, """")
+                            SizeM = SizeW * SizeH
                         Else
-                            LMain = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(Bsaf) & Bsa & """ " & V1s & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " -s " & DTStartI & ":" & DTSize & " """ & ShortPath(FrDir) & "tmp." & CmbOutConvTypeText & """"
-                            SizeM = DTStartI * DTSize
+                            LIntro = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """ " & V1s & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & TargetW & ":" & TargetH & " """ & ShortPath(FrDir) & "tmp." & CmbOutConvTypeText & """"
+                            SizeM = TargetW * TargetH
                         End If
 
                         If ChBE.Checked Then
                             Pos = InStrRev(CmbAdE.Text, "\")
-                            Bsaf = Strings.Left(CmbAdE.Text, Pos)
-                            Bsa = Mid(CmbAdE.Text, Pos + 1)
-                            DTStartI = DG.Rows(i).Cells(6).Value
-                            DTSize = DG.Rows(i).Cells(7).Value
+                            ClipDir = Strings.Left(CmbAdE.Text, Pos)
+                            ClipName = Mid(CmbAdE.Text, Pos + 1)
+                            TargetW = DG.Rows(i).Cells(6).Value
+                            TargetH = DG.Rows(i).Cells(7).Value
                             BufOut = AdEArr(CmbAdE.SelectedIndex)
                             BufOut = Split(BufOut, "|")
                             If ChSize.Checked Then
-                                DTStartI = Bl
-                                DTSize = Bh
+                                TargetW = SizeW
+                                TargetH = SizeH
                             End If
-                            If DTStartI <> LastW Or DTSize <> LastH Then
-                                LastW = DTStartI
-                                LastH = DTSize
-                                VChE = True
+                            If TargetW <> LastW Or TargetH <> LastH Then
+                                LastW = TargetW
+                                LastH = TargetH
+                                ReEncodeE = True
                             Else
-                                VChE = False                '如果下一个还是原来的内容，则不检测
+                                ReEncodeE = False                '如果下一个还是原来的内容，则不检测
                             End If
-                            If DTStartI <> BufOut(1) Or DTSize <> BufOut(2) Or (ChBE.Checked And ESadExt <> CmbOutConvTypeText.ToLower() And ESadExt <> "") Then
-                                VChE = True
+                            If TargetW <> BufOut(1) Or TargetH <> BufOut(2) Or (ChBE.Checked And ESadExt <> CmbOutConvTypeText.ToLower() And ESadExt <> "") Then
+                                ReEncodeE = True
                             Else
-                                VChE = False
+                                ReEncodeE = False
                             End If
                             If ChSize.Checked Then
-                                LTail = String.Concat("CutMedia -ss 00:00:00.000 -i """, ShortPath(Bsaf), Bsa, """ ", V2s, "  -y -b 1530k -ab 192k -ar 44100 -r 25  ", APC, " -s ", Bl, ":", Bh, " """, ShortPath(FrDir), "2.", CmbOutConvTypeText, """")
+                                LTail = String.Concat("CutMedia -ss 00:00:00.000 -i """, ShortPath(ClipDir), ClipName, """ ", V2s, "  -y -b 1530k -ab 192k -ar 44100 -r 25  ", QualArg, " -s ", SizeW, ":", SizeH, " """, ShortPath(FrDir), "2.", CmbOutConvTypeText, """")
                             Else
-                                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(Bsaf) & Bsa & """ " & V2s & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & APC & " -s " & DTStartI & ":" & DTSize & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
+                                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """ " & V2s & "  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & TargetW & ":" & TargetH & " """ & ShortPath(FrDir) & "2." & CmbOutConvTypeText & """"
                             End If
                             Application.DoEvents()
                         End If
@@ -687,9 +686,9 @@ Partial Public Class Form1
                         Do
                             OldTo = String.Concat(FrDir, "1.", CmbOutConvTypeText)
                             OldFrom = String.Concat(FrDir, "2.", CmbOutConvTypeText)
-                            OldList = String.Concat(FrDir, "tmp.", CmbOutConvTypeText)
-                            PreM = OldTo
-                            CmdLine = L3
+                            IntroPart = String.Concat(FrDir, "tmp.", CmbOutConvTypeText)
+                            JoinedFile = OldTo
+                            CmdLine = LPart1
                             CmdLine = Replace(CmdLine, "  ", " ")
                             CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
                             If CmdLine <> "" Then
@@ -706,7 +705,7 @@ Partial Public Class Form1
                                     Shell(CmdLine, AppWinStyle.Hide)
                                 End If
                             End If
-                            CmdLine = L4
+                            CmdLine = LPart2
                             CmdLine = Replace(CmdLine, "  ", " ")
                             CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
                             If CmdLine <> "" Then
@@ -714,7 +713,7 @@ Partial Public Class Form1
                                     Shell(CmdLine, AppWinStyle.Hide)
                                 End If
                             End If
-                            RunCut = "CutMedia -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & CutMdirT & CutMstrT & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(FrDir) & "tmp.mp3"
+                            RunCut = "CutMedia -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(FrDir) & "tmp.mp3"
                             If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
                             RunCut = String.Concat("CutMedia -i """, ShortPath(AdPath), AdFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp1.mp3")         '把片头音频转为mp3
                             If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
@@ -728,16 +727,16 @@ Partial Public Class Form1
                                     Shell(LTail, AppWinStyle.Hide)
                                 End If
                             End If
-                            If VCh Then
-                                CmdLine = LMain
-                                PreM = OldList
+                            If ReEncode Then
+                                CmdLine = LIntro
+                                JoinedFile = IntroPart
                                 CmdLine = Replace(CmdLine, "  ", " ")
                                 CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
                                 If Not Retry Or Retry And DT3 = 0 Then
                                     Shell(CmdLine, AppWinStyle.Hide)
                                 End If
                             Else
-                                FileCopy(CmbAd.Text, OldList)
+                                FileCopy(CmbAd.Text, IntroPart)
                             End If
                             ' Size estimate in MB: a cubic in log10 of the pixel count, scaled
                             ' by the expected length in 63-second units. Example: 640×360 =
@@ -801,7 +800,7 @@ Partial Public Class Form1
                         ' A piece is still empty after two passes. The row is marked failed
                         ' without output, and NoOut makes the final prompt offer reprocessing.
                         If Retry Then
-                            endo = endo + 1
+                            FailTotal = FailTotal + 1
                             DG.Rows(i).Cells(4).Value = "主或从视频无法处理，失败，无输出"
                             NoOut = True                                         '记录标志，输出完毕后，询问是否重新处理失败视频
                             Retry = False
@@ -810,102 +809,101 @@ Partial Public Class Form1
 999:
                         If ChLogo.Checked Then
                             If ChSize.Checked Then
-                                SizeM1 = Bl
-                                SizeM2 = Bh
+                                FrameW = SizeW
+                                FrameH = SizeH
                             Else
-                                SizeM1 = DG.Rows(i).Cells(6).Value
-                                SizeM2 = DG.Rows(i).Cells(7).Value
+                                FrameW = DG.Rows(i).Cells(6).Value
+                                FrameH = DG.Rows(i).Cells(7).Value
                             End If
-                            v10 = 1
+                            LogoZoom = 1
                             ' Logo scale: when the logo is wider or taller than the frame, or
-                            ' covers more than 30% of its area, v10 scales its width to 30% of
+                            ' covers more than 30% of its area, LogoZoom scales its width to 30% of
                             ' the frame width. Example: a 1300 px wide logo on 1280×720 gives
-                            ' v10 = 1280 × 0.3 / 1300 ≈ 0.295, about 384 px.
-                            If LogoW >= SizeM1 Or LogoH >= SizeM2 Or LogoW * LogoH > SizeM1 * SizeM2 * 0.3 Then   '原图比视频分辨率大，或面积超过视频30%，则缩小
-                                v10 = SizeM1 * 0.3 / LogoW
+                            ' LogoZoom = 1280 × 0.3 / 1300 ≈ 0.295, about 384 px.
+                            If LogoW >= FrameW Or LogoH >= FrameH Or LogoW * LogoH > FrameW * FrameH * 0.3 Then   '原图比视频分辨率大，或面积超过视频30%，则缩小
+                                LogoZoom = FrameW * 0.3 / LogoW
                             End If
-                            Syim = ImageScale(FrDir, PX10, PY10, Fnn, v10)
+                            ScaledName = ImageScale(FrDir, ScaledW, ScaledH, ScaledFile, LogoZoom)
                             ' CmbLogo indexes 0..5 give offsets for right/bottom, right/top,
                             ' left/top, left/bottom, centre/top and centre/bottom, computed
-                            ' from the frame size and PX10/PY10. When ImageScale returns no
+                            ' from the frame size and ScaledW/ScaledH. When ImageScale returns no
                             ' file name, no overlay is added.
                             Select Case CmbLogo.SelectedIndex
                                 Case 0
-                                    X20 = SizeM1 - PX10
-                                    X21 = SizeM2 - PY10
+                                    LogoLeft = FrameW - ScaledW
+                                    LogoTop = FrameH - ScaledH
                                 Case 1
-                                    X20 = SizeM1 - PX10
-                                    X21 = 0
+                                    LogoLeft = FrameW - ScaledW
+                                    LogoTop = 0
                                 Case 2
-                                    X20 = 0
-                                    X21 = 0
+                                    LogoLeft = 0
+                                    LogoTop = 0
                                 Case 3
-                                    X20 = 0
-                                    X21 = SizeM2 - PY10
+                                    LogoLeft = 0
+                                    LogoTop = FrameH - ScaledH
                                 Case 4
-                                    X20 = (SizeM1 - PX10) / 2
-                                    X21 = 0
+                                    LogoLeft = (FrameW - ScaledW) / 2
+                                    LogoTop = 0
                                 Case 5
-                                    X20 = (SizeM1 - PX10) / 2
-                                    X21 = SizeM2 - PY10
+                                    LogoLeft = (FrameW - ScaledW) / 2
+                                    LogoTop = FrameH - ScaledH
                             End Select
-                            LogoArg = String.Concat(" -i ", ShortPath(FrDir), Syim, " -filter_complex ""overlay=", X20, ":", X21, ":1"" -b 350K")
-                            If Syim = "" Then LogoArg = ""
+                            LogoArg = String.Concat(" -i ", ShortPath(FrDir), ScaledName, " -filter_complex ""overlay=", LogoLeft, ":", LogoTop, ":1"" -b 350K")
+                            If ScaledName = "" Then LogoArg = ""
                         End If
                         InWork = True
-                        PreE = String.Concat("#这是待合并的媒体文件列表", vbNewLine)
+                        ListBody = String.Concat("#这是待合并的媒体文件列表", vbNewLine)
                         If ChBE.Checked Then
-                            PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp.", CmbOutConvTypeText, "'" & vbNewLine)
-                            PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "1.", CmbOutConvTypeText, "'" & vbNewLine)
-                            PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "2.", CmbOutConvTypeText, "'" & vbNewLine)
+                            ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp.", CmbOutConvTypeText, "'" & vbNewLine)
+                            ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "1.", CmbOutConvTypeText, "'" & vbNewLine)
+                            ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "2.", CmbOutConvTypeText, "'" & vbNewLine)
                         Else
-                            If L3 <> "" Then
-                                PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "1.", CmbOutConvTypeText, "'" & vbNewLine)
+                            If LPart1 <> "" Then
+                                ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "1.", CmbOutConvTypeText, "'" & vbNewLine)
                             End If
-                            PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp.", CmbOutConvTypeText, "'" & vbNewLine)
-                            If L4 <> "" Then
-                                PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "2.", CmbOutConvTypeText, "'" & vbNewLine)
+                            ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp.", CmbOutConvTypeText, "'" & vbNewLine)
+                            If LPart2 <> "" Then
+                                ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "2.", CmbOutConvTypeText, "'" & vbNewLine)
                             End If
                         End If
-                        WriteToFile(String.Concat(递归读取文件.TmpDir, "\list.txt"), PreE, "GB2312")
+                        WriteToFile(String.Concat(递归读取文件.TmpDir, "\list.txt"), ListBody, "GB2312")
                         ' Avoids a clash with an existing output name by appending hour,
                         ' minute and second without padding, e.g. 9:05:03 gives "_重名953".
                         ' DoMeAg skips this. The output is first written into FrDir and moved
                         ' into the output folder after the checks.
-                        If Dir(LOut.Text & PX & CutMdirT & "." & Cmd6p) <> "" And Not DoMeAg Then
-                            BufEm = Now.Hour & Now.Minute & Now.Second
-                            CutMdirT = CutMdirT & "_重名" & BufEm
+                        If Dir(LOut.Text & MirrorDir & SrcName & "." & JoinExt) <> "" And Not DoMeAg Then
+                            SrcName = SrcName & "_重名" & Now.Hour & Now.Minute & Now.Second
                         End If
-                        CmdLine = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list.txt " & LogoArg & " " & MyVBit & "  -y  -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(FrDir) & CutMdirT & "." & Cmd6p
-                        PreM = FrDir & CutMdirT & "." & Cmd6p
+                        CmdLine = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list.txt " & LogoArg & " " & MyVBit & "  -y  -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(FrDir) & SrcName & "." & JoinExt
+                        JoinedFile = FrDir & SrcName & "." & JoinExt
                         CmdLine = Replace(CmdLine, "  ", " ")
                         CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
                         Shell(CmdLine, AppWinStyle.Hide)
                         If ChBE.Checked = False Then
                             On Error Resume Next
                             FileCopy(String.Concat(FrDir, "\tmp.mp3"), String.Concat(FrDir, "\M.mp3"))
-                            CutMstr1 = String.Concat(" -ss 00:00:00 -t ", TMid.Text, " ")
-                            ExtAdd1 = ""
-                            ExtAdd2 = ""
+                            Part1Span = String.Concat(" -ss 00:00:00 -t ", TMid.Text, " ")
+                            Mp3Cmd1 = ""
+                            Mp3Cmd2 = ""
                             If ChB.Checked Or ChE.Checked Then
-                                ExtAdd1 = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3"))
-                                Shell(ExtAdd1, AppWinStyle.Hide)
+                                Mp3Cmd1 = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3"))
+                                Shell(Mp3Cmd1, AppWinStyle.Hide)
                             Else
-                                If L3 <> "" Then
-                                    ExtAdd1 = String.Concat("CutMedia ", CutMstr1, " -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp.mp3")
+                                If LPart1 <> "" Then
+                                    Mp3Cmd1 = String.Concat("CutMedia ", Part1Span, " -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp.mp3")
                                 End If
-                                If L4 <> "" Then
-                                    ExtAdd2 = String.Concat("CutMedia -ss ", TMid.Text, ".000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp2.mp3")
+                                If LPart2 <> "" Then
+                                    Mp3Cmd2 = String.Concat("CutMedia -ss ", TMid.Text, ".000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp2.mp3")
                                 End If
-                                If L3 <> "" Then
-                                    Shell(ExtAdd1, AppWinStyle.Hide)
+                                If LPart1 <> "" Then
+                                    Shell(Mp3Cmd1, AppWinStyle.Hide)
                                 End If
-                                If L4 <> "" Then
-                                    Shell(ExtAdd2, AppWinStyle.Hide)
+                                If LPart2 <> "" Then
+                                    Shell(Mp3Cmd2, AppWinStyle.Hide)
                                 End If
                             End If
                         Else
-                            ExtAdd1 = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp.mp3")
+                            Mp3Cmd1 = String.Concat("CutMedia -ss 00:00:00.000 -i ", ShortPath(FrDir), "\M.mp3 -y ", ShortPath(FrDir), "tmp.mp3")
                         End If
                         endm = 0
                         mStartTime = Now
@@ -925,7 +923,7 @@ Partial Public Class Form1
                             Application.DoEvents()    '放弃控制权，使VB处理完拖放队列中的所有事件。
                             BufOut = 0
                             On Error Resume Next
-                            BufOut += FileLen(PreM)
+                            BufOut += FileLen(JoinedFile)
                             BufOut = BufOut / 1024
                             BufOut = BufOut / 1024
                             BufOut = Math.Round(BufOut, 2) & "Mb"
@@ -942,31 +940,31 @@ Partial Public Class Form1
                         ' replaces the joined file. Without an outro, only pieces over 5 bytes
                         ' enter the list.
                         If ChSec.Checked Then
-                            If SkipM Or 1 Then
-                                PreE = "#以下为待合并的音频列表" & vbNewLine
+                            If LenFail Or 1 Then
+                                ListBody = "#以下为待合并的音频列表" & vbNewLine
                                 If ChBE.Checked Then
-                                    PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp1.mp3'" & vbNewLine)
-                                    PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp.mp3'" & vbNewLine)
-                                    PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp2.mp3'" & vbNewLine)
+                                    ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp1.mp3'" & vbNewLine)
+                                    ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp.mp3'" & vbNewLine)
+                                    ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp2.mp3'" & vbNewLine)
                                 Else
-                                    BufOut = Len(L3)
+                                    BufOut = Len(LPart1)
                                     If BufOut > 10 Then
                                         If FileLen(String.Concat(FrDir, "\tmp.mp3")) > 5 Then
-                                            PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp.mp3'" & vbNewLine)
+                                            ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp.mp3'" & vbNewLine)
                                         End If
                                     End If
                                     If FileLen(String.Concat(FrDir, "\tmp1.mp3")) > 5 Then
-                                        PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp1.mp3'" & vbNewLine)
+                                        ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp1.mp3'" & vbNewLine)
                                     End If
-                                    BufOut = Len(L4)
+                                    BufOut = Len(LPart2)
                                     If BufOut > 10 Then
                                         If FileLen(String.Concat(FrDir, "\tmp2.mp3")) > 5 Then
-                                            PreE = String.Concat(PreE, "file '", ShortPath(FrDir), "tmp2.mp3'" & vbNewLine)
+                                            ListBody = String.Concat(ListBody, "file '", ShortPath(FrDir), "tmp2.mp3'" & vbNewLine)
                                         End If
                                     End If
                                 End If
-                                WriteToFile(String.Concat(递归读取文件.TmpDir, "\list2.txt"), PreE, "GB2312")
-                                SaveM = PreM
+                                WriteToFile(String.Concat(递归读取文件.TmpDir, "\list2.txt"), ListBody, "GB2312")
+                                SaveM = JoinedFile
                                 RunCut = String.Concat("CutMedia -f concat -i ", 递归读取文件.TmpDir, "\list2.txt -y -q:a 0 ", 递归读取文件.TmpDir, "\m.mp3")              '合并mp3文件
                                 Shell(RunCut, AppWinStyle.Hide)
                                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -979,15 +977,15 @@ Partial Public Class Form1
                                     BufOut = Math.Round(BufOut, 2) & "Mb"
                                     DG.Rows(i).Cells(4).Value = "音频校验中" & BufOut
                                 Loop
-                                PreM = SaveM
-                                MedFile = PreM
+                                JoinedFile = SaveM
+                                MedFile = JoinedFile
                                 Pos = InStrRev(MedFile, "\")
-                                NMed = String.Concat("T", Mid(MedFile, Pos + 1))
-                                RunCut = "CutMedia.exe -i " & 递归读取文件.TmpDir & "\m.mp3 -i " & ShortPath(Strings.Left(MedFile, Pos)) & Mid(MedFile, Pos + 1) & " " & MyVBit & " -y -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(Strings.Left(MedFile, Pos)) & NMed
+                                FinalName = String.Concat("T", Mid(MedFile, Pos + 1))
+                                RunCut = "CutMedia.exe -i " & 递归读取文件.TmpDir & "\m.mp3 -i " & ShortPath(Strings.Left(MedFile, Pos)) & Mid(MedFile, Pos + 1) & " " & MyVBit & " -y -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(Strings.Left(MedFile, Pos)) & FinalName
                                 Shell(RunCut, AppWinStyle.Hide)
                                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                                     Application.DoEvents()
-                                    ChkFile = Strings.Left(MedFile, Pos) & NMed
+                                    ChkFile = Strings.Left(MedFile, Pos) & FinalName
                                     BufOut = 0
                                     On Error Resume Next
                                     BufOut += FileLen(ChkFile)
@@ -997,11 +995,11 @@ Partial Public Class Form1
                                     DG.Rows(i).Cells(4).Value = "视频校验中" & BufOut
                                 Loop
                                 On Error Resume Next
-                                If Dir(Strings.Left(MedFile, Pos) & NMed) <> "" Then Kill(MedFile)
+                                If Dir(Strings.Left(MedFile, Pos) & FinalName) <> "" Then Kill(MedFile)
                                 On Error Resume Next
-                                FileCopy(Strings.Left(MedFile, Pos) & NMed, PreM)
+                                FileCopy(Strings.Left(MedFile, Pos) & FinalName, JoinedFile)
                                 On Error Resume Next
-                                Kill(Strings.Left(MedFile, Pos) & NMed)
+                                Kill(Strings.Left(MedFile, Pos) & FinalName)
                             Else
                                 GoTo L1
                             End If
@@ -1010,100 +1008,100 @@ Partial Public Class Form1
                         If ChBE.Checked Then TailText = CmbAdE.Text
 66:
                         ' Same registry handshake as for reading durations, this time
-                        ' measuring the joined output file PreM.
-                        SaveSetting(AppTitle, "Default", "Cmd", String.Concat("V", PreM))      '记录最后一个命令
-                        Pos = InStrRev(PreM, "\")
-                        Sss = Strings.Left(PreM, Pos) & CutMdirT & CutMstrT
-                        Pos = InStrRev(PreM, "\")
-                        Sss = LOut.Text & PX & CutMdirT & CutMstrT
+                        ' measuring the joined output file JoinedFile.
+                        SaveSetting(AppTitle, "Default", "Cmd", String.Concat("V", JoinedFile))      '记录最后一个命令
+                        Pos = InStrRev(JoinedFile, "\")
+                        CopyDest = Strings.Left(JoinedFile, Pos) & SrcName & SrcExt
+                        Pos = InStrRev(JoinedFile, "\")
+                        CopyDest = LOut.Text & MirrorDir & SrcName & SrcExt
                         Shell(String.Concat(AppPath, "GetMediaTime.exe"), AppWinStyle.Hide)
                         Do
                             Application.DoEvents()
                             Pos = GetSetting(AppTitle, "Default", "Cmd", "")
                         Loop Until InStr(Pos, "V") = 0
                         SaveSetting(AppTitle, "Default", "Cmd", "")
-                        OKT31 = Val(Pos) * 3600 + Val(Mid(Pos, 4)) * 60 + Val(Mid(Pos, 7))
+                        OutSecs = Val(Pos) * 3600 + Val(Mid(Pos, 4)) * 60 + Val(Mid(Pos, 7))
                         BufOut = DG.Rows(i).Cells(3).Value
-                        B1Top = Val(BufOut) * 3600 + Val(Mid(BufOut, 4)) * 60 + Val(Mid(BufOut, 7))
+                        MainSecs = Val(BufOut) * 3600 + Val(Mid(BufOut, 4)) * 60 + Val(Mid(BufOut, 7))
                         BufOut = AdArr(CmbAd.SelectedIndex)
                         BufOut = Split(BufOut, "|")
                         BufOut = BufOut(0)
-                        B2Top = Val(BufOut) * 3600 + Val(Mid(BufOut, 4)) * 60 + Val(Mid(BufOut, 7))
+                        AdSecs = Val(BufOut) * 3600 + Val(Mid(BufOut, 4)) * 60 + Val(Mid(BufOut, 7))
                         BufOut = 0
                         BufOut = AdEArr(CmbAdE.SelectedIndex)
                         BufOut = Split(BufOut, "|")
                         BufOut = BufOut(0)
-                        B3Top = Val(BufOut) * 3600 + Val(Mid(BufOut, 4)) * 60 + Val(Mid(BufOut, 7))
-                        If ChBE.Checked = False Then B3Top = 0
+                        AdESecs = Val(BufOut) * 3600 + Val(Mid(BufOut, 4)) * 60 + Val(Mid(BufOut, 7))
+                        If ChBE.Checked = False Then AdESecs = 0
                         ' Compares the joined length with main + intro + outro. Example: a 300
                         ' s main video, a 10 s intro and a 5 s outro expect 315 s. A 312 s
                         ' result passes with Fail set to 5 and fails with Fail set to 3.
                         ' OmitPlay disables the check.
-                        If Math.Abs(OKT31 - B1Top - B2Top - B3Top) >= Fail.Value And Not OmitPlay Then
-                            SkipM = True
+                        If Math.Abs(OutSecs - MainSecs - AdSecs - AdESecs) >= Fail.Value And Not OmitPlay Then
+                            LenFail = True
                         Else
-                            SkipM = False
+                            LenFail = False
                         End If
                         ' The status keeps "有输出", so the reprocessing step at the end drops
                         ' this row instead of running it again. The joined file is deleted,
                         ' and the source is copied under its original name into the output
                         ' folder.
-                        If SkipM Then
-                            endo = endo + 1
+                        If LenFail Then
+                            FailTotal = FailTotal + 1
                             DG.Rows(i).Cells(4).Value = "校验失败，有输出，请检查"
                             On Error Resume Next
-                            Kill(PreM)
+                            Kill(JoinedFile)
                             On Error Resume Next
-                            FileCopy(SrcFile, Sss)
+                            FileCopy(SrcFile, CopyDest)
                             GoTo L2                                     '失败，跳过该视频，读取下一个
                         End If
 ' Success: the result moves into the output folder, plus the mirrored subfolder. If Rename fails,
-' the file is moved instead under a "重名" + time prefix. NMed taken from Mid(PreM, Pos) keeps its
-' leading "\". Mid(NMed, 2) drops that character, and in the audio-check case it drops the "T"
+' the file is moved instead under a "重名" + time prefix. FinalName taken from Mid(JoinedFile, Pos) keeps its
+' leading "\". Mid(FinalName, 2) drops that character, and in the audio-check case it drops the "T"
 ' instead.
 L1:
                         DG.Rows(i).Cells(4).Value = "Ok"
                         If ChLogo.Checked Or ChKeep.Checked Then
                             If ChSec.Checked Then
-                                Rename(PreM, String.Concat(LOut.Text, PX, Mid(NMed, 2)))
+                                Rename(JoinedFile, String.Concat(LOut.Text, MirrorDir, Mid(FinalName, 2)))
                                 If Err.Number <> 0 Then
                                     On Error Resume Next
-                                    MoveFile(PreM, String.Concat(LOut.Text, PX, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(NMed, 2)))
+                                    MoveFile(JoinedFile, String.Concat(LOut.Text, MirrorDir, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(FinalName, 2)))
                                 End If
                             Else
                                 On Error Resume Next
-                                Pos = InStrRev(PreM, "\")
-                                NMed = Mid(PreM, Pos)
+                                Pos = InStrRev(JoinedFile, "\")
+                                FinalName = Mid(JoinedFile, Pos)
                                 On Error Resume Next
-                                Rename(PreM, LOut.Text & PX & NMed)
+                                Rename(JoinedFile, LOut.Text & MirrorDir & FinalName)
                                 If Err.Number <> 0 Then
                                     On Error Resume Next
-                                    MoveFile(PreM, String.Concat(LOut.Text, PX, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(NMed, 2)))
+                                    MoveFile(JoinedFile, String.Concat(LOut.Text, MirrorDir, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(FinalName, 2)))
                                 End If
                             End If
                         Else
                             If ChSec.Checked Then
-                                Rename(PreM, String.Concat(LOut.Text, PX, Mid(NMed, 2)))
+                                Rename(JoinedFile, String.Concat(LOut.Text, MirrorDir, Mid(FinalName, 2)))
                                 If Err.Number <> 0 Then
                                     On Error Resume Next
-                                    MoveFile(PreM, String.Concat(LOut.Text, PX, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(NMed, 2)))
+                                    MoveFile(JoinedFile, String.Concat(LOut.Text, MirrorDir, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(FinalName, 2)))
                                 End If
                             Else
                                 On Error Resume Next
-                                Pos = InStrRev(PreM, "\")
-                                NMed = Mid(PreM, Pos)
+                                Pos = InStrRev(JoinedFile, "\")
+                                FinalName = Mid(JoinedFile, Pos)
                                 On Error Resume Next
-                                Rename(PreM, LOut.Text & PX & NMed)
+                                Rename(JoinedFile, LOut.Text & MirrorDir & FinalName)
                                 If Err.Number <> 0 Then
                                     On Error Resume Next
-                                    MoveFile(PreM, String.Concat(LOut.Text, PX, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(NMed, 2)))
+                                    MoveFile(JoinedFile, String.Concat(LOut.Text, MirrorDir, "\重名", Hour(Now), Minute(Now), Second(Now), "_", Mid(FinalName, 2)))
                                 End If
                             End If
                         End If
                         ' Neither the rename nor the move took the result out of FrDir, which is
                         ' emptied below: the row has no output.
-                        If Dir(PreM) <> "" Then
-                            endo = endo + 1
+                        If Dir(JoinedFile) <> "" Then
+                            FailTotal = FailTotal + 1
                             DG.Rows(i).Cells(4).Value = "移动失败，无输出"
                             NoOut = True
                         End If
@@ -1111,7 +1109,7 @@ L1:
 L2:
                     If ChLogo.Checked Then
                         On Error Resume Next
-                        Kill(Fnn)
+                        Kill(ScaledFile)
                         On Error Resume Next
                         Kill(L3s)
                         On Error Resume Next
@@ -1120,9 +1118,9 @@ L2:
                     Application.DoEvents()    '放弃控制权，使VB处理完拖放队列中的所有事件。
                     InWork = False
                     On Error Resume Next
-                    Kill(String.Concat(FrDir, "\temp") & CutMstrT)
+                    Kill(String.Concat(FrDir, "\temp") & SrcExt)
                     On Error Resume Next
-                    Kill(DG.Rows(i).Cells(2).Value & "\temp" & CutMstrT)
+                    Kill(DG.Rows(i).Cells(2).Value & "\temp" & SrcExt)
                     On Error Resume Next
                     Kill(String.Concat(FrDir, "\temp.avi"))
                     On Error Resume Next
@@ -1194,7 +1192,7 @@ L3:
                 Next
                 If ChLogo.Checked Then
                     On Error Resume Next
-                    Kill(Fnn)
+                    Kill(ScaledFile)
                     On Error Resume Next
                     Kill(L3s)
                     On Error Resume Next
@@ -1204,11 +1202,11 @@ L3:
             Next
             ' Final wait in multi-task mode. Give the workers 3 s, wait until a row of the
             ' last group has finished, then wait until no CutMedia.exe is running. The last
-            ' row (Fir) must show "Ok" or a failure, otherwise the wait repeats. Ns forces at
+            ' row (Fir) must show "Ok" or a failure, otherwise the wait repeats. ExtraWait forces at
             ' least one extra 3 s pause.
-            Ns = False
+            ExtraWait = False
             Do
-                If ChM Or ChMulDo.Checked Then
+                If MulDo Or ChMulDo.Checked Then
                     Thread.Sleep(3000)
                     MyNext = False
                     Do
@@ -1233,30 +1231,30 @@ L3:
                     ' nor "Ok") or empty.
                     If InStr(DG.Rows(LastI).Cells(4).Value, "失败") = 0 And InStr(DG.Rows(LastI).Cells(4).Value, "Ok") = 0 Or DG.Rows(LastI).Cells(4).Value = "" Then
                         Thread.Sleep(3000)
-                        Ns = True
+                        ExtraWait = True
                         endt = False
                         Continue Do
                     End If
                 End If
-                If Not Ns And ChMulDo.Checked Then
+                If Not ExtraWait And ChMulDo.Checked Then
                     Thread.Sleep(3000)
-                    Ns = True
+                    ExtraWait = True
                     endt = False
                 Else
                     Exit Do
                 End If
             Loop
             ' Not NoOut evaluates to -1 or 0, so this bitwise And with the failure count is
-            ' nonzero only when endo > 0 and NoOut is False. Every other case gets the
+            ' nonzero only when FailTotal > 0 and NoOut is False. Every other case gets the
             ' three-button summary.
-            If endo And Not NoOut Then
+            If FailTotal And Not NoOut Then
                 Rc = MsgBox("处理完毕！ 要打开输出目录吗？", MsgBoxStyle.YesNo Or MsgBoxStyle.Information, "消息")
             Else
                 ' The text maps Yes to opening the output folder and No to reprocessing the
                 ' failed rows.
-                Rc = MsgBox(String.Concat("处理完毕！共失败", endo, "个，成功", DG.Rows.Count - endo, "个。" & vbNewLine & "是——打开输出目录" & vbNewLine & "否——重新处理失败的"), MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "消息")
+                Rc = MsgBox(String.Concat("处理完毕！共失败", FailTotal, "个，成功", DG.Rows.Count - FailTotal, "个。" & vbNewLine & "是——打开输出目录" & vbNewLine & "否——重新处理失败的"), MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Information, "消息")
                 If Rc = MsgBoxResult.No Then
-                    endo = 0
+                    FailTotal = 0
                     NoOut = False
                     ' Reprocessing. Rows that succeeded or still have output are removed,
                     ' along with their entries in the vbCr-separated ExistFiles list.
@@ -1266,24 +1264,24 @@ L3:
                     ' remain, the loop ends.
                     For Fic = DG.Rows.Count - 1 To 0 Step -1
                         If DG.Rows(Fic).Cells(4).Value = "Ok" Or InStr(DG.Rows(Fic).Cells(4).Value, "有输出") <> 0 Then
-                            Md = DG.Rows(Fic).Cells(2).Value & DG.Rows(Fic).Cells(0).Value & Mid(DG.Rows(Fic).Cells(1).Value, 2)
-                            ExistFiles = Replace(ExistFiles, String.Concat(Md, vbCr), "")
+                            RowFile = DG.Rows(Fic).Cells(2).Value & DG.Rows(Fic).Cells(0).Value & Mid(DG.Rows(Fic).Cells(1).Value, 2)
+                            ExistFiles = Replace(ExistFiles, String.Concat(RowFile, vbCr), "")
                             DG.Rows.RemoveAt(Fic)
                             Fi = Fi - 1
                         End If
                     Next
                     ChConv.Checked = True
-                    BufCm = False
+                    TypeFound = False
                     For Ftcc = 0 To CCType.Items.Count - 1
                         If InStr(String.Concat(vbTab, CvType, vbTab), String.Concat(vbTab, Ftcc, vbTab)) = 0 Then
                             CvType = String.Concat(CvType, Ftcc, vbTab)
                             CCType.SelectedIndex = Ftcc
-                            BufCm = True
+                            TypeFound = True
                             Exit For
                         End If
                     Next
                     CmbOutConvTypeText = CCType.Text
-                    If BufCm And DG.Rows.Count > 0 Then Continue Do
+                    If TypeFound And DG.Rows.Count > 0 Then Continue Do
                 End If
             End If
             Exit Do
