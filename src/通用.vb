@@ -49,21 +49,21 @@ Module 通用
     End Function
 
     ''' <summary>
-    ''' Writes the watermark image named in LLogo scaled by Scale into Dir as logo.png, sets W and
-    ''' H to its new size and File to its full path, and returns its file name; "" when the image
+    ''' Writes the watermark image named in LLogo scaled by Scale into Folder as logo.png, sets W and
+    ''' H to its new size and FullPath to its full path, and returns its file name; "" when the image
     ''' cannot be read or written, and then no overlay is added.
     ''' </summary>
-    Public Function ImageScale(ByVal Dir As String, ByRef W As Long, ByRef H As Long, ByRef File As String, ByVal Scale As Double) As String
+    Public Function ImageScale(ByVal Folder As String, ByRef W As Long, ByRef H As Long, ByRef FullPath As String, ByVal Scale As Double) As String
         Try
             Dim Main As Form1 = Application.OpenForms("Form1")
             Using Img As Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(Main.LLogo.Text))),
                   Small As New Bitmap(Img, Math.Max(1, CInt(Img.Width * Scale)), Math.Max(1, CInt(Img.Height * Scale))),
-                  Out As IO.Stream = IO.File.Create(Dir & "logo.png")
+                  Out As IO.Stream = IO.File.Create(Folder & "logo.png")
                 Small.Save(Out, Imaging.ImageFormat.Png)
                 W = Small.Width
                 H = Small.Height
             End Using
-            File = Dir & "logo.png"
+            FullPath = Folder & "logo.png"
             Return "logo.png"
         Catch
             Return ""
