@@ -7,134 +7,133 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Sub MulDoTask3(ByVal Info As Object)
-        Dim MediaOnly = False
+        Dim KeepDir = False
         Dim i As Long
         Dim RowIndex As Long
         Dim AdIndex As Long
         Dim AdEIndex As Long
-        Dim CmdText As String
-        Dim strSize As String
+        Dim LPart1 As String
+        Dim Part1Span As String
         Dim TmpApp As String = ""
         Dim StrTest As String
         Dim ArrLine() As String
-        Dim FileBefore As String
-        Dim FileAfter As String
-        Dim FileBefore2 As String
-        Dim FileAfter2 As String
-        Dim Logo As String = ""
-        Dim TmpFile As String
+        Dim AdPath As String
+        Dim AdFile As String
+        Dim AdEPath As String
+        Dim AdEFile As String
+        Dim ScaledName As String = ""
+        Dim CmdLine As String
         Dim TmpLogo As String = ""
-        Dim CmdInput1 As String
-        Dim CmdInput2 As String
+        Dim LIntro As String
+        Dim LTail As String
         Dim OutFileNam1 As String
         Dim OutFileNam2 As String
         Dim IsReSet As Boolean
-        Dim M1TmpFile As String
-        Dim BHalfE As String
-        Dim HBB As String
+        Dim IntroPart As String
+        Dim LastW As String
+        Dim LastH As String
         Dim HandleOneCount As Long
         Dim WW As String
         Dim HH As String
-        Dim IsLogoRestart As Boolean
-        Dim IsEndRestart As Boolean
+        Dim ReEncode As Boolean
+        Dim ReEncodeE As Boolean
         Dim IsSec As Boolean
-        Dim TestExt As String
-        Dim InputExt As String
-        Dim InputExt2 As String
-        Dim TimeEnd As String
+        Dim MainExt As String
+        Dim AdExt As String
+        Dim AdEExt As String
+        Dim CopyDest As String
         Dim ExtName As String
         Dim FileToFinal As String
-        Dim FilePicture As Object
-        Dim InT As Object
-        Dim FileExt As String
-        Dim IsInput As Boolean
-        Dim CmdTmp1 As String
-        Dim Dura1 As Double
-        Dim Dura2 As Double
-        Dim DuraB As Double
-        Dim DuraE As Double
-        Dim IsInputUnlike As Boolean
-        Dim CmdByArr As String
+        Dim TailSecs As Object
+        Dim DurText As Object
+        Dim JoinExt As String
+        Dim IsRm As Boolean
+        Dim QualArg As String
+        Dim MainSecs As Double
+        Dim AdSecs As Double
+        Dim OutSecs As Double
+        Dim AdESecs As Double
+        Dim LenFail As Boolean
+        Dim OutFile As String
         Dim TimeApp As String
-        Dim WESize As Object
-        Dim LastMP3Str As String
-        Dim CmdA1 As String
-        Dim CTest As String
-        Dim TimePicture As String
+        Dim SrcExt As Object
+        Dim ListBody As String
+        Dim Mp3Cmd1 As String
+        Dim Mp3Cmd2 As String
+        Dim LastSize As String
         Dim FailCount As Long
-        Dim CmdOutLine As String
-        Dim LogoX, LogoY As Long
-        Dim PosLg, PosLgH As Long
-        Dim OutNewDir As String
-        Dim OutStr As String
-        Dim BD As Object
-        Dim BF As Object
+        Dim OutDir As String
+        Dim FrameW, FrameH As Long
+        Dim ScaledW, ScaledH As Long
+        Dim RowDir As String
+        Dim MirrorDir As String
+        Dim SrcName As Object
+        Dim SrcFull As Object
         Dim VideoW, VideoH As Object
         Dim OutFileT As Object
         Dim OutTFile As Object
         Dim CmpTmpFile As String
-        Dim CmpTmpDir As String
-        Dim CmdArr As String
-        Dim CmdTestText As String
-        Dim TD As Double
+        Dim ClipDir As String
+        Dim ClipName As String
+        Dim LPart2 As String
+        Dim LogoZoom As Double
         Dim A, AA, BB, MM As Object
-        Dim CC As String
+        Dim LogoArg As String
         Dim CTexts As String
-        Dim StrTime As String
-        Dim TD1 As Long
-        Dim TD2 As Long
+        Dim LogoLeft As Long
+        Dim LogoTop As Long
         '
-        Dim StartTime = Now()
-        TimePicture = ""
-        FileExt = "mp4"
+        Dim LastChange = Now()
+        LastSize = ""
+        JoinExt = "mp4"
         IsReSet = True
         i = DoI
-        MediaOnly = ChKeep.Checked
-        OutStr = ""
+        KeepDir = ChKeep.Checked
+        MirrorDir = ""
         RowIndex = 0
         AdIndex = 0
         AdEIndex = 0
-        Dim InTestFile As String = ""
-        Dim FileTemp2 As String = ""
-        Dim FileTemp3 As String = ""
-        ' Info holds six "*"-separated fields: row, AdArr index, InTestFile, AdEArr index,
-        ' FileTemp2, and the cut time FileTemp3. Fewer fields throw here, because error skipping
+        Dim AdClip As String = ""
+        Dim AdEClip As String = ""
+        Dim CutPoint As String = ""
+        ' Info holds six "*"-separated fields: row, AdArr index, AdClip, AdEArr index,
+        ' AdEClip, and the cut time CutPoint. Fewer fields throw here, because error skipping
         ' is not yet active.
         ArrLine = Split(Info, "*")
         RowIndex = Val(ArrLine(0))
         AdIndex = Val(ArrLine(1))
-        InTestFile = ArrLine(2)
+        AdClip = ArrLine(2)
         AdEIndex = Val(ArrLine(3))
-        FileTemp2 = ArrLine(4)
-        FileTemp3 = ArrLine(5)
+        AdEClip = ArrLine(4)
+        CutPoint = ArrLine(5)
         RunCutOver(3) = False
         HandleOneCount = RowIndex
         WW = NewWW
         HH = NewHH
         ' Cells(1) without its first character, keeping the dot. For example, "x.MP4" gives
         ' ".MP4", and ExtName becomes "mp4".
-        WESize = Mid(DG.Rows(HandleOneCount).Cells(1).Value, 2)
-        BD = DG.Rows(HandleOneCount).Cells(0).Value
-        BF = DG.Rows(HandleOneCount).Cells(2).Value & BD & WESize
+        SrcExt = Mid(DG.Rows(HandleOneCount).Cells(1).Value, 2)
+        SrcName = DG.Rows(HandleOneCount).Cells(0).Value
+        SrcFull = DG.Rows(HandleOneCount).Cells(2).Value & SrcName & SrcExt
         If ChConv.Checked = True Then
             ExtName = CmbOutConvTypeText
         Else
-            ExtName = LCase(Mid(WESize, 2))
+            ExtName = LCase(Mid(SrcExt, 2))
         End If
-        FileToFinal = BF
-        IsInput = False
-        If InStr(".rmvb .rm", LCase(WESize)) <> 0 Then
-            IsInput = True
+        FileToFinal = SrcFull
+        IsRm = False
+        If InStr(".rmvb .rm", LCase(SrcExt)) <> 0 Then
+            IsRm = True
         End If
         Pos = InStrRev(DG.Rows(HandleOneCount).Cells(3).Value, ".")
-        FilePicture = VB.Left(DG.Rows(HandleOneCount).Cells(3).Value, Pos - 1)
-        InT = FilePicture
+        TailSecs = VB.Left(DG.Rows(HandleOneCount).Cells(3).Value, Pos - 1)
+        DurText = TailSecs
         ' Cells(3) holds the duration with a "." suffix. Text up to the last "." is parsed as a
         ' time, and a result of 0 or less means the cut point is not before the end.
-        FilePicture = CDate(FilePicture)
-        FilePicture = DateDiff("s", CDate(FileTemp3), FilePicture)
-        ' TS1.Text >= InT compares the two values as strings.
-        If FilePicture <= 0 And TS1.Text >= InT And Not OmitPlay Then
+        TailSecs = CDate(TailSecs)
+        TailSecs = DateDiff("s", CDate(CutPoint), TailSecs)
+        ' TS1.Text >= DurText compares the two values as strings.
+        If TailSecs <= 0 And TS1.Text >= DurText And Not OmitPlay Then
             DG.Rows(HandleOneCount).Cells(4).Value = "起点异常，失败"
             ' Set on every exit so the slot is seen as finished even after an early failure.
             RunCutOver(3) = True
@@ -143,7 +142,7 @@ Partial Public Class Form1
         ' Hands the path to GetMediaTime.exe through the Cmd3 setting, prefixed with "V". The loop
         ' spins until that value no longer contains "V", then takes it as the duration.
         If OmitPlay = True Then
-            SaveSetting(AppTitle, "Default", "Cmd3", "V" & BF)
+            SaveSetting(AppTitle, "Default", "Cmd3", "V" & SrcFull)
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()
@@ -153,25 +152,25 @@ Partial Public Class Form1
             DG.Rows(HandleOneCount).Cells(3).Value = Pos
         End If
         Dim InPoint3 = "00:00:00"
-        strSize = " -ss " & InPoint3 & " -t " & FileTemp3 & " "
+        Part1Span = " -ss " & InPoint3 & " -t " & CutPoint & " "
         ' From here to the end of the method, any statement that throws is skipped and the next
         ' one runs. For example, a path with no backslash gives Pos 0, Left with length -1 throws,
-        ' and FileBefore keeps its earlier value.
+        ' and AdPath keeps its earlier value.
         On Error Resume Next
-        Pos = InStrRev(InTestFile, "\")
-        FileAfter = Mid(InTestFile, Pos)
-        FileBefore = VB.Left(InTestFile, Pos - 1)
-        Pos = InStrRev(FileTemp2, "\")
+        Pos = InStrRev(AdClip, "\")
+        AdFile = Mid(AdClip, Pos)
+        AdPath = VB.Left(AdClip, Pos - 1)
+        Pos = InStrRev(AdEClip, "\")
         On Error Resume Next
-        FileAfter2 = Mid(FileTemp2, Pos)
+        AdEFile = Mid(AdEClip, Pos)
         On Error Resume Next
-        FileBefore2 = VB.Left(FileTemp2, Pos - 1)
-        TestExt = InStrRev(BF, ".")
-        TestExt = LCase(Mid(BF, TestExt + 1))
-        InputExt = InStrRev(InTestFile, ".")
-        InputExt = LCase(Mid(InTestFile, InputExt + 1))
-        InputExt2 = InStrRev(FileTemp2, ".")
-        InputExt2 = LCase(Mid(FileTemp2, InputExt2 + 1))
+        AdEPath = VB.Left(AdEClip, Pos - 1)
+        MainExt = InStrRev(SrcFull, ".")
+        MainExt = LCase(Mid(SrcFull, MainExt + 1))
+        AdExt = InStrRev(AdClip, ".")
+        AdExt = LCase(Mid(AdClip, AdExt + 1))
+        AdEExt = InStrRev(AdEClip, ".")
+        AdEExt = LCase(Mid(AdEClip, AdEExt + 1))
         Application.DoEvents()
 55:
         ' Work folder per row on the drive of StrDir. For example, "D:\" and row 5 give
@@ -179,44 +178,44 @@ Partial Public Class Form1
         If PathFileExists(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount) = 0 Then
             MakeSureDirectoryPathExists(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\")
         End If
-        OutNewDir = VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\"
-        CmdTmp1 = " -q:v " & TQ.Value & " "
-        ' Without ChBE or ChE, 1 holds the main clip from 0 to FileTemp3 and 2 holds the rest from
-        ' FileTemp3 on. The blocks below may clear either command.
+        RowDir = VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\"
+        QualArg = " -q:v " & TQ.Value & " "
+        ' Without ChBE or ChE, 1 holds the main clip from 0 to CutPoint and 2 holds the rest from
+        ' CutPoint on. The blocks below may clear either command.
         If ChSize.Checked = True Then
-            CmdText = "CutMedia -ss 00:00:00.000 -t " & FileTemp3 & " -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "1." & ExtName
-            CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "2." & ExtName
+            LPart1 = "CutMedia -ss 00:00:00.000 -t " & CutPoint & " -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & WW & ":" & HH & " " & ShortPath(RowDir) & "1." & ExtName
+            LPart2 = "CutMedia -ss " & CutPoint & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & WW & ":" & HH & " " & ShortPath(RowDir) & "2." & ExtName
         Else
-            CmdText = "CutMedia -ss 00:00:00.000 -t " & FileTemp3 & " -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
-            CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "2." & ExtName
+            LPart1 = "CutMedia -ss 00:00:00.000 -t " & CutPoint & " -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " " & ShortPath(RowDir) & "1." & ExtName
+            LPart2 = "CutMedia -ss " & CutPoint & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " " & ShortPath(RowDir) & "2." & ExtName
         End If
-        ' ChBE cuts only the tail into 1, leaving 2 for the FileTemp2 clip. ChE cuts only the tail
+        ' ChBE cuts only the tail into 1, leaving 2 for the AdEClip outro. ChE cuts only the tail
         ' into 1. ChB keeps only the tail in 2. Otherwise TMid.Tag 0 drops the head, and a cut
         ' point at or past the duration (compared as "hh:mm:ss" strings) drops the tail.
         If ChBE.Checked Then
-            CmdText = ""
+            LPart1 = ""
             If ChSize.Checked Then
-                CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "1." & ExtName
+                LPart2 = "CutMedia -ss " & CutPoint & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & WW & ":" & HH & " " & ShortPath(RowDir) & "1." & ExtName
             Else
-                CmdTestText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " " & ShortPath(OutNewDir) & "1." & ExtName
+                LPart2 = "CutMedia -ss " & CutPoint & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " " & ShortPath(RowDir) & "1." & ExtName
             End If
         Else
             If ChE.Checked Then
-                CmdText = "CutMedia -ss " & FileTemp3 & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & IIf(ChSize.Checked, " -s " & WW & ":" & HH, "") & " " & ShortPath(OutNewDir) & "1." & ExtName
-                CmdTestText = ""
+                LPart1 = "CutMedia -ss " & CutPoint & ".000 -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & IIf(ChSize.Checked, " -s " & WW & ":" & HH, "") & " " & ShortPath(RowDir) & "1." & ExtName
+                LPart2 = ""
             Else
                 If ChB.Checked Then
-                    CmdText = ""
+                    LPart1 = ""
                 Else
-                    If TMid.Tag = 0 Then CmdText = ""
+                    If TMid.Tag = 0 Then LPart1 = ""
                     A = DG.Rows(HandleOneCount).Cells(3).Value
-                    If FileTemp3 >= A Then CmdTestText = ""
+                    If CutPoint >= A Then LPart2 = ""
                 End If
             End If
         End If
-        Pos = InStrRev(InTestFile, "\")
-        CmpTmpDir = VB.Left(InTestFile, Pos)
-        CmdArr = Mid(InTestFile, Pos + 1)
+        Pos = InStrRev(AdClip, "\")
+        ClipDir = VB.Left(AdClip, Pos)
+        ClipName = Mid(AdClip, Pos + 1)
         VideoW = DG.Rows(HandleOneCount).Cells(6).Value
         VideoH = DG.Rows(HandleOneCount).Cells(7).Value
         A = AdArr(AdIndex)
@@ -225,32 +224,32 @@ Partial Public Class Form1
             VideoW = WW
             VideoH = HH
         End If
-        If VideoW <> BHalfE Or VideoH <> HBB Then
-            BHalfE = VideoW
-            HBB = VideoH
-            IsLogoRestart = True
+        If VideoW <> LastW Or VideoH <> LastH Then
+            LastW = VideoW
+            LastH = VideoH
+            ReEncode = True
         Else
-            IsLogoRestart = False
+            ReEncode = False
         End If
-        ' Only this test decides IsLogoRestart, because it overwrites the result of the test
+        ' Only this test decides ReEncode, because it overwrites the result of the test
         ' above. A(1) and A(2) are the width and height fields of the "|"-separated record in
         ' AdArr.
-        If VideoW <> A(1) Or VideoH <> A(2) Or InputExt <> ExtName.ToLower Then
-            IsLogoRestart = True
+        If VideoW <> A(1) Or VideoH <> A(2) Or AdExt <> ExtName.ToLower Then
+            ReEncode = True
         Else
-            IsLogoRestart = False
+            ReEncode = False
         End If
         If ChSize.Checked = True Then
-            CmdInput1 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "tmp." & ExtName
+            LIntro = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & WW & ":" & HH & " " & ShortPath(RowDir) & "tmp." & ExtName
         Else
             ' Without ChSize, the clip is scaled to the main video's size from Cells(6) and
             ' Cells(7) so that concat gets matching frames.
-            CmdInput1 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & VideoW & ":" & VideoH & " " & ShortPath(OutNewDir) & "tmp." & ExtName
+            LIntro = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & VideoW & ":" & VideoH & " " & ShortPath(RowDir) & "tmp." & ExtName
         End If
         If ChBE.Checked Then
-            Pos = InStrRev(FileTemp2, "\")
-            CmpTmpDir = VB.Left(FileTemp2, Pos)
-            CmdArr = Mid(FileTemp2, Pos + 1)
+            Pos = InStrRev(AdEClip, "\")
+            ClipDir = VB.Left(AdEClip, Pos)
+            ClipName = Mid(AdEClip, Pos + 1)
             VideoW = DG.Rows(HandleOneCount).Cells(6).Value
             VideoH = DG.Rows(HandleOneCount).Cells(7).Value
             A = AdEArr(AdEIndex)
@@ -259,61 +258,61 @@ Partial Public Class Form1
                 VideoW = WW
                 VideoH = HH
             End If
-            If VideoW <> BHalfE Or VideoH <> HBB Then
-                BHalfE = VideoW
-                HBB = VideoH
-                IsEndRestart = True
+            If VideoW <> LastW Or VideoH <> LastH Then
+                LastW = VideoW
+                LastH = VideoH
+                ReEncodeE = True
             Else
-                IsEndRestart = False
+                ReEncodeE = False
             End If
-            If VideoW <> A(1) Or VideoH <> A(2) Or (ChBE.Checked And InputExt2 <> ExtName.ToLower And Not InputExt2 = "") Then
-                IsEndRestart = True
+            If VideoW <> A(1) Or VideoH <> A(2) Or (ChBE.Checked And AdEExt <> ExtName.ToLower And Not AdEExt = "") Then
+                ReEncodeE = True
             Else
-                IsEndRestart = False
+                ReEncodeE = False
             End If
             If ChSize.Checked = True Then
-                CmdInput2 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & WW & ":" & HH & " " & ShortPath(OutNewDir) & "2." & ExtName
+                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & WW & ":" & HH & " " & ShortPath(RowDir) & "2." & ExtName
             Else
-                CmdInput2 = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(CmpTmpDir) & CmdArr & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & CmdTmp1 & " -s " & VideoW & ":" & VideoH & " " & ShortPath(OutNewDir) & "2." & ExtName
+                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & VideoW & ":" & VideoH & " " & ShortPath(RowDir) & "2." & ExtName
             End If
         End If
 
-        OutFileNam1 = OutNewDir & "1." & ExtName
-        OutFileNam2 = OutNewDir & "2." & ExtName
-        M1TmpFile = OutNewDir & "tmp." & ExtName
+        OutFileNam1 = RowDir & "1." & ExtName
+        OutFileNam2 = RowDir & "2." & ExtName
+        IntroPart = RowDir & "tmp." & ExtName
         CmpTmpFile = OutFileNam1
-        TmpFile = CmdText
-        TmpFile = Replace(TmpFile, "  ", " ")
-        TmpFile = Replace(TmpFile, " -f mpg ", " -f mpeg ")
-        If TmpFile <> "" Then
-            Shell(TmpFile, AppWinStyle.Hide)
+        CmdLine = LPart1
+        CmdLine = Replace(CmdLine, "  ", " ")
+        CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
+        If CmdLine <> "" Then
+            Shell(CmdLine, AppWinStyle.Hide)
         End If
-        TmpFile = CmdTestText
-        TmpFile = Replace(TmpFile, "  ", " ")
-        TmpFile = Replace(TmpFile, " -f mpg ", " -f mpeg ")
-        If TmpFile <> "" Then
-            Shell(TmpFile, AppWinStyle.Hide)
+        CmdLine = LPart2
+        CmdLine = Replace(CmdLine, "  ", " ")
+        CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
+        If CmdLine <> "" Then
+            Shell(CmdLine, AppWinStyle.Hide)
         End If
-        TimeApp = "CutMedia -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & BD & WESize & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(OutNewDir) & "tmp.mp3"
+        TimeApp = "CutMedia -i """ & ShortPath(DG.Rows(HandleOneCount).Cells(2).Value) & SrcName & SrcExt & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(RowDir) & "tmp.mp3"
         Shell(TimeApp, AppWinStyle.Hide)
-        TimeApp = "CutMedia -i """ & ShortPath(FileBefore) & FileAfter & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(OutNewDir) & "tmp1.mp3"
+        TimeApp = "CutMedia -i """ & ShortPath(AdPath) & AdFile & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(RowDir) & "tmp1.mp3"
         Shell(TimeApp, AppWinStyle.Hide)
         If ChBE.Checked Then
-            TimeApp = "CutMedia -i """ & ShortPath(FileBefore2) & FileAfter2 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(OutNewDir) & "tmp2.mp3"
+            TimeApp = "CutMedia -i """ & ShortPath(AdEPath) & AdEFile & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(RowDir) & "tmp2.mp3"
             Shell(TimeApp, AppWinStyle.Hide)
-            TmpFile = CmdInput2
-            TmpFile = Replace(TmpFile, "  ", " ")
-            TmpFile = Replace(TmpFile, " -f mpg ", " -f mpeg ")
-            Shell(CmdInput2, AppWinStyle.Hide)
+            CmdLine = LTail
+            CmdLine = Replace(CmdLine, "  ", " ")
+            CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
+            Shell(LTail, AppWinStyle.Hide)
         End If
-        If IsLogoRestart Then
-            TmpFile = CmdInput1
-            CmpTmpFile = M1TmpFile
-            TmpFile = Replace(TmpFile, "  ", " ")
-            TmpFile = Replace(TmpFile, " -f mpg ", " -f mpeg ")
-            Shell(TmpFile, AppWinStyle.Hide)
+        If ReEncode Then
+            CmdLine = LIntro
+            CmpTmpFile = IntroPart
+            CmdLine = Replace(CmdLine, "  ", " ")
+            CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
+            Shell(CmdLine, AppWinStyle.Hide)
         Else
-            FileCopy(InTestFile, M1TmpFile)
+            FileCopy(AdClip, IntroPart)
         End If
         ' Waits while CheckApplicationIsRunMe reports CutMedia.exe, adding up the sizes of the
         ' files written so far. A file that is missing throws on FileLen and adds nothing. If the
@@ -321,32 +320,32 @@ Partial Public Class Form1
         ' on.
         Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
             Application.DoEvents()
-            CTexts = OutNewDir & "1." & ExtName
+            CTexts = RowDir & "1." & ExtName
             A = 0
             On Error Resume Next
             A = FileLen(CTexts)
-            CTexts = OutNewDir & "2." & ExtName
+            CTexts = RowDir & "2." & ExtName
             On Error Resume Next
             A = A + FileLen(CTexts)
-            CTexts = OutNewDir & "tmp." & ExtName
+            CTexts = RowDir & "tmp." & ExtName
             On Error Resume Next
             A = A + FileLen(CTexts)
-            CTexts = OutNewDir & "\tmp.mp3"
+            CTexts = RowDir & "\tmp.mp3"
             On Error Resume Next
             A = A + FileLen(CTexts)
-            CTexts = OutNewDir & "\tmp1.mp3"
+            CTexts = RowDir & "\tmp1.mp3"
             On Error Resume Next
             A = A + FileLen(CTexts)
             ' Bytes to MB, rounded to two places. For example, 3670016 bytes becomes "3.5Mb". From
-            ' this point A holds a string, and that string is what gets compared with TimePicture.
+            ' this point A holds a string, and that string is what gets compared with LastSize.
             A = A / 1024 / 1024
             A = Math.Round(A, 2) & "Mb"
             DG.Rows(HandleOneCount).Cells(4).Value = "预处理中" & A
-            If TimePicture <> A Then
-                TimePicture = A
-                StartTime = Now()
+            If LastSize <> A Then
+                LastSize = A
+                LastChange = Now()
             Else
-                If Math.Abs(DateDiff(DateInterval.Second, StartTime, Now())) > 30 Then
+                If Math.Abs(DateDiff(DateInterval.Second, LastChange, Now())) > 30 Then
                     Exit Do
                 End If
             End If
@@ -354,112 +353,111 @@ Partial Public Class Form1
         Application.DoEvents()
 
         IsSec = True
-        ' Concat order: with ChBE it is tmp (InTestFile clip), 1 (main from the cut point), 2
-        ' (FileTemp2 clip). Otherwise it is 1 (main head), tmp, 2 (main tail), so the clip is
-        ' inserted at FileTemp3. Head and tail appear only if their command was kept.
-        LastMP3Str = "#这是待合并的媒体文件列表" & vbNewLine
+        ' Concat order: with ChBE it is tmp (AdClip intro), 1 (main from the cut point), 2
+        ' (AdEClip outro). Otherwise it is 1 (main head), tmp, 2 (main tail), so the clip is
+        ' inserted at CutPoint. Head and tail appear only if their command was kept.
+        ListBody = "#这是待合并的媒体文件列表" & vbNewLine
         If ChBE.Checked Then
-            LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp." & ExtName & "'" & vbNewLine
-            LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "1." & ExtName & "'" & vbNewLine
-            LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "2." & ExtName & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp." & ExtName & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "1." & ExtName & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "2." & ExtName & "'" & vbNewLine
         Else
-            If CmdText <> "" Then
-                LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "1." & ExtName & "'" & vbNewLine
+            If LPart1 <> "" Then
+                ListBody = ListBody & "file '" & ShortPath(RowDir) & "1." & ExtName & "'" & vbNewLine
             End If
-            LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp." & ExtName & "'" & vbNewLine
-            If CmdTestText <> "" Then
-                LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "2." & ExtName & "'" & vbNewLine
-            End If
-        End If
-        WriteToFile(TmpDir & "\list" & HandleOneCount & ".txt", LastMP3Str, "GB2312")
-        If MediaOnly = True Then
-            ' Keeps the source folder layout. Cells(2) "D:\in\x\" gives OutStr "\in\x\".
-            OutStr = Mid(DG.Rows(RowIndex).Cells(2).Value, 3)
-            If PathFileExists(PubOut & OutStr) = 0 Then
-                MakeSureDirectoryPathExists(PubOut & OutStr & "\")
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp." & ExtName & "'" & vbNewLine
+            If LPart2 <> "" Then
+                ListBody = ListBody & "file '" & ShortPath(RowDir) & "2." & ExtName & "'" & vbNewLine
             End If
         End If
-        If Dir(PubOut & OutStr & BD & "." & FileExt) <> "" Then
+        WriteToFile(TmpDir & "\list" & HandleOneCount & ".txt", ListBody, "GB2312")
+        If KeepDir = True Then
+            ' Keeps the source folder layout. Cells(2) "D:\in\x\" gives MirrorDir "\in\x\".
+            MirrorDir = Mid(DG.Rows(RowIndex).Cells(2).Value, 3)
+            If PathFileExists(PubOut & MirrorDir) = 0 Then
+                MakeSureDirectoryPathExists(PubOut & MirrorDir & "\")
+            End If
+        End If
+        If Dir(PubOut & MirrorDir & SrcName & "." & JoinExt) <> "" Then
             ' The time is built without padding. For example, 9:05:07 gives the suffix "957".
-            StrTime = Now.Hour & Now.Minute & Now.Second
-            BD = BD & "_重名" & StrTime
+            SrcName = SrcName & "_重名" & Now.Hour & Now.Minute & Now.Second
         End If
-        CC = ""
+        LogoArg = ""
         If ChLogo.Checked = True Then
             If ChSize.Checked Then
-                LogoX = CLng(WW)
-                LogoY = CLng(HH)
+                FrameW = CLng(WW)
+                FrameH = CLng(HH)
             Else
-                LogoX = CLng(VideoW)
-                LogoY = CLng(VideoH)
+                FrameW = CLng(VideoW)
+                FrameH = CLng(VideoH)
             End If
-            TD = 1
+            LogoZoom = 1
             ' Shrinks the logo if it is as wide or tall as the frame, or covers more than 30% of
             ' its area, so that it ends up 30% of the frame width. For example, frame 1280x720 and
-            ' logo 800x400 give TD = 1280 * 0.3 / 800 = 0.48.
-            If LogoW >= LogoX Or LogoH >= LogoY Or LogoW * LogoH > LogoX * LogoY * 0.3 Then
-                TD = LogoX * 0.3 / LogoW
+            ' logo 800x400 give LogoZoom = 1280 * 0.3 / 800 = 0.48.
+            If LogoW >= FrameW Or LogoH >= FrameH Or LogoW * LogoH > FrameW * FrameH * 0.3 Then
+                LogoZoom = FrameW * 0.3 / LogoW
             End If
-            Logo = ImageScale(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\", PosLg, PosLgH, TmpLogo, TD)
-            ' Offsets are for the logo's top-left corner. PosLg and PosLgH are used as the scaled
+            ScaledName = ImageScale(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\", ScaledW, ScaledH, TmpLogo, LogoZoom)
+            ' Offsets are for the logo's top-left corner. ScaledW and ScaledH are used as the scaled
             ' logo's width and height. Cases 4 and 5 centre it horizontally: (1280 - 384) / 2 =
             ' 448. Any other PosLogo value leaves 0,0.
             Select Case PosLogo
                 Case 0 '右下
-                    TD1 = LogoX - PosLg
-                    TD2 = LogoY - PosLgH
+                    LogoLeft = FrameW - ScaledW
+                    LogoTop = FrameH - ScaledH
                 Case 1 '右上
-                    TD1 = LogoX - PosLg
-                    TD2 = 0
+                    LogoLeft = FrameW - ScaledW
+                    LogoTop = 0
                 Case 2 '左上
-                    TD1 = 0
-                    TD2 = 0
+                    LogoLeft = 0
+                    LogoTop = 0
                 Case 3 '左下
-                    TD1 = 0
-                    TD2 = LogoY - PosLgH
+                    LogoLeft = 0
+                    LogoTop = FrameH - ScaledH
                 Case 4
-                    TD1 = (LogoX - PosLg) / 2
-                    TD2 = 0
+                    LogoLeft = (FrameW - ScaledW) / 2
+                    LogoTop = 0
                 Case 5
-                    TD1 = (LogoX - PosLg) / 2
-                    TD2 = LogoY - PosLgH
+                    LogoLeft = (FrameW - ScaledW) / 2
+                    LogoTop = FrameH - ScaledH
             End Select
-            CC = " -i " & ShortPath(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\") & Logo & " -filter_complex ""overlay=" & TD1 & ":" & TD2 & ":1"" -b 350K"
+            LogoArg = " -i " & ShortPath(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\") & ScaledName & " -filter_complex ""overlay=" & LogoLeft & ":" & LogoTop & ":1"" -b 350K"
             ' With no logo file, no overlay is added.
-            If Logo = "" Then CC = ""
+            If ScaledName = "" Then LogoArg = ""
         End If
         If ChLogo.Checked = True Then
-            TmpFile = "CutMedia -f concat -i " & TmpDir & "\list" & HandleOneCount & ".txt " & CC & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\") & BD & "." & FileExt
-            CmpTmpFile = VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\" & BD & "." & FileExt
-            CmdOutLine = VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\"
+            CmdLine = "CutMedia -f concat -i " & TmpDir & "\list" & HandleOneCount & ".txt " & LogoArg & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\") & SrcName & "." & JoinExt
+            CmpTmpFile = VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\" & SrcName & "." & JoinExt
+            OutDir = VB.Left(StrDir, 3) & "Thrs\" & HandleOneCount & "\"
         Else
-            TmpFile = "CutMedia -f concat -i " & TmpDir & "\list" & HandleOneCount & ".txt " & CC & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(PubOut & OutStr) & BD & "." & FileExt
-            CmpTmpFile = PubOut & OutStr & BD & "." & FileExt
-            CmdOutLine = PubOut & OutStr
+            CmdLine = "CutMedia -f concat -i " & TmpDir & "\list" & HandleOneCount & ".txt " & LogoArg & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(PubOut & MirrorDir) & SrcName & "." & JoinExt
+            CmpTmpFile = PubOut & MirrorDir & SrcName & "." & JoinExt
+            OutDir = PubOut & MirrorDir
         End If
-        TmpFile = Replace(TmpFile, "  ", " ")
-        TmpFile = Replace(TmpFile, " -f mpg ", " -f mpeg ")
-        Shell(TmpFile, AppWinStyle.Hide)
+        CmdLine = Replace(CmdLine, "  ", " ")
+        CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
+        Shell(CmdLine, AppWinStyle.Hide)
         If Not ChBE.Checked Then
             On Error Resume Next
             ' M.mp3 keeps the main clip's full audio, so head and tail can be cut from it to match
             ' 1 and 2. Under ChE the tail goes to tmp.mp3, under ChB to tmp2.mp3.
-            FileCopy(OutNewDir & "\tmp.mp3", OutNewDir & "\M.mp3")
-            strSize = " -ss 00:00:00 -t " & FileTemp3 & " "
-            CmdA1 = ""
-            CTest = ""
+            FileCopy(RowDir & "\tmp.mp3", RowDir & "\M.mp3")
+            Part1Span = " -ss 00:00:00 -t " & CutPoint & " "
+            Mp3Cmd1 = ""
+            Mp3Cmd2 = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                CmdA1 = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(OutNewDir) & "\M.mp3 -y " & ShortPath(OutNewDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
-                Shell(CmdA1, AppWinStyle.Hide)
+                Mp3Cmd1 = "CutMedia -ss " & CutPoint & ".000 -i " & ShortPath(RowDir) & "\M.mp3 -y " & ShortPath(RowDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
+                Shell(Mp3Cmd1, AppWinStyle.Hide)
             Else
-                If CmdText <> "" Then
-                    CmdA1 = "CutMedia " & strSize & " -i " & ShortPath(OutNewDir) & "\M.mp3 -y " & ShortPath(OutNewDir) & "tmp.mp3"
+                If LPart1 <> "" Then
+                    Mp3Cmd1 = "CutMedia " & Part1Span & " -i " & ShortPath(RowDir) & "\M.mp3 -y " & ShortPath(RowDir) & "tmp.mp3"
                 End If
-                If CmdTestText <> "" Then
-                    CTest = "CutMedia -ss " & FileTemp3 & ".000 -i " & ShortPath(OutNewDir) & "\M.mp3 -y " & ShortPath(OutNewDir) & "tmp2.mp3"
+                If LPart2 <> "" Then
+                    Mp3Cmd2 = "CutMedia -ss " & CutPoint & ".000 -i " & ShortPath(RowDir) & "\M.mp3 -y " & ShortPath(RowDir) & "tmp2.mp3"
                 End If
-                If CmdText <> "" Then Shell(CmdA1, AppWinStyle.Hide)
-                If CmdTestText <> "" Then Shell(CTest, AppWinStyle.Hide)
+                If LPart1 <> "" Then Shell(Mp3Cmd1, AppWinStyle.Hide)
+                If LPart2 <> "" Then Shell(Mp3Cmd2, AppWinStyle.Hide)
             End If
         End If
         Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
@@ -470,11 +468,11 @@ Partial Public Class Form1
             A = A / 1024 / 1024
             A = Math.Round(A, 2) & "Mb"
             DG.Rows(HandleOneCount).Cells(4).Value = "视频合并中" & A
-            If TimePicture <> A Then
-                TimePicture = A
-                StartTime = Now()
+            If LastSize <> A Then
+                LastSize = A
+                LastChange = Now()
             Else
-                If Math.Abs(DateDiff(DateInterval.Second, StartTime, Now())) > 30 Then
+                If Math.Abs(DateDiff(DateInterval.Second, LastChange, Now())) > 30 Then
                     Exit Do
                 End If
             End If
@@ -482,13 +480,13 @@ Partial Public Class Form1
         On Error Resume Next
         Kill(TmpLogo)
         On Error Resume Next
-        AA = FileLen(OutNewDir & "\1." & ExtName)
-        If Dir(OutNewDir & "\1." & ExtName) = "" Then AA = 10
+        AA = FileLen(RowDir & "\1." & ExtName)
+        If Dir(RowDir & "\1." & ExtName) = "" Then AA = 10
         On Error Resume Next
-        BB = FileLen(OutNewDir & "\2." & ExtName)
-        If Dir(OutNewDir & "\2." & ExtName) = "" Then BB = 10
+        BB = FileLen(RowDir & "\2." & ExtName)
+        If Dir(RowDir & "\2." & ExtName) = "" Then BB = 10
         On Error Resume Next
-        MM = FileLen(OutNewDir & "\tmp." & ExtName)
+        MM = FileLen(RowDir & "\tmp." & ExtName)
         ' A missing 1 or 2 file was set to 10 above, so it does not fail the row. An existing but
         ' empty one does. A missing tmp file leaves MM as Nothing, which compares equal to 0 here,
         ' so the row fails.
@@ -498,92 +496,92 @@ Partial Public Class Form1
             NoOut = True
         Else
             If ChSec.Checked = True Then
-                LastMP3Str = "#以下为待合并的音频列表" & vbNewLine
+                ListBody = "#以下为待合并的音频列表" & vbNewLine
                 If ChBE.Checked Then
-                    LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp1.mp3'" & vbNewLine
-                    LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp.mp3'" & vbNewLine
-                    LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp2.mp3'" & vbNewLine
+                    ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp1.mp3'" & vbNewLine
+                    ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp.mp3'" & vbNewLine
+                    ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp2.mp3'" & vbNewLine
                 Else
-                    A = Len(CmdText)
+                    A = Len(LPart1)
                     ' A piece is listed only if its video command was kept and its mp3 holds more
                     ' than 5 bytes, in the same order as the video list.
                     If A > 10 Then
-                        If FileLen(OutNewDir & "\tmp.mp3") > 5 Then LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp.mp3'" & vbNewLine
+                        If FileLen(RowDir & "\tmp.mp3") > 5 Then ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp.mp3'" & vbNewLine
                     End If
-                    If FileLen(OutNewDir & "\tmp1.mp3") > 5 Then
-                        LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp1.mp3'" & vbNewLine
+                    If FileLen(RowDir & "\tmp1.mp3") > 5 Then
+                        ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp1.mp3'" & vbNewLine
                     End If
-                    A = Len(CmdTestText)
+                    A = Len(LPart2)
                     If A > 10 Then
-                        If FileLen(OutNewDir & "\tmp2.mp3") > 5 Then
-                            LastMP3Str = LastMP3Str & "file '" & ShortPath(OutNewDir) & "tmp2.mp3'" & vbNewLine
+                        If FileLen(RowDir & "\tmp2.mp3") > 5 Then
+                            ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp2.mp3'" & vbNewLine
                         End If
                     End If
                 End If
-                WriteToFile(递归读取文件.TmpDir & "\list2" & HandleOneCount & ".txt", LastMP3Str, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & HandleOneCount & ".txt", ListBody, "GB2312")
                 StrTest = CmpTmpFile
-                TimeApp = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & HandleOneCount & ".txt -y -q:a 0 " & ShortPath(OutNewDir) & "m.mp3"
+                TimeApp = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & HandleOneCount & ".txt -y -q:a 0 " & ShortPath(RowDir) & "m.mp3"
                 Shell(TimeApp, AppWinStyle.Hide)
-                TimePicture = ""
+                LastSize = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                     Application.DoEvents()
                     A = 0
                     On Error Resume Next
-                    A = A + FileLen(OutNewDir & "m.mp3")
+                    A = A + FileLen(RowDir & "m.mp3")
                     A = A / 1024 / 1024
                     A = Math.Round(A, 2) & "Mb"
                     DG.Rows(HandleOneCount).Cells(4).Value = "音频校验中" & A
-                    If TimePicture <> A Then
-                        TimePicture = A
-                        StartTime = Now()
+                    If LastSize <> A Then
+                        LastSize = A
+                        LastChange = Now()
                     Else
-                        If Math.Abs(DateDiff(DateInterval.Second, StartTime, Now())) > 30 Then
+                        If Math.Abs(DateDiff(DateInterval.Second, LastChange, Now())) > 30 Then
                             Exit Do
                         End If
                     End If
                 Loop
                 CmpTmpFile = StrTest
-                CmdByArr = CmpTmpFile
-                Pos = InStrRev(CmdByArr, "\")
+                OutFile = CmpTmpFile
+                Pos = InStrRev(OutFile, "\")
                 ' Muxed output goes next to the video with a "T" prefix. For example,
                 ' "D:\Thrs\5\abc.mp4" gives "Tabc.mp4", which is then renamed over the original.
-                OutFileT = "T" & Mid(CmdByArr, Pos + 1)
-                TimeApp = "CutMedia.exe -i " & ShortPath(OutNewDir) & "m.mp3 -i " & ShortPath(VB.Left(CmdByArr, Pos)) & Mid(CmdByArr, Pos + 1) & " " & _
+                OutFileT = "T" & Mid(OutFile, Pos + 1)
+                TimeApp = "CutMedia.exe -i " & ShortPath(RowDir) & "m.mp3 -i " & ShortPath(VB.Left(OutFile, Pos)) & Mid(OutFile, Pos + 1) & " " & _
                 MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25 -q:v 0 " & _
-                ShortPath(VB.Left(CmdByArr, Pos)) & OutFileT
+                ShortPath(VB.Left(OutFile, Pos)) & OutFileT
                 Shell(TimeApp, AppWinStyle.Hide)
-                TimePicture = ""
+                LastSize = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                     Application.DoEvents()
-                    OutTFile = VB.Left(CmdByArr, Pos) & OutFileT
+                    OutTFile = VB.Left(OutFile, Pos) & OutFileT
                     A = 0
                     On Error Resume Next
                     A = A + FileLen(OutTFile)
                     A = A / 1024 / 1024
                     A = Math.Round(A, 2) & "Mb"
                     DG.Rows(HandleOneCount).Cells(4).Value = "视频校验中" & A
-                    If TimePicture <> A Then
-                        TimePicture = A
-                        StartTime = Now()
+                    If LastSize <> A Then
+                        LastSize = A
+                        LastChange = Now()
                     Else
-                        If Math.Abs(DateDiff(DateInterval.Second, StartTime, Now())) > 30 Then
+                        If Math.Abs(DateDiff(DateInterval.Second, LastChange, Now())) > 30 Then
                             Exit Do
                         End If
                     End If
                 Loop
                 On Error Resume Next
-                If Dir(VB.Left(CmdByArr, Pos) & OutFileT) <> "" Then Kill(CmdByArr)
+                If Dir(VB.Left(OutFile, Pos) & OutFileT) <> "" Then Kill(OutFile)
                 On Error Resume Next
-                Rename(ShortPath(VB.Left(CmdByArr, Pos)) & OutFileT, CmpTmpFile)
+                Rename(ShortPath(VB.Left(OutFile, Pos)) & OutFileT, CmpTmpFile)
             End If
             TmpApp = ""
-            If ChBE.Checked Then TmpApp = FileTemp2
+            If ChBE.Checked Then TmpApp = AdEClip
 
 66:
             ' Same handshake as above, this time measuring the merged output.
             SaveSetting(AppTitle, "Default", "Cmd3", "V" & CmpTmpFile)
             Pos = InStrRev(CmpTmpFile, "\")
-            TimeEnd = PubOut & OutStr & BD & WESize
+            CopyDest = PubOut & MirrorDir & SrcName & SrcExt
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()
@@ -592,30 +590,30 @@ Partial Public Class Form1
             SaveSetting(AppTitle, "Default", "Cmd3", "")
             ' Parses "hh:mm:ss". Val reads the leading number and stops at the colon. For example,
             ' "01:02:03.50" gives 3600 + 120 + 3.5 = 3723.5 seconds.
-            DuraB = Val(Pos) * 3600 + Val(Mid(Pos, 4)) * 60 + Val(Mid(Pos, 7))
+            OutSecs = Val(Pos) * 3600 + Val(Mid(Pos, 4)) * 60 + Val(Mid(Pos, 7))
             A = DG.Rows(HandleOneCount).Cells(3).Value
-            Dura1 = Val(A) * 3600 + Val(Mid(A, 4)) * 60 + Val(Mid(A, 7))
+            MainSecs = Val(A) * 3600 + Val(Mid(A, 4)) * 60 + Val(Mid(A, 7))
             A = AdArr(AdIndex)
             A = Split(A, "|")
             A = A(0)
-            Dura2 = Val(A) * 3600 + Val(Mid(A, 4)) * 60 + Val(Mid(A, 7))
+            AdSecs = Val(A) * 3600 + Val(Mid(A, 4)) * 60 + Val(Mid(A, 7))
             A = 0
             A = AdEArr(AdEIndex)
             A = Split(A, "|")
             A = A(0)
-            DuraE = Val(A) * 3600 + Val(Mid(A, 4)) * 60 + Val(Mid(A, 7))
+            AdESecs = Val(A) * 3600 + Val(Mid(A, 4)) * 60 + Val(Mid(A, 7))
             ' The closing clip counts only when ChBE is checked. The AdArr clip always counts.
-            If ChBE.Checked = False Then DuraE = 0
+            If ChBE.Checked = False Then AdESecs = 0
             ' The output must be as long as the main clip plus the opening clip plus the closing
             ' clip (when ChBE is checked), within Fail.Value seconds. For example, 600 + 15 + 10 =
             ' 625 expected, 627.4 measured, and Fail 2 gives a difference of 2.4, so the row
             ' fails. OmitPlay skips this check.
-            If Math.Abs(DuraB - Dura1 - Dura2 - DuraE) >= Fail.Value And Not OmitPlay Then
-                IsInputUnlike = True
+            If Math.Abs(OutSecs - MainSecs - AdSecs - AdESecs) >= Fail.Value And Not OmitPlay Then
+                LenFail = True
             Else
-                IsInputUnlike = False
+                LenFail = False
             End If
-            If IsInputUnlike Then
+            If LenFail Then
                 FailCount = FailCount + 1
                 DG.Rows(HandleOneCount).Cells(4).Value = "失败，有输出，请人工校验"
                 If PathFileExists(PubOut & "失败集") = 0 Then
@@ -626,23 +624,23 @@ Partial Public Class Form1
                 ' its own name.
                 Kill(CmpTmpFile)
                 On Error Resume Next
-                FileCopy(FileToFinal, TimeEnd)
+                FileCopy(FileToFinal, CopyDest)
             Else
                 DG.Rows(HandleOneCount).Cells(4).Value = "Ok"
             End If
             If ChLogo.Checked = True Or ChKeep.Checked = True Then
                 On Error Resume Next
-                Rename(CmpTmpFile, PubOut & OutStr & BD & "." & FileExt)
+                Rename(CmpTmpFile, PubOut & MirrorDir & SrcName & "." & JoinExt)
             End If
         End If
         Application.DoEvents()
         IsSec = False
         On Error Resume Next
-        Kill(OutNewDir & "\temp" & WESize)
+        Kill(RowDir & "\temp" & SrcExt)
         On Error Resume Next
-        Kill(DG.Rows(HandleOneCount).Cells(2).Value & "\temp" & WESize)
+        Kill(DG.Rows(HandleOneCount).Cells(2).Value & "\temp" & SrcExt)
         On Error Resume Next
-        Kill(OutNewDir & "\temp.avi")
+        Kill(RowDir & "\temp.avi")
         On Error Resume Next
         Kill(DG.Rows(HandleOneCount).Cells(2).Value & "\temp.avi")
         Application.DoEvents()

@@ -12,61 +12,61 @@ Partial Public Class Form1
     ''' add a logo and rebuild the audio, then checks the length and writes the status to cell 4.
     ''' </summary>
     Private Sub MulDoTask4(ByVal Info As Object)
-        Dim StartVal As Object
+        Dim DurText As Object
         Dim a As Object, b As String
-        Dim i, j, TmpI As Long
-        Dim Cmd2, Cmd21, CMd22, CmdPre1, Cmd0, Cmd20 As String
-        Dim k As Long, tmp2, tmp3 As Object, Tmp4 As String
+        Dim i, AdNo, TmpI As Long
+        Dim Cmd2, Part1File, Part2File, CmdPre1, LPart1, LPart2 As String
+        Dim AdENo As Long, TailSecs, tmp3 As Object, Tmp4 As String
         Dim MyGoOn, MyKeep As Boolean
         Dim StrArr() As String
         Dim MyInex As Long
         Dim MyInFlag As Boolean
-        Dim wm, wm2, ProcStr, ProcStr2, RightName As String
+        Dim wm, ScaledFile, ProcStr, ProcStr2, MirrorDir As String
         Dim LogoS1 As String
-        Dim ExtStr, NewW, NewH As String
+        Dim JoinExt, NewW, NewH As String
         Dim TTT As DateTime
         TTT = Now
         wm = ""
-        wm2 = ""
+        ScaledFile = ""
         ProcStr = ""
         ProcStr2 = ""
-        ExtStr = "mp4"
+        JoinExt = "mp4"
         MyGoOn = True
         i = DoI
         MyKeep = ChKeep.Checked
-        RightName = ""
+        MirrorDir = ""
         TmpI = 0
-        j = 0
-        k = 0
+        AdNo = 0
+        AdENo = 0
         MyInFlag = False
         Dim StrDate As Object
 
-        Dim DirPath1 As String
-        Dim StrAppend As String
-        Dim InPath1 As String
-        Dim InPath22 As String
-        Dim InPath11, InPath12 As String
-        Dim JoinDir, JoinFile As String
+        Dim RowDir As String
+        Dim Part1Span As String
+        Dim AdClip As String
+        Dim AdEClip As String
+        Dim AdEPath, AdEFile As String
+        Dim ClipDir, ClipName As String
         Dim OutName As String
-        Dim FileTime As String
-        Dim OutFYJ As String
-        Dim StrList As String
-        FileTime = ""
+        Dim LastSize As String
+        Dim CopyDest As String
+        Dim ListBody As String
+        LastSize = ""
 
-        InPath1 = ""
-        InPath22 = ""
+        AdClip = ""
+        AdEClip = ""
         Dim VidT As Long
         Dim StrCut As String
         StrCut = ""
-        Dim StrT, StrInSf As String
-        Dim StrJoin As String
+        Dim PartExt, SrcFull As String
+        Dim LTail As String
         Dim fC As Object, mF As Object
         Dim StrF As Object
-        Dim B1 As String, B2 As String, BContinue As Boolean, BContinue2 As Boolean
+        Dim LastW As String, LastH As String, ReEncode As Boolean, ReEncodeE As Boolean
         Dim tmp1 As Object
-        Dim StrOut1, StrOut2 As String
+        Dim Mp3Cmd1, Mp3Cmd2 As String
         Dim StrLogoShort As String = ""
-        Dim CropW As Long, CropH As Long
+        Dim LogoLeft As Long, LogoTop As Long
 
         LogoS1 = ""
 
@@ -74,10 +74,10 @@ Partial Public Class Form1
         ' outro path and cut point. Fewer fields raise an index error here.
         StrArr = Split(Info, "*")
         TmpI = Val(StrArr(0))
-        j = Val(StrArr(1))
-        InPath1 = StrArr(2)
-        k = Val(StrArr(3))
-        InPath22 = StrArr(4)
+        AdNo = Val(StrArr(1))
+        AdClip = StrArr(2)
+        AdENo = Val(StrArr(3))
+        AdEClip = StrArr(4)
         StrCut = StrArr(5)
         ' Cleared on entry and set again on both ways out, including the early return at the
         ' cut-point check.
@@ -87,40 +87,40 @@ Partial Public Class Form1
         NewH = NewHH
 
         ' The source path is cell 2, cell 0 and cell 1 minus its first character, joined with no
-        ' separator added. A cell 1 of "_.mp4" gives an1 ".mp4" and, without conversion, StrT
+        ' separator added. A cell 1 of "_.mp4" gives SrcExt ".mp4" and, without conversion, PartExt
         ' "mp4".
-        Dim an1 As String = DG.Rows(MyInex).Cells(1).Value
-        an1 = Mid(an1, 2)
-        Dim MM As String = DG.Rows(MyInex).Cells(0).Value
-        StrInSf = DG.Rows(MyInex).Cells(2).Value & MM & an1
+        Dim SrcExt As String = DG.Rows(MyInex).Cells(1).Value
+        SrcExt = Mid(SrcExt, 2)
+        Dim SrcName As String = DG.Rows(MyInex).Cells(0).Value
+        SrcFull = DG.Rows(MyInex).Cells(2).Value & SrcName & SrcExt
 
 
         Dim PathE As String
-        PathE = StrInSf
+        PathE = SrcFull
         If ChConv.Checked = True Then
-            StrT = CmbOutConvTypeText
+            PartExt = CmbOutConvTypeText
         Else
-            StrT = LCase(Mid(an1, 2))
+            PartExt = LCase(Mid(SrcExt, 2))
         End If
 
-        Dim flag1 As Boolean = False
+        Dim IsRm As Boolean = False
 
-        If InStr(".rmvb .rm", LCase(an1)) <> 0 Then flag1 = True
+        If InStr(".rmvb .rm", LCase(SrcExt)) <> 0 Then IsRm = True
 
 
         ' Cell 3 holds the duration with a fraction. Everything from the last "." on is cut off
-        ' before CDate, so the cell must contain a dot. tmp2 becomes the seconds from the cut
+        ' before CDate, so the cell must contain a dot. TailSecs becomes the seconds from the cut
         ' point to the end.
         Pos = InStrRev(DG.Rows(MyInex).Cells(3).Value, ".")
-        tmp2 = Strings.Left(DG.Rows(MyInex).Cells(3).Value, Pos - 1)
-        StartVal = tmp2
-        tmp2 = CDate(tmp2)
+        TailSecs = Strings.Left(DG.Rows(MyInex).Cells(3).Value, Pos - 1)
+        DurText = TailSecs
+        TailSecs = CDate(TailSecs)
 
-        tmp2 = DateDiff("s", CDate(StrCut), tmp2)
+        TailSecs = DateDiff("s", CDate(StrCut), TailSecs)
 
-        ' TS1.Text and StartVal are compared as text, so both need the same zero-padded hh:mm:ss
+        ' TS1.Text and DurText are compared as text, so both need the same zero-padded hh:mm:ss
         ' layout.
-        If (tmp2 <= 0) And (TS1.Text >= StartVal) And (OmitPlay = False) Then
+        If (TailSecs <= 0) And (TS1.Text >= DurText) And (OmitPlay = False) Then
 
             DG.Rows(MyInex).Cells(4).Value = "起点异常，失败"
             RunCutOver(4) = True
@@ -130,7 +130,7 @@ Partial Public Class Form1
         ' pending request. The loop has no time limit and runs until the helper writes back a
         ' value without "V", which is then taken as the clip duration.
         If OmitPlay = True Then
-            SaveSetting(AppTitle, "Default", "Cmd4", "V" & StrInSf)
+            SaveSetting(AppTitle, "Default", "Cmd4", "V" & SrcFull)
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
             Do
                 Application.DoEvents()
@@ -141,36 +141,36 @@ Partial Public Class Form1
         End If
 
         StrDate = "00:00:00"
-        StrAppend = " -ss " & StrDate & " -t " & StrCut & " "
+        Part1Span = " -ss " & StrDate & " -t " & StrCut & " "
 
 
-        Dim InPath2, InPath3 As String
+        Dim AdFile, AdPath As String
         ' From here to the end of the method every runtime error is skipped and the next statement
         ' runs; the later On Error Resume Next lines only repeat this. A failed FileLen leaves its
         ' target unchanged, so a missing file adds nothing to a running total.
         On Error Resume Next
         ' The file name keeps its leading backslash, so ShortPath(folder) & name rebuilds the
-        ' path. "C:\a\b.mp4" gives InPath3 "C:\a" and InPath2 "\b.mp4".
-        Pos = InStrRev(InPath1, "\")
-        InPath2 = Mid(InPath1, Pos)
-        InPath3 = Strings.Left(InPath1, Pos - 1)
+        ' path. "C:\a\b.mp4" gives AdPath "C:\a" and AdFile "\b.mp4".
+        Pos = InStrRev(AdClip, "\")
+        AdFile = Mid(AdClip, Pos)
+        AdPath = Strings.Left(AdClip, Pos - 1)
 
-        Pos = InStrRev(InPath22, "\")
+        Pos = InStrRev(AdEClip, "\")
         On Error Resume Next
-        InPath12 = Mid(InPath22, Pos)
+        AdEFile = Mid(AdEClip, Pos)
         On Error Resume Next
-        InPath11 = Strings.Left(InPath22, Pos - 1)
+        AdEPath = Strings.Left(AdEClip, Pos - 1)
 
         Dim StrDotExt, StrDotExt1, StrDotExt2 As String
         ' The same variable holds the dot position and then the lowercase extension;
         ' "D:\v\Clip.MP4" gives "mp4".
-        StrDotExt = InStrRev(StrInSf, ".") '文件后缀 分割点
-        StrDotExt = LCase(Mid(StrInSf, StrDotExt + 1))
-        StrDotExt1 = InStrRev(InPath1, ".") '文件后缀 分割点
-        StrDotExt1 = LCase(Mid(InPath1, StrDotExt1 + 1))
+        StrDotExt = InStrRev(SrcFull, ".") '文件后缀 分割点
+        StrDotExt = LCase(Mid(SrcFull, StrDotExt + 1))
+        StrDotExt1 = InStrRev(AdClip, ".") '文件后缀 分割点
+        StrDotExt1 = LCase(Mid(AdClip, StrDotExt1 + 1))
 
-        StrDotExt2 = InStrRev(InPath22, ".") '文件后缀 分割点
-        StrDotExt2 = LCase(Mid(InPath22, StrDotExt2 + 1))
+        StrDotExt2 = InStrRev(AdEClip, ".") '文件后缀 分割点
+        StrDotExt2 = LCase(Mid(AdEClip, StrDotExt2 + 1))
 
 
         Application.DoEvents()
@@ -185,137 +185,137 @@ Partial Public Class Form1
         End If
 
 
-        DirPath1 = Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\"
+        RowDir = Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\"
 
-        Dim zStr2 As String
-        zStr2 = " -q:v " & TQ.Value & " "
+        Dim QualArg As String
+        QualArg = " -q:v " & TQ.Value & " "
         If ChSize.Checked = True Then
             ' Every piece gets the same bitrate, 44100 Hz audio and 25 fps so the concat step can
             ' join them. 1 is the part before the cut and 2 the part after it.
-            Cmd0 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "1." & StrT
-            Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "2." & StrT
+            LPart1 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & NewW & ":" & NewH & " " & ShortPath(RowDir) & "1." & PartExt
+            LPart2 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & NewW & ":" & NewH & " " & ShortPath(RowDir) & "2." & PartExt
         Else
-            Cmd0 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
-            Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "2." & StrT
+            LPart1 = "CutMedia -ss 00:00:00.000 -t " & StrCut & " -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " " & ShortPath(RowDir) & "1." & PartExt
+            LPart2 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " " & ShortPath(RowDir) & "2." & PartExt
         End If
         ' With intro and outro, 1 is the clip after the cut and 2 is the outro. With ChE, 1 is the
         ' clip after the cut and the inserted clip follows it. With ChB, only 2 is made and the
         ' inserted clip goes first. Otherwise the clip is split around the inserted one, and the
         ' head is dropped when TMid.Tag is 0.
         If ChBE.Checked = True Then
-            Cmd0 = ""
+            LPart1 = ""
             If ChSize.Checked = True Then
-                Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "1." & StrT
+                LPart2 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & NewW & ":" & NewH & " " & ShortPath(RowDir) & "1." & PartExt
             Else
-                Cmd20 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " " & ShortPath(DirPath1) & "1." & StrT
+                LPart2 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " " & ShortPath(RowDir) & "1." & PartExt
             End If
         ElseIf ChE.Checked = True Then
-            Cmd0 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & IIf(ChSize.Checked, " -s " & NewW & ":" & NewH, "") & " " & ShortPath(DirPath1) & "1." & StrT
-            Cmd20 = ""
+            LPart1 = "CutMedia -ss " & StrCut & ".000 -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & IIf(ChSize.Checked, " -s " & NewW & ":" & NewH, "") & " " & ShortPath(RowDir) & "1." & PartExt
+            LPart2 = ""
         ElseIf ChB.Checked = True Then
-            Cmd0 = ""
+            LPart1 = ""
         Else
             If TMid.Tag = 0 Then
-                Cmd0 = ""
+                LPart1 = ""
             End If
             a = DG.Rows(MyInex).Cells(3).Value
             ' This is a text comparison: the tail is dropped when the cut point is at or past the
             ' duration in cell 3.
-            If StrCut >= a Then Cmd20 = ""
+            If StrCut >= a Then LPart2 = ""
         End If
 
-        Pos = InStrRev(InPath1, "\")
-        JoinDir = Strings.Left(InPath1, Pos)
-        JoinFile = Mid(InPath1, Pos + 1)
+        Pos = InStrRev(AdClip, "\")
+        ClipDir = Strings.Left(AdClip, Pos)
+        ClipName = Mid(AdClip, Pos + 1)
 
-        Dim B4 As Object, B5 As Object
-        B4 = DG.Rows(MyInex).Cells(6).Value
-        B5 = DG.Rows(MyInex).Cells(7).Value
+        Dim TargetW As Object, TargetH As Object
+        TargetW = DG.Rows(MyInex).Cells(6).Value
+        TargetH = DG.Rows(MyInex).Cells(7).Value
 
         ' AdArr and AdEArr entries hold "duration|width|height", read as a(0), a(1) and a(2).
-        a = AdArr(j)
+        a = AdArr(AdNo)
 
         a = Split(a, "|")
 
         If ChSize.Checked = True Then
-            B4 = NewW
-            B5 = NewH
+            TargetW = NewW
+            TargetH = NewH
         End If
 
-        ' Only the second test below decides BContinue. The intro is re-encoded to tmp when its
+        ' Only the second test below decides ReEncode. The intro is re-encoded to tmp when its
         ' stored width, height or extension differs from the target.
-        If B4 <> B1 Or B5 <> B2 Then
-            B1 = B4
-            B2 = B5
-            BContinue = True
+        If TargetW <> LastW Or TargetH <> LastH Then
+            LastW = TargetW
+            LastH = TargetH
+            ReEncode = True
         Else
-            BContinue = False
+            ReEncode = False
         End If
-        If B4 <> a(1) Or B5 <> a(2) Or StrDotExt1 <> StrT.ToLower() Then
-            BContinue = True
+        If TargetW <> a(1) Or TargetH <> a(2) Or StrDotExt1 <> PartExt.ToLower() Then
+            ReEncode = True
         Else
-            BContinue = False
+            ReEncode = False
         End If
 
-        Dim StrJ As String
+        Dim LIntro As String
         If ChSize.Checked = True Then
-            StrJ = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "tmp." & StrT
+            LIntro = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & NewW & ":" & NewH & " " & ShortPath(RowDir) & "tmp." & PartExt
         Else
-            StrJ = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & B4 & ":" & B5 & " " & ShortPath(DirPath1) & "tmp." & StrT
+            LIntro = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & TargetW & ":" & TargetH & " " & ShortPath(RowDir) & "tmp." & PartExt
         End If
 
 
         If ChBE.Checked = True Then
-            Pos = InStrRev(InPath22, "\")
-            JoinDir = Strings.Left(InPath22, Pos)
-            JoinFile = Mid(InPath22, Pos + 1)
+            Pos = InStrRev(AdEClip, "\")
+            ClipDir = Strings.Left(AdEClip, Pos)
+            ClipName = Mid(AdEClip, Pos + 1)
 
-            B4 = DG.Rows(MyInex).Cells(6).Value
-            B5 = DG.Rows(MyInex).Cells(7).Value
+            TargetW = DG.Rows(MyInex).Cells(6).Value
+            TargetH = DG.Rows(MyInex).Cells(7).Value
 
-            a = AdEArr(k)
+            a = AdEArr(AdENo)
 
             a = Split(a, "|")
 
             If ChSize.Checked = True Then
-                B4 = NewW
-                B5 = NewH
+                TargetW = NewW
+                TargetH = NewH
             End If
 
-            If B4 <> B1 Or B5 <> B2 Then
-                B1 = B4
-                B2 = B5
-                BContinue2 = True
+            If TargetW <> LastW Or TargetH <> LastH Then
+                LastW = TargetW
+                LastH = TargetH
+                ReEncodeE = True
             Else
-                BContinue2 = False
+                ReEncodeE = False
             End If
-            If B4 <> a(1) Or B5 <> a(2) Or (ChBE.Checked And StrDotExt2 <> StrT.ToLower() And StrDotExt2 <> "") Then
-                BContinue2 = True
+            If TargetW <> a(1) Or TargetH <> a(2) Or (ChBE.Checked And StrDotExt2 <> PartExt.ToLower() And StrDotExt2 <> "") Then
+                ReEncodeE = True
             Else
-                BContinue2 = False
+                ReEncodeE = False
             End If
 
             If ChSize.Checked = True Then
-                StrJoin = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & NewW & ":" & NewH & " " & ShortPath(DirPath1) & "2." & StrT
+                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & NewW & ":" & NewH & " " & ShortPath(RowDir) & "2." & PartExt
             Else
-                StrJoin = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(JoinDir) & JoinFile & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & zStr2 & " -s " & B4 & ":" & B5 & " " & ShortPath(DirPath1) & "2." & StrT
+                LTail = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(ClipDir) & ClipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & QualArg & " -s " & TargetW & ":" & TargetH & " " & ShortPath(RowDir) & "2." & PartExt
             End If
 
         End If
-        Cmd21 = DirPath1 & "1." & StrT
-        CMd22 = DirPath1 & "2." & StrT
-        Dim StrTmp9 As String
-        StrTmp9 = DirPath1 & "tmp." & StrT
+        Part1File = RowDir & "1." & PartExt
+        Part2File = RowDir & "2." & PartExt
+        Dim IntroPart As String
+        IntroPart = RowDir & "tmp." & PartExt
 
-        OutName = Cmd21
+        OutName = Part1File
 
-        Cmd2 = Cmd0
+        Cmd2 = LPart1
         Cmd2 = Replace(Cmd2, "  ", " ")
         Cmd2 = Replace(Cmd2, " -f mpg ", " -f mpeg ")
 
         If Cmd2 <> "" Then Shell(Cmd2, AppWinStyle.Hide)
 
-        Cmd2 = Cmd20
+        Cmd2 = LPart2
         Cmd2 = Replace(Cmd2, "  ", " ")
         Cmd2 = Replace(Cmd2, " -f mpg ", " -f mpeg ")
 
@@ -323,31 +323,31 @@ Partial Public Class Form1
 
         ' Audio is extracted beside the video pieces: tmp.mp3 from the main clip, tmp1.mp3 from
         ' the intro and, with an outro, tmp2.mp3.
-        CmdPre1 = "CutMedia -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & MM & an1 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirPath1) & "tmp.mp3"
+        CmdPre1 = "CutMedia -i """ & ShortPath(DG.Rows(MyInex).Cells(2).Value) & SrcName & SrcExt & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(RowDir) & "tmp.mp3"
         Shell(CmdPre1, AppWinStyle.Hide)
 
-        CmdPre1 = "CutMedia -i """ & ShortPath(InPath3) & InPath2 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirPath1) & "tmp1.mp3"
+        CmdPre1 = "CutMedia -i """ & ShortPath(AdPath) & AdFile & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(RowDir) & "tmp1.mp3"
         Shell(CmdPre1, AppWinStyle.Hide)
 
         If ChBE.Checked = True Then
-            CmdPre1 = "CutMedia -i """ & ShortPath(InPath11) & InPath12 & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(DirPath1) & "tmp2.mp3"
+            CmdPre1 = "CutMedia -i """ & ShortPath(AdEPath) & AdEFile & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(RowDir) & "tmp2.mp3"
             Shell(CmdPre1, AppWinStyle.Hide)
 
-            Cmd2 = StrJoin
+            Cmd2 = LTail
             Cmd2 = Replace(Cmd2, "  ", " ")
             Cmd2 = Replace(Cmd2, " -f mpg ", " -f mpeg ")
-            Shell(StrJoin, AppWinStyle.Hide)
+            Shell(LTail, AppWinStyle.Hide)
         End If
 
-        If BContinue = True Then
-            Cmd2 = StrJ
+        If ReEncode = True Then
+            Cmd2 = LIntro
 
-            OutName = StrTmp9
+            OutName = IntroPart
             Cmd2 = Replace(Cmd2, "  ", " ")
             Cmd2 = Replace(Cmd2, " -f mpg ", " -f mpeg ")
             Shell(Cmd2, AppWinStyle.Hide)
         Else
-            FileCopy(InPath1, StrTmp9)
+            FileCopy(AdClip, IntroPart)
         End If
         ' Shell returns at once, so the commands above run side by side. This loop waits until
         ' CheckApplicationIsRunMe no longer reports CutMedia.exe, or until the summed size,
@@ -358,24 +358,24 @@ Partial Public Class Form1
             Application.DoEvents()
 
 
-            b = DirPath1 & "1." & StrT
+            b = RowDir & "1." & PartExt
             a = 0
             On Error Resume Next
             a = FileLen(b)
 
-            b = DirPath1 & "2." & StrT
+            b = RowDir & "2." & PartExt
             On Error Resume Next
             a = a + FileLen(b)
 
-            b = DirPath1 & "tmp." & StrT
+            b = RowDir & "tmp." & PartExt
             On Error Resume Next
             a = a + FileLen(b)
 
-            b = DirPath1 & "\tmp.mp3"
+            b = RowDir & "\tmp.mp3"
             On Error Resume Next
             a = a + FileLen(b)
 
-            b = DirPath1 & "\tmp1.mp3"
+            b = RowDir & "\tmp1.mp3"
             On Error Resume Next
             a = a + FileLen(b)
             a = a / 1024
@@ -384,8 +384,8 @@ Partial Public Class Form1
             a = Math.Round(a, 2) & "Mb"
             DG.Rows(MyInex).Cells(4).Value = "预处理中" & a
 
-            If FileTime <> a Then
-                FileTime = a
+            If LastSize <> a Then
+                LastSize = a
                 TTT = Now
             Else
                 If Math.Abs(DateDiff(DateInterval.Second, TTT, Now)) > 30 Then
@@ -396,97 +396,95 @@ Partial Public Class Form1
         Loop
         Application.DoEvents()
 
-        Dim LittleName As String
-        Dim OutVidS, OutVidR As Boolean
+        Dim OutDir As String
+        Dim OutVidS, LenFail As Boolean
 
         OutVidS = True
         ' List order sets the play order. With intro and outro it is intro, clip, outro. Otherwise
         ' it is head, inserted clip, tail, leaving out any part whose command was cleared.
-        StrList = "#这是待合并的媒体文件列表" & vbNewLine
+        ListBody = "#这是待合并的媒体文件列表" & vbNewLine
         If ChBE.Checked = True Then
-            StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp." & StrT & "'" & vbNewLine
-            StrList = StrList & "file '" & ShortPath(DirPath1) & "1." & StrT & "'" & vbNewLine
-            StrList = StrList & "file '" & ShortPath(DirPath1) & "2." & StrT & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp." & PartExt & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "1." & PartExt & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "2." & PartExt & "'" & vbNewLine
         Else
-            If Cmd0 <> "" Then StrList = StrList & "file '" & ShortPath(DirPath1) & "1." & StrT & "'" & vbNewLine
-            StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp." & StrT & "'" & vbNewLine
-            If Cmd20 <> "" Then StrList = StrList & "file '" & ShortPath(DirPath1) & "2." & StrT & "'" & vbNewLine
+            If LPart1 <> "" Then ListBody = ListBody & "file '" & ShortPath(RowDir) & "1." & PartExt & "'" & vbNewLine
+            ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp." & PartExt & "'" & vbNewLine
+            If LPart2 <> "" Then ListBody = ListBody & "file '" & ShortPath(RowDir) & "2." & PartExt & "'" & vbNewLine
         End If
-        WriteToFile(TmpDir & "\list" & MyInex & ".txt", StrList, "GB2312")
+        WriteToFile(TmpDir & "\list" & MyInex & ".txt", ListBody, "GB2312")
 
         If MyKeep = True Then
             ' Keeps the source folder below PubOut by dropping the drive letter; a cell 2 of
             ' "D:\a\b\" gives "\a\b\".
-            RightName = Mid(DG.Rows(TmpI).Cells(2).Value, 3)
-            If PathFileExists(PubOut & RightName) = 0 Then
-                MakeSureDirectoryPathExists(PubOut & RightName & "\")
+            MirrorDir = Mid(DG.Rows(TmpI).Cells(2).Value, 3)
+            If PathFileExists(PubOut & MirrorDir) = 0 Then
+                MakeSureDirectoryPathExists(PubOut & MirrorDir & "\")
             End If
 
         End If
 
         ' A name clash gets "_重名" plus the unpadded hour, minute and second, so 9:05:07 gives
         ' "957".
-        If Dir(PubOut & RightName & MM & "." & ExtStr) <> "" Then
+        If Dir(PubOut & MirrorDir & SrcName & "." & JoinExt) <> "" Then
 
-            Dim str33 As String
-            str33 = Now.Hour & Now.Minute & Now.Second
-            MM = MM & "_重名" & str33
+            SrcName = SrcName & "_重名" & Now.Hour & Now.Minute & Now.Second
         End If
 
         Dim strLogo As String
         strLogo = ""
         If ChLogo.Checked = True Then
 
-            Dim WPosLogo, HPosLogo, WPosSp, HPosSp As Long
+            Dim ScaledW, ScaledH, FrameW, FrameH As Long
 
             If ChSize.Checked = True Then
-                WPosSp = NewW
-                HPosSp = NewH
+                FrameW = NewW
+                FrameH = NewH
             Else
-                WPosSp = B4
-                HPosSp = B5
+                FrameW = TargetW
+                FrameH = TargetH
             End If
-            Dim CntResize As Double
-            CntResize = 1
+            Dim LogoZoom As Double
+            LogoZoom = 1
             ' A logo that is not smaller than the frame on either side, or covers more than 30% of
             ' its area, is scaled to 30% of the frame width. An 800-pixel logo on a 1280 frame
             ' gives 1280*0.3/800 = 0.48.
-            If LogoW >= WPosSp Or LogoH >= HPosSp Or LogoW * LogoH > WPosSp * HPosSp * 0.3 Then
-                CntResize = WPosSp * 0.3 / LogoW
+            If LogoW >= FrameW Or LogoH >= FrameH Or LogoW * LogoH > FrameW * FrameH * 0.3 Then
+                LogoZoom = FrameW * 0.3 / LogoW
             End If
-            StrLogoShort = ImageScale(Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\", WPosLogo, HPosLogo, wm2, CntResize)
+            StrLogoShort = ImageScale(Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\", ScaledW, ScaledH, ScaledFile, LogoZoom)
 
-            ' CropW and CropH are the overlay x and y offsets of the logo's top-left corner. A
+            ' LogoLeft and LogoTop are the overlay x and y offsets of the logo's top-left corner. A
             ' 200x100 logo at bottom right of 1280x720 sits at 1080:620, and top centre gives x =
             ' 540.
             Select Case PosLogo
                 Case 0
                     '右下
-                    CropW = WPosSp - WPosLogo
-                    CropH = HPosSp - HPosLogo
+                    LogoLeft = FrameW - ScaledW
+                    LogoTop = FrameH - ScaledH
                 Case 1
                     '右上
-                    CropW = WPosSp - WPosLogo
-                    CropH = 0
+                    LogoLeft = FrameW - ScaledW
+                    LogoTop = 0
                 Case 2
                     '左上
-                    CropW = 0
-                    CropH = 0
+                    LogoLeft = 0
+                    LogoTop = 0
                 Case 3
                     '左下
-                    CropW = 0
-                    CropH = HPosSp - HPosLogo
+                    LogoLeft = 0
+                    LogoTop = FrameH - ScaledH
                 Case 4
                     '上中
-                    CropW = (WPosSp - WPosLogo) / 2
-                    CropH = 0
+                    LogoLeft = (FrameW - ScaledW) / 2
+                    LogoTop = 0
                 Case 5
                     '下中
-                    CropW = (WPosSp - WPosLogo) / 2
-                    CropH = HPosSp - HPosLogo
+                    LogoLeft = (FrameW - ScaledW) / 2
+                    LogoTop = FrameH - ScaledH
             End Select
 
-            strLogo = " -i " & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\") & StrLogoShort & " -filter_complex ""overlay=" & CropW & ":" & CropH & ":1"" -b 350K"
+            strLogo = " -i " & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\") & StrLogoShort & " -filter_complex ""overlay=" & LogoLeft & ":" & LogoTop & ":1"" -b 350K"
             ' Without a scaled logo file, the concat runs with no overlay.
             If StrLogoShort = "" Then strLogo = ""
 
@@ -494,13 +492,13 @@ Partial Public Class Form1
         ' With a logo, the joined file is written in the work folder and moved to PubOut by the
         ' Rename further down. Without one it goes straight to PubOut.
         If ChLogo.Checked = True Then
-            Cmd2 = "CutMedia -f concat -i " & TmpDir & "\list" & MyInex & ".txt " & strLogo & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\") & MM & "." & ExtStr
-            OutName = Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\" & MM & "." & ExtStr
-            LittleName = Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\"
+            Cmd2 = "CutMedia -f concat -i " & TmpDir & "\list" & MyInex & ".txt " & strLogo & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\") & SrcName & "." & JoinExt
+            OutName = Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\" & SrcName & "." & JoinExt
+            OutDir = Strings.Left(StrDir, 3) & "Thrs\" & MyInex & "\"
         Else
-            Cmd2 = "CutMedia -f concat -i " & TmpDir & "\list" & MyInex & ".txt " & strLogo & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(PubOut & RightName) & MM & "." & ExtStr
-            OutName = PubOut & RightName & MM & "." & ExtStr
-            LittleName = PubOut & RightName
+            Cmd2 = "CutMedia -f concat -i " & TmpDir & "\list" & MyInex & ".txt " & strLogo & " " & MyVBit & "  -y -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(PubOut & MirrorDir) & SrcName & "." & JoinExt
+            OutName = PubOut & MirrorDir & SrcName & "." & JoinExt
+            OutDir = PubOut & MirrorDir
         End If
 
         Cmd2 = Replace(Cmd2, "  ", " ")
@@ -512,30 +510,30 @@ Partial Public Class Form1
         ' (tmp2.mp3 for ChB), and the tail goes to tmp2.mp3.
         If ChBE.Checked = False Then
             On Error Resume Next
-            FileCopy(DirPath1 & "\tmp.mp3", DirPath1 & "\M.mp3")
-            StrAppend = " -ss 00:00:00 -t " & StrCut & " "
-            StrOut1 = ""
-            StrOut2 = ""
+            FileCopy(RowDir & "\tmp.mp3", RowDir & "\M.mp3")
+            Part1Span = " -ss 00:00:00 -t " & StrCut & " "
+            Mp3Cmd1 = ""
+            Mp3Cmd2 = ""
             If ChB.Checked Or ChE.Checked Or ChBE.Checked Then
-                StrOut1 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DirPath1) & "\M.mp3 -y " & ShortPath(DirPath1) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
-                Shell(StrOut1, AppWinStyle.Hide)
+                Mp3Cmd1 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(RowDir) & "\M.mp3 -y " & ShortPath(RowDir) & IIf(ChB.Checked, "tmp2.mp3", "tmp.mp3")
+                Shell(Mp3Cmd1, AppWinStyle.Hide)
             Else
-                If Cmd0 <> "" Then
-                    StrOut1 = "CutMedia " & StrAppend & " -i " & ShortPath(DirPath1) & "\M.mp3 -y " & ShortPath(DirPath1) & "tmp.mp3"
+                If LPart1 <> "" Then
+                    Mp3Cmd1 = "CutMedia " & Part1Span & " -i " & ShortPath(RowDir) & "\M.mp3 -y " & ShortPath(RowDir) & "tmp.mp3"
                 End If
-                If Cmd20 <> "" Then
-                    StrOut2 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(DirPath1) & "\M.mp3 -y " & ShortPath(DirPath1) & "tmp2.mp3"
+                If LPart2 <> "" Then
+                    Mp3Cmd2 = "CutMedia -ss " & StrCut & ".000 -i " & ShortPath(RowDir) & "\M.mp3 -y " & ShortPath(RowDir) & "tmp2.mp3"
                 End If
-                If Cmd0 <> "" Then
-                    Shell(StrOut1, AppWinStyle.Hide)
+                If LPart1 <> "" Then
+                    Shell(Mp3Cmd1, AppWinStyle.Hide)
                 End If
-                If Cmd20 <> "" Then
-                    Shell(StrOut2, AppWinStyle.Hide)
+                If LPart2 <> "" Then
+                    Shell(Mp3Cmd2, AppWinStyle.Hide)
                 End If
             End If
         End If
 
-        FileTime = ""
+        LastSize = ""
         Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
 
 
@@ -551,8 +549,8 @@ Partial Public Class Form1
             a = Math.Round(a, 2) & "Mb"
             DG.Rows(MyInex).Cells(4).Value = "视频合并中" & a
 
-            If FileTime <> a Then
-                FileTime = a
+            If LastSize <> a Then
+                LastSize = a
                 TTT = Now
             Else
                 If Math.Abs(DateDiff(DateInterval.Second, TTT, Now)) > 30 Then
@@ -563,20 +561,20 @@ Partial Public Class Form1
         Loop
 
         On Error Resume Next
-        Kill(wm2)
+        Kill(ScaledFile)
         On Error Resume Next
         ' A missing 1 or 2 piece counts as 10 bytes, so a part skipped by the mode is not a
         ' failure; a zero-length piece fails the row.
-        mF = FileLen(DirPath1 & "\1." & StrT)
+        mF = FileLen(RowDir & "\1." & PartExt)
 
-        If Dir(DirPath1 & "\1." & StrT) = "" Then mF = 10
+        If Dir(RowDir & "\1." & PartExt) = "" Then mF = 10
 
         On Error Resume Next
-        fC = FileLen(DirPath1 & "\2." & StrT)
+        fC = FileLen(RowDir & "\2." & PartExt)
 
-        If Dir(DirPath1 & "\2." & StrT) = "" Then fC = 10
+        If Dir(RowDir & "\2." & PartExt) = "" Then fC = 10
         On Error Resume Next
-        StrF = FileLen(DirPath1 & "\tmp." & StrT)
+        StrF = FileLen(RowDir & "\tmp." & PartExt)
 
         If mF = 0 Or fC = 0 Or StrF = 0 Then
             VidT = VidT + 1
@@ -587,31 +585,31 @@ Partial Public Class Form1
             ' any of 5 bytes or less, then muxed with the joined video into a "T"-prefixed file
             ' that replaces it.
             If ChSec.Checked = True Then
-                StrList = "#以下为待合并的音频列表" & vbNewLine
+                ListBody = "#以下为待合并的音频列表" & vbNewLine
                 If ChBE.Checked = True Then
-                    StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp1.mp3'" & vbNewLine
-                    StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp.mp3'" & vbNewLine
-                    StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp2.mp3'" & vbNewLine
+                    ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp1.mp3'" & vbNewLine
+                    ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp.mp3'" & vbNewLine
+                    ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp2.mp3'" & vbNewLine
                 Else
-                    a = Len(Cmd0)
+                    a = Len(LPart1)
                     ' A length over 10 means the head command was built; it is "" otherwise.
                     If a > 10 Then
-                        If FileLen(DirPath1 & "\tmp.mp3") > 5 Then StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp.mp3'" & vbNewLine
+                        If FileLen(RowDir & "\tmp.mp3") > 5 Then ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp.mp3'" & vbNewLine
                     End If
-                    If FileLen(DirPath1 & "\tmp1.mp3") > 5 Then StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp1.mp3'" & vbNewLine
-                    a = Len(Cmd20)
+                    If FileLen(RowDir & "\tmp1.mp3") > 5 Then ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp1.mp3'" & vbNewLine
+                    a = Len(LPart2)
                     If a > 10 Then
-                        If FileLen(DirPath1 & "\tmp2.mp3") > 5 Then StrList = StrList & "file '" & ShortPath(DirPath1) & "tmp2.mp3'" & vbNewLine
+                        If FileLen(RowDir & "\tmp2.mp3") > 5 Then ListBody = ListBody & "file '" & ShortPath(RowDir) & "tmp2.mp3'" & vbNewLine
                     End If
                 End If
 
-                WriteToFile(递归读取文件.TmpDir & "\list2" & MyInex & ".txt", StrList, "GB2312")
+                WriteToFile(递归读取文件.TmpDir & "\list2" & MyInex & ".txt", ListBody, "GB2312")
                 Dim OutFile1C As String
                 OutFile1C = OutName
-                CmdPre1 = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & MyInex & ".txt -y -q:a 0 " & ShortPath(DirPath1) & "m.mp3"
+                CmdPre1 = "CutMedia -f concat -i " & 递归读取文件.TmpDir & "\list2" & MyInex & ".txt -y -q:a 0 " & ShortPath(RowDir) & "m.mp3"
 
                 Shell(CmdPre1, AppWinStyle.Hide)
-                FileTime = ""
+                LastSize = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
 
 
@@ -619,15 +617,15 @@ Partial Public Class Form1
 
                     a = 0
                     On Error Resume Next
-                    a = a + FileLen(DirPath1 & "m.mp3")
+                    a = a + FileLen(RowDir & "m.mp3")
                     a = a / 1024
                     a = a / 1024
 
                     a = Math.Round(a, 2) & "Mb"
                     DG.Rows(MyInex).Cells(4).Value = "音频校验中" & a
 
-                    If FileTime <> a Then
-                        FileTime = a
+                    If LastSize <> a Then
+                        LastSize = a
                         TTT = Now
                     Else
                         If Math.Abs(DateDiff(DateInterval.Second, TTT, Now)) > 30 Then
@@ -643,9 +641,9 @@ Partial Public Class Form1
                 Pos = InStrRev(StrC2, "\")
                 OutFile9 = "T" & Mid(StrC2, Pos + 1)
 
-                CmdPre1 = "CutMedia.exe -i " & ShortPath(DirPath1) & "m.mp3" & " -i " & ShortPath(Strings.Left(StrC2, Pos)) & Mid(StrC2, Pos + 1) & " " & MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(Strings.Left(StrC2, Pos)) & OutFile9
+                CmdPre1 = "CutMedia.exe -i " & ShortPath(RowDir) & "m.mp3" & " -i " & ShortPath(Strings.Left(StrC2, Pos)) & Mid(StrC2, Pos + 1) & " " & MyVBit & " -y -vcodec h264 -acodec libvo_aacenc -ab 192k -ar 44100 -r 25 -q:v 0 " & ShortPath(Strings.Left(StrC2, Pos)) & OutFile9
                 Shell(CmdPre1, AppWinStyle.Hide)
-                FileTime = ""
+                LastSize = ""
                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
 
 
@@ -662,8 +660,8 @@ Partial Public Class Form1
                     a = Math.Round(a, 2) & "Mb"
                     DG.Rows(MyInex).Cells(4).Value = "视频校验中" & a
 
-                    If FileTime <> a Then
-                        FileTime = a
+                    If LastSize <> a Then
+                        LastSize = a
                         TTT = Now
                     Else
                         If Math.Abs(DateDiff(DateInterval.Second, TTT, Now)) > 30 Then
@@ -683,14 +681,14 @@ Partial Public Class Form1
 
             Tmp4 = ""
             If ChBE.Checked = True Then
-                Tmp4 = InPath22
+                Tmp4 = AdEClip
             End If
 
 66:
             SaveSetting(AppTitle, "Default", "Cmd4", "V" & OutName)
 
             Pos = InStrRev(OutName, "\")
-            OutFYJ = PubOut & RightName & MM & an1
+            CopyDest = PubOut & MirrorDir & SrcName & SrcExt
             Shell(AppPath & "GetMediaTime.exe", AppWinStyle.Hide)
 
             Do
@@ -699,49 +697,49 @@ Partial Public Class Form1
             Loop While InStr(Pos, "V") <> 0
             SaveSetting(AppTitle, "Default", "Cmd4", "")
 
-            Dim MidTime1, MidTime2, MidTime3, MidTime4 As Double
+            Dim OutSecs, MainSecs, AdSecs, AdESecs As Double
 
 
             ' Val stops at the first colon, so "01:02:03.5" gives 1*3600 + 2*60 + 3.5 = 3723.5
             ' seconds. The text needs two-digit fields starting at positions 1, 4 and 7.
-            MidTime1 = Val(Pos) * 3600 + Val(Mid(Pos, 4)) * 60 + Val(Mid(Pos, 7))
+            OutSecs = Val(Pos) * 3600 + Val(Mid(Pos, 4)) * 60 + Val(Mid(Pos, 7))
             a = DG.Rows(MyInex).Cells(3).Value
-            MidTime2 = Val(a) * 3600 + Val(Mid(a, 4)) * 60 + Val(Mid(a, 7))
-            a = AdArr(j)
+            MainSecs = Val(a) * 3600 + Val(Mid(a, 4)) * 60 + Val(Mid(a, 7))
+            a = AdArr(AdNo)
             a = Split(a, "|")
             a = a(0)
-            MidTime3 = Val(a) * 3600 + Val(Mid(a, 4)) * 60 + Val(Mid(a, 7))
+            AdSecs = Val(a) * 3600 + Val(Mid(a, 4)) * 60 + Val(Mid(a, 7))
 
             a = 0
-            a = AdEArr(k)
+            a = AdEArr(AdENo)
             a = Split(a, "|")
             a = a(0)
-            MidTime4 = Val(a) * 3600 + Val(Mid(a, 4)) * 60 + Val(Mid(a, 7))
-            If ChBE.Checked = False Then MidTime4 = 0
+            AdESecs = Val(a) * 3600 + Val(Mid(a, 4)) * 60 + Val(Mid(a, 7))
+            If ChBE.Checked = False Then AdESecs = 0
 
 
             ' The row fails when the output length differs from main + intro + outro by at least
             ' Fail.Value seconds. For example, 120 + 10 + 5 = 135 against a measured 131 fails
             ' when Fail.Value is 3. The check is skipped when OmitPlay is set.
-            If Math.Abs(MidTime1 - MidTime2 - MidTime3 - MidTime4) >= Fail.Value And OmitPlay = False Then
-                OutVidR = True
+            If Math.Abs(OutSecs - MainSecs - AdSecs - AdESecs) >= Fail.Value And OmitPlay = False Then
+                LenFail = True
             Else
 
-                OutVidR = False
+                LenFail = False
             End If
-            If OutVidR = True Then
+            If LenFail = True Then
                 VidT = VidT + 1
 
                 DG.Rows(MyInex).Cells(4).Value = "失败，有输出，请人工校验"
                 ' On failure the output is deleted, and the source file is copied into the
-                ' output folder under MM plus the source extension.
+                ' output folder under SrcName plus the source extension.
                 If PathFileExists(PubOut & "失败集") = 0 Then
                     MakeSureDirectoryPathExists(PubOut & "失败集" & "\")
                 End If
                 On Error Resume Next
                 Kill(OutName)
                 On Error Resume Next
-                FileCopy(PathE, OutFYJ)
+                FileCopy(PathE, CopyDest)
             Else
 
                 DG.Rows(MyInex).Cells(4).Value = "Ok"
@@ -749,7 +747,7 @@ Partial Public Class Form1
 
             If ChLogo.Checked = True Or ChKeep.Checked = True Then
                 On Error Resume Next
-                Rename(OutName, PubOut & RightName & MM & "." & ExtStr)
+                Rename(OutName, PubOut & MirrorDir & SrcName & "." & JoinExt)
 
             End If
         End If
@@ -760,11 +758,11 @@ Partial Public Class Form1
 
 
         On Error Resume Next
-        Kill(DirPath1 & "\temp" & an1)
+        Kill(RowDir & "\temp" & SrcExt)
         On Error Resume Next
-        Kill(DG.Rows(MyInex).Cells(2).Value & "\temp" & an1)
+        Kill(DG.Rows(MyInex).Cells(2).Value & "\temp" & SrcExt)
         On Error Resume Next
-        Kill(DirPath1 & "\temp.avi")
+        Kill(RowDir & "\temp.avi")
         On Error Resume Next
         Kill(DG.Rows(MyInex).Cells(2).Value & "\temp.avi")
 

@@ -13,7 +13,7 @@ Partial Public Class Form1
         Dim endAdIndex, adIndex As Long
         Dim ext, cmdLine, cmdPart1, cmdPart2, cmdTmp, cmdEnd, cmdAudio, listText As String
         Dim adName, endAdName, adDir, endAdDir As String
-        Dim startDiff, startText As Object
+        Dim startDiff, durText As Object
         Dim adExt, endAdExt As String
         Dim isFailed As Boolean
         Dim parts() As String
@@ -32,7 +32,7 @@ Partial Public Class Form1
         Dim baseName As Object
         Dim newWidth, lastHeight, lastSize, outExtension, lastWidth, subDir, backupPath, outFile, part1File, tmpFile As String
         Dim videoH, rowNo As Long
-        Dim cellH, cellW As Object
+        Dim targetH, targetW As Object
         Dim videoW As Long
         Dim size1, size2 As Object
         Dim logoScale As Double
@@ -47,14 +47,14 @@ Partial Public Class Form1
         adIndex = 0
         endAdIndex = 0
         Dim sizeTmp As Object
-        Dim workDir, mainDir, mainName As String
+        Dim workDir, clipDir, clipName As String
         Dim outSeconds, srcSeconds, adSeconds, endAdSeconds As Double
         Dim cutTime As String
         Dim adPath As String = ""
         Dim endAdPath As String = ""
         cutTime = ""
         Dim overlayX, overlayY As Long
-        Dim checkFile, timeStamp, mergedFile, savedOutFile As String
+        Dim checkFile, mergedFile, savedOutFile As String
         Dim checkPath As Object
         Dim pathArg, dirArg As String
 
@@ -91,13 +91,13 @@ Partial Public Class Form1
         Pos = InStrRev(CStr(DG.Rows(rowIndex).Cells(3).Value), ".")
         startDiff = VB.Left(CStr(DG.Rows(rowIndex).Cells(3).Value), Pos - 1)
 
-        startText = startDiff
+        durText = startDiff
         startDiff = CDate(startDiff)
         startDiff = DateDiff("s", CDate(cutTime), startDiff)
         ' Fails the row when the cut time is at or past the source duration and the TS1 text sorts
         ' at or after the duration text. This uses the cell value from before OmitPlay refreshes
         ' it below.
-        If startDiff <= 0 And TS1.Text >= startText And Not OmitPlay Then
+        If startDiff <= 0 And TS1.Text >= durText And Not OmitPlay Then
             DG.Rows(rowIndex).Cells(4).Value = "起点异常，失败"
             RunCutOver(6) = True
             Exit Sub
@@ -196,20 +196,20 @@ Partial Public Class Form1
         End If
 
         Pos = InStrRev(adPath, "\")
-        mainDir = VB.Left(adPath, Pos)
+        clipDir = VB.Left(adPath, Pos)
 
-        mainName = Mid(adPath, Pos + 1)
-        cellW = DG.Rows(rowIndex).Cells(6).Value
-        cellH = DG.Rows(rowIndex).Cells(7).Value
+        clipName = Mid(adPath, Pos + 1)
+        targetW = DG.Rows(rowIndex).Cells(6).Value
+        targetH = DG.Rows(rowIndex).Cells(7).Value
         tmpVal = AdArr(adIndex)
         tmpVal = Split(CStr(tmpVal), "|")
         If ChSize.Checked Then
-            cellW = newWidth
-            cellH = newHeight
+            targetW = newWidth
+            targetH = newHeight
         End If
-        If cellW <> lastWidth Or cellH <> lastHeight Then
-            lastWidth = CStr(cellW)
-            lastHeight = CStr(cellH)
+        If targetW <> lastWidth Or targetH <> lastHeight Then
+            lastWidth = CStr(targetW)
+            lastHeight = CStr(targetH)
             needReencode = True
         Else
             needReencode = False
@@ -217,29 +217,29 @@ Partial Public Class Form1
 
         ' AdArr entries are "duration|width|height". The promo goes through tmp re-encoding when
         ' its size or extension differs from the output.
-        If cellW <> tmpVal(1) Or cellH <> tmpVal(2) Or adExt <> ext.ToLower() Then needReencode = True Else needReencode = False
+        If targetW <> tmpVal(1) Or targetH <> tmpVal(2) Or adExt <> ext.ToLower() Then needReencode = True Else needReencode = False
 
         If ChSize.Checked Then
-            cmdTmp = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "tmp." & ext
+            cmdTmp = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(clipDir) & clipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "tmp." & ext
         Else
-            cmdTmp = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & cellW & ":" & cellH & " " & ShortPath(workDir) & "tmp." & ext
+            cmdTmp = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(clipDir) & clipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & targetW & ":" & targetH & " " & ShortPath(workDir) & "tmp." & ext
         End If
 
         If ChBE.Checked Then
             Pos = InStrRev(endAdPath, "\")
-            mainDir = VB.Left(endAdPath, Pos)
-            mainName = Mid(endAdPath, Pos + 1)
-            cellW = DG.Rows(rowIndex).Cells(6).Value
-            cellH = DG.Rows(rowIndex).Cells(7).Value
+            clipDir = VB.Left(endAdPath, Pos)
+            clipName = Mid(endAdPath, Pos + 1)
+            targetW = DG.Rows(rowIndex).Cells(6).Value
+            targetH = DG.Rows(rowIndex).Cells(7).Value
             tmpVal = AdEArr(endAdIndex)
             tmpVal = Split(CStr(tmpVal), "|")
             If ChSize.Checked Then
-                cellW = newWidth
-                cellH = newHeight
+                targetW = newWidth
+                targetH = newHeight
             End If
-            If cellW <> lastWidth Or cellH <> lastHeight Then
-                lastWidth = CStr(cellW)
-                lastHeight = CStr(cellH)
+            If targetW <> lastWidth Or targetH <> lastHeight Then
+                lastWidth = CStr(targetW)
+                lastHeight = CStr(targetH)
                 needEndReencode = True
             Else
                 needEndReencode = False
@@ -247,16 +247,16 @@ Partial Public Class Form1
 
             ' This test uses the end clip's size and extension and keeps its result apart, so the
             ' promo's tmp re-encode further down still follows the promo's own decision.
-            If cellW <> tmpVal(1) Or cellH <> tmpVal(2) Or (ChBE.Checked And endAdExt <> ext.ToLower() And endAdExt <> "") Then
+            If targetW <> tmpVal(1) Or targetH <> tmpVal(2) Or (ChBE.Checked And endAdExt <> ext.ToLower() And endAdExt <> "") Then
                 needEndReencode = True
             Else
                 needEndReencode = False
             End If
 
             If ChSize.Checked Then
-                cmdEnd = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "2." & ext
+                cmdEnd = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(clipDir) & clipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & newWidth & ":" & newHeight & " " & ShortPath(workDir) & "2." & ext
             Else
-                cmdEnd = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(mainDir) & mainName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & cellW & ":" & cellH & " " & ShortPath(workDir) & "2." & ext
+                cmdEnd = "CutMedia -ss 00:00:00.000 -i """ & ShortPath(clipDir) & clipName & """  -y -b 1530k -ab 192k -ar 44100 -r 25  " & qualityArg & " -s " & targetW & ":" & targetH & " " & ShortPath(workDir) & "2." & ext
             End If
         End If
         part1File = workDir & "1." & ext
@@ -359,8 +359,7 @@ Partial Public Class Form1
         End If
         ' The clock suffix is not zero-padded: 9:05:07 gives "957".
         If Dir(PubOut & subDir & baseName & "." & outExtension, FileAttribute.Normal) <> "" Then
-            timeStamp = Now.Hour & Now.Minute & Now.Second
-            baseName = baseName & "_重名" & timeStamp
+            baseName = baseName & "_重名" & Now.Hour & Now.Minute & Now.Second
         End If
 
         logoArg = ""
@@ -369,7 +368,7 @@ Partial Public Class Form1
                 videoW = CLng(newWidth) : videoH = CLng(newHeight)
 
             Else
-                videoW = CLng(cellW) : videoH = CLng(cellH)
+                videoW = CLng(targetW) : videoH = CLng(targetH)
 
             End If
 
@@ -382,7 +381,7 @@ Partial Public Class Form1
                 logoScale = videoW * 0.3 / LogoW
             End If
 
-            logoFile = CStr(ImageScale(VB.Left(StrDir, 3) & "Thrs\" & rowIndex & "\", logoScaledW, logoScaledH, logoTempFile, logoScale))
+            logoFile = ImageScale(VB.Left(StrDir, 3) & "Thrs\" & rowIndex & "\", logoScaledW, logoScaledH, logoTempFile, logoScale)
 
             ' 0 bottom-right, 1 top-right, 2 top-left, 3 bottom-left, 4 top-centre, 5
             ' bottom-centre; any other value leaves 0:0. Centre example: (1280 - 384) / 2 = 448.
