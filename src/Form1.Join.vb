@@ -29,7 +29,7 @@ Partial Public Class Form1
         Dim LPart1 As String
         Dim LPart2 As String
         Dim LIntro As String
-        Dim RunCut As String
+        Dim AudioCmd As String
         Dim ListBody As String
         Dim AdFile As String
         Dim AdEFile As String
@@ -713,13 +713,13 @@ Partial Public Class Form1
                                     Shell(CmdLine, AppWinStyle.Hide)
                                 End If
                             End If
-                            RunCut = "CutMedia -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(FrDir) & "tmp.mp3"
-                            If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
-                            RunCut = String.Concat("CutMedia -i """, ShortPath(AdPath), AdFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp1.mp3")         '把片头音频转为mp3
-                            If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
+                            AudioCmd = "CutMedia -i """ & ShortPath(DG.Rows(i).Cells(2).Value) & SrcName & SrcExt & """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 " & ShortPath(FrDir) & "tmp.mp3"
+                            If Not Retry Then Shell(AudioCmd, AppWinStyle.Hide)
+                            AudioCmd = String.Concat("CutMedia -i """, ShortPath(AdPath), AdFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp1.mp3")         '把片头音频转为mp3
+                            If Not Retry Then Shell(AudioCmd, AppWinStyle.Hide)
                             If ChBE.Checked Then
-                                RunCut = String.Concat("CutMedia -i """, ShortPath(AdEPath), AdEFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp2.mp3")      '把片尾音频转为mp3
-                                If Not Retry Then Shell(RunCut, AppWinStyle.Hide)
+                                AudioCmd = String.Concat("CutMedia -i """, ShortPath(AdEPath), AdEFile, """ -y -vn -ar 44100 -ac 2 -ab 192k -f mp3 ", ShortPath(FrDir), "tmp2.mp3")      '把片尾音频转为mp3
+                                If Not Retry Then Shell(AudioCmd, AppWinStyle.Hide)
                                 CmdLine = LTail
                                 CmdLine = Replace(CmdLine, "  ", " ")
                                 CmdLine = Replace(CmdLine, " -f mpg ", " -f mpeg ")
@@ -965,8 +965,8 @@ Partial Public Class Form1
                                 End If
                                 WriteToFile(String.Concat(递归读取文件.TmpDir, "\list2.txt"), ListBody, "GB2312")
                                 SaveM = JoinedFile
-                                RunCut = String.Concat("CutMedia -f concat -i ", 递归读取文件.TmpDir, "\list2.txt -y -q:a 0 ", 递归读取文件.TmpDir, "\m.mp3")              '合并mp3文件
-                                Shell(RunCut, AppWinStyle.Hide)
+                                AudioCmd = String.Concat("CutMedia -f concat -i ", 递归读取文件.TmpDir, "\list2.txt -y -q:a 0 ", 递归读取文件.TmpDir, "\m.mp3")              '合并mp3文件
+                                Shell(AudioCmd, AppWinStyle.Hide)
                                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                                     Application.DoEvents()
                                     BufOut = 0
@@ -981,8 +981,8 @@ Partial Public Class Form1
                                 MedFile = JoinedFile
                                 Pos = InStrRev(MedFile, "\")
                                 FinalName = String.Concat("T", Mid(MedFile, Pos + 1))
-                                RunCut = "CutMedia.exe -i " & 递归读取文件.TmpDir & "\m.mp3 -i " & ShortPath(Strings.Left(MedFile, Pos)) & Mid(MedFile, Pos + 1) & " " & MyVBit & " -y -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(Strings.Left(MedFile, Pos)) & FinalName
-                                Shell(RunCut, AppWinStyle.Hide)
+                                AudioCmd = "CutMedia.exe -i " & 递归读取文件.TmpDir & "\m.mp3 -i " & ShortPath(Strings.Left(MedFile, Pos)) & Mid(MedFile, Pos + 1) & " " & MyVBit & " -y -ab 192k -ar 44100 -r 25  -q:v 0 " & ShortPath(Strings.Left(MedFile, Pos)) & FinalName
+                                Shell(AudioCmd, AppWinStyle.Hide)
                                 Do Until Not CheckApplicationIsRunMe("CutMedia.exe")
                                     Application.DoEvents()
                                     ChkFile = Strings.Left(MedFile, Pos) & FinalName
